@@ -118,7 +118,7 @@ Partial Public Class mwMmpTools
                 If LayerIsShapefile(MapWinIntf.Layers.GetHandle(lyrHndl)) Then
                     If Not (MapWinIntf.Layers.GetHandle(lyrHndl) = GetFieldsHandle()) _
                        And Not (MapWinIntf.Layers.GetHandle(lyrHndl) = newFldLayer.Handle) Then
-                        MapWinIntf.Layers.Item(lyrHndl).Visible = False  ' turn off
+                        MapWinIntf.Layers.Item(MapWinIntf.Layers.GetHandle(lyrHndl)).Visible = False  ' turn off
                     End If
                 End If
             Next

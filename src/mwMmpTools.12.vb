@@ -128,6 +128,7 @@ Partial Public Class mwMmpTools
             mnu = .AddMenu(MmpNewProjCmd, MmpMenu)
             mnu = .AddMenu(MmpBlankProjCmd, MmpNewProjCmd)
             mnu = .AddMenu(MmpClipZipProjCmd, MmpNewProjCmd)
+            mnu = .AddMenu(MmpSnmpProjCmd, MmpNewProjCmd)
             mnu = .AddMenu(MmpAddLayerCmd, MmpMenu)
             mnu = .AddMenu(MmpAddPhotoCmd, MmpAddLayerCmd)
             ' A caption of "-" draws a separator. Each separator needs its own name because items
@@ -186,6 +187,7 @@ Partial Public Class mwMmpTools
             mnu = .AddMenu("ManageSeparator2", MmpManageCmd, Nothing, "-")
             mnu = .AddMenu(MmpManageDupCmd, MmpManageCmd)
             mnu = .AddMenu(MmpManageRenameCmd, MmpManageCmd)
+            mnu = .AddMenu(MmpManageFixLabelsCmd, MmpManageCmd)
             mnu = .AddMenu("ManageSeparator3", MmpManageCmd, Nothing, "-")
             mnu = .AddMenu(MmpManageArchiveCmd, MmpManageCmd)
             mnu = .AddMenu(MmpManageRestoreCmd, MmpManageCmd)

@@ -13,9 +13,6 @@ Imports System.Runtime.InteropServices
 Partial Public Class mwMmpTools
     Implements IPlugin
 
-    Private Declare Auto Function FindWindow Lib "user32" (ByVal lpClassName As String, _
-    ByVal lpWindowName As String) As IntPtr
-
     Private Sub DoExportGISRoamCmd()
         Dim ErrMsg As String
         Dim ExportForm As ExportiGISForm

@@ -425,7 +425,7 @@ Partial Public Class mwMmpTools
             ' .dbf, .shp, .shx and .prj must all exist there, or File.Copy throws.
             inName = outProjDir & System.IO.Path.DirectorySeparatorChar & inProjName
             outName = DirTemp & System.IO.Path.DirectorySeparatorChar & outProjName & "_" & inProjName
-            outName.Replace("-", "_")
+            outName = DirTemp & System.IO.Path.DirectorySeparatorChar & System.IO.Path.GetFileName(outName).Replace("-", "_")
             ' The copy is made only once per output name. A later layer with the same name reopens
             ' the copy already edited and adds a further colour column to it.
             If Not File.Exists(outName & ".dbf") Then
