@@ -1,6 +1,6 @@
 ' Test helper: answers the modal boxes and forms that the plug-in opens, as a user would, by finding the open
 ' form on a timer of the calling thread and filling or clicking it. Answers are taken in order; a box with no
-' answer left is closed with its Cancel/No/OK button and counted in Unanswered.
+' answer left, or still open 5 s after its answer, is closed with its Cancel/No/OK button and counted in Unanswered.
 Imports System.Linq
 Imports System.Reflection
 
@@ -8,7 +8,7 @@ Public Class Ui
     Public Shared Answers As New Queue(Of Func(Of Form, Boolean))
     Public Shared Seen As New List(Of String)
     Public Shared Unanswered As New List(Of String)
-    Private Shared Handled As New HashSet(Of Form)
+    Private Shared Handled As New Dictionary(Of Form, DateTime)
 
     ''' <summary>Runs a call of the plug-in with a timer answering the forms it opens.</summary>
     Public Shared Sub Run(ByVal Action As Action)
@@ -30,8 +30,12 @@ Public Class Ui
 
     Private Shared Sub Tick(ByVal sender As Object, ByVal e As EventArgs)
         For Each Frm As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If Not Frm.Visible OrElse Handled.Contains(Frm) OrElse Not (Frm.Modal OrElse Frm.GetType.Assembly Is GetType(mwMmpTools).Assembly) Then Continue For
-            Handled.Add(Frm)
+            If Handled.ContainsKey(Frm) AndAlso Frm.Visible AndAlso Frm.Modal AndAlso (DateTime.Now - Handled(Frm)).TotalSeconds > 5 Then
+                Unanswered.Add("still open: " & BoxText(Frm))
+                Frm.Close()
+            End If
+            If Not Frm.Visible OrElse Handled.ContainsKey(Frm) OrElse Not (Frm.Modal OrElse Frm.GetType.Assembly Is GetType(mwMmpTools).Assembly) Then Continue For
+            Handled(Frm) = DateTime.Now
             Dim Text As String = BoxText(Frm)
             Seen.Add(Text)
             If Answers.Count > 0 AndAlso Answers.Peek()(Frm) Then
@@ -85,7 +89,7 @@ Public Class Ui
     ''' <summary>Types a full path into the next open or save file dialog and clicks Open or Save.</summary>
     Public Shared Sub File(ByVal FullPath As String)
         Answers.Enqueue(Function(F)
-                            AllControls(F).OfType(Of ComboBox).First().Text = FullPath
+                            AllControls(F).OfType(Of ComboBox).First(Function(C) C.GetType Is GetType(ComboBox) AndAlso C.DropDownStyle = ComboBoxStyle.DropDown).Text = FullPath
                             Return Click(F, "Open") OrElse Click(F, "Save")
                         End Function)
     End Sub

@@ -169,7 +169,11 @@ Namespace MapWinGeoProc
                 Next
             End If
             For i As Integer = 0 To src.NumShapes - 1
-                Dim g As Geometry = ToGeom(src.Shape(i))
+                Dim sh As MapWinGIS.Shape = src.Shape(i)
+                If sh Is Nothing OrElse sh.numPoints = 0 Then Continue For
+                Dim ex As Extents = sh.Extents
+                If Not cg.EnvelopeInternal.Intersects(New Envelope(ex.xMin, ex.xMax, ex.yMin, ex.yMax)) Then Continue For
+                Dim g As Geometry = ToGeom(sh)
                 If g Is Nothing OrElse Not prep.Intersects(g) Then Continue For
                 Dim s As MapWinGIS.Shape = ToShape(If(prep.Covers(g), g, OverlayNGRobust.Overlay(g, cg, SpatialFunction.Intersection)), src.ShapefileType)
                 If s.numPoints = 0 Then Continue For

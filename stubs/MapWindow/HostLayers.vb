@@ -4,10 +4,6 @@ Imports System.Drawing
 Imports System.Xml
 Imports System.Globalization
 Imports MapWindow.Interfaces
-Imports MenuItem = MapWindow.Interfaces.MenuItem
-Imports Toolbar = MapWindow.Interfaces.Toolbar
-Imports ToolbarButton = MapWindow.Interfaces.ToolbarButton
-Imports View = MapWindow.Interfaces.View
 
 Namespace MapWindow
 

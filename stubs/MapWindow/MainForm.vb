@@ -41,7 +41,7 @@ Namespace MapWindow
         Public WithEvents AddShapeBtn As New Button With {.Text = "Add Shape", .AutoSize = True}
         Public WithEvents DeleteShapeBtn As New Button With {.Text = "Delete Shape", .AutoSize = True}
         Public ReadOnly Log As New ListBox With {.Dock = DockStyle.Bottom, .Height = 110, .IntegralHeight = False}
-        Public ReadOnly StatusLbl As New ToolStripStatusLabel With {.Spring = True, .TextAlign = ContentAlignment.MiddleLeft}
+        Public ReadOnly StatusLbl As New Label With {.Dock = DockStyle.Bottom, .Height = 36, .AutoEllipsis = True, .BorderStyle = BorderStyle.Fixed3D}
         Private Syncing As Boolean
         Private LogShown As Integer
 
@@ -49,8 +49,6 @@ Namespace MapWindow
             Me.Core = Core
             Text = "MapWindow (stand-in)"
             Size = New Size(1000, 700)
-            Dim Status As New StatusStrip
-            Status.Items.Add(StatusLbl)
             Dim LegendBox As New GroupBox With {.Text = "Legend", .Dock = DockStyle.Left, .Width = 230}
             LegendBox.Controls.Add(Legend)
             Dim EditBox As New GroupBox With {.Text = "Shape editor: vertices ""x y"", one pair a line", .Dock = DockStyle.Right, .Width = 260}
@@ -60,7 +58,7 @@ Namespace MapWindow
             Dim ShapeBox As New GroupBox With {.Text = "Shapes of the current layer", .Dock = DockStyle.Fill}
             ShapeBox.Controls.Add(ShapeList)
             ' Docking runs from the last control added to the first.
-            Controls.AddRange(New Control() {ShapeBox, EditBox, LegendBox, Log, Status, ToolArea, Core.MenuBar})
+            Controls.AddRange(New Control() {ShapeBox, EditBox, LegendBox, Log, StatusLbl, ToolArea, Core.MenuBar})
             MainMenuStrip = Core.MenuBar
             AddHandler Core.Changed, AddressOf OnChanged
             AddHandler Legend.SelectedIndexChanged, AddressOf LegendChosen
@@ -92,7 +90,7 @@ Namespace MapWindow
                 Case "selection" : RefreshSelection()
                 Case "toolbars" : RefreshToolbars()
                 Case "log" : RefreshLog()
-                Case "project" : RefreshStatus()
+                Case "project" : RefreshLayers()
                 Case "exit" : Close()
             End Select
         End Sub
@@ -100,6 +98,7 @@ Namespace MapWindow
         Private Sub RefreshToolbars()
             ToolArea.Controls.Clear()
             For Each T In Core.ToolStrips.Values
+                T.Size = T.PreferredSize
                 ToolArea.Controls.Add(T)
             Next
         End Sub
@@ -154,7 +153,7 @@ Namespace MapWindow
         Private Sub RefreshStatus()
             Dim P = Core.ProjectImpl
             StatusLbl.Text = "Project: " & If(P.FileName = "", "(none)", P.FileName) & If(P.Modified, " *", "") &
-                "   Projection: " & If(P.ProjectProjection = "", "(none)", P.ProjectProjection) & "   Units: " & P.MapUnits &
+                vbLf & "Projection: " & If(P.ProjectProjection = "", "(none)", P.ProjectProjection) & "   Units: " & P.MapUnits &
                 "   View: " & Core.ViewXMin & ", " & Core.ViewYMin & " - " & Core.ViewXMax & ", " & Core.ViewYMax
         End Sub
 
@@ -188,6 +187,12 @@ Namespace MapWindow
 
         Private Sub DeleteShapeBtn_Click(ByVal sender As Object, ByVal e As EventArgs) Handles DeleteShapeBtn.Click
             If Not Core.DeleteShapes() Then MsgBox("Choose shapes of a shapefile layer first.", MsgBoxStyle.Exclamation, "Delete Shape")
+        End Sub
+
+        ''' <summary>Shapes the plug-ins edited show up when the window is back in front.</summary>
+        Protected Overrides Sub OnActivated(ByVal e As EventArgs)
+            MyBase.OnActivated(e)
+            RefreshLayers()
         End Sub
 
         Protected Overrides Sub OnFormClosing(ByVal e As FormClosingEventArgs)

@@ -50,6 +50,7 @@ Namespace MapWindow
             ToolbarImpl.AddToolbar("")
             ToolbarImpl.AddButton("tbbSelect", "").Tooltip = "Select"
             ToolbarImpl.AddButton("AddShapeButton", "").Tooltip = "Add Shape"
+            Buttons("tbbSelect").Text = "Select" : Buttons("AddShapeButton").Text = "Add Shape"
             ToolbarImpl.ButtonItem("tbbSelect").Pressed = True
             AddHandler Selection.Changed, Sub() Notify("selection")
         End Sub
@@ -152,7 +153,9 @@ Namespace MapWindow
             For Each f In Directory.GetFiles(Folder, "*.dll")
                 Try
                     Dim Nm As String = AssemblyName.GetAssemblyName(f).Name
-                    If AppDomain.CurrentDomain.GetAssemblies().Any(Function(a) a.GetName().Name = Nm) Then Continue For
+                    ' The host's own assemblies (interfaces, MapWinGIS) stay the ones beside the host, so types match.
+                    If File.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Path.GetFileName(f))) OrElse
+                        AppDomain.CurrentDomain.GetAssemblies().Any(Function(a) a.GetName().Name = Nm) Then Continue For
                     Dim Types As Type()
                     Try
                         Types = Assembly.LoadFrom(f).GetTypes()
@@ -177,8 +180,9 @@ Namespace MapWindow
             Dim Nm As String = New AssemblyName(FullName).Name
             Dim Loaded = AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(Function(a) a.GetName().Name = Nm)
             If Loaded IsNot Nothing Then Return Loaded
-            Dim f As String = Path.Combine(Folder, Nm & ".dll")
-            If File.Exists(f) Then Return Assembly.LoadFrom(f)
+            For Each f In {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Nm & ".dll"), Path.Combine(Folder, Nm & ".dll")}
+                If File.Exists(f) Then Return Assembly.LoadFrom(f)
+            Next
             Return Nothing
         End Function
 
@@ -468,7 +472,7 @@ Namespace MapWindow
         ''' <summary>Name "" is the host's own toolbar.</summary>
         Public Function AddToolbar(ByVal Name As String) As Boolean Implements Toolbar.AddToolbar
             If Host.ToolStrips.ContainsKey(Name) Then Return False
-            Host.ToolStrips(Name) = New ToolStrip With {.Name = Name, .Dock = DockStyle.None, .GripStyle = ToolStripGripStyle.Hidden}
+            Host.ToolStrips(Name) = New ToolStrip With {.Name = Name, .Dock = DockStyle.None, .GripStyle = ToolStripGripStyle.Hidden, .AutoSize = True, .CanOverflow = False}
             Host.Notify("toolbars")
             Return True
         End Function
@@ -482,6 +486,7 @@ Namespace MapWindow
             Dim After As Integer = If(AfterButton <> "" AndAlso Host.ButtonMap.ContainsKey(AfterButton), Strip.Items.IndexOf(Host.ButtonMap(AfterButton)), -1)
             If After >= 0 Then Strip.Items.Insert(After + 1, B) Else Strip.Items.Add(B)
             Host.ButtonMap(Name) = B
+            Host.Notify("toolbars")
             Return New HostButton(B)
         End Function
 
@@ -497,6 +502,7 @@ Namespace MapWindow
             Host.ButtonMap.Remove(Name)
             If B.Owner IsNot Nothing Then B.Owner.Items.Remove(B)
             B.Dispose()
+            Host.Notify("toolbars")
             Return True
         End Function
 
@@ -524,7 +530,6 @@ Namespace MapWindow
     Public Class HostButton
         Implements ToolbarButton
         Public ReadOnly Button As ToolStripButton
-        Private Pic As Object
 
         Friend Sub New(ByVal B As ToolStripButton)
             Button = B
