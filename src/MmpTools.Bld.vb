@@ -423,6 +423,7 @@ Partial Public Class mwMmpTools
             Next slyrN
             FldShpF.EditCellValue(FldLblFld, FldShpF.NumShapes - 1, NewFldName)
             FldShpF.EditCellValue(FldNamFld, FldShpF.NumShapes - 1, NewFldSubName)
+            FldShpF.EditCellValue(FindShpCol(FldShpF, "FIELD_LBL"), FldShpF.NumShapes - 1, ToFieldLabel(NewFldName, NewFldSubName))
         Next
 
         ' The original is deleted only after both pieces are in. Deleting it earlier would shift

@@ -44,7 +44,7 @@ Partial Public Class mwMmpTools
         End If
 
         If GetNumFields() = 0 Then
-            ErrMsg = "Project''s fields layer does not have any fields."
+            ErrMsg = "Project's fields layer does not have any fields."
             Exit Function
         End If
 
@@ -272,7 +272,7 @@ NextFldID:
         FldLyrFldLblCol = FindShpCol(FldsLyrObj, "FIELD_LBL")
 
         If GetNumFields = 0 Then
-            ErrMsg = "Project''s fields layer does not have any fields."
+            ErrMsg = "Project's fields layer does not have any fields."
             Exit Function
         End If
 

@@ -67,7 +67,7 @@ Partial Public Class mwMmpTools
 
     Private Sub DoClipperLayersCmd()
         ' Opens the site with the shell's default handler, normally the browser.
-        Call Process.Start("http://clipper.missouri.edu")
+        Call ShellOpen("http://clipper.missouri.edu")
     End Sub
 
     Private Sub DoClipperGoToFarmCmd()
@@ -90,7 +90,7 @@ Partial Public Class mwMmpTools
         Call MapWinGeoProc.SpatialReference.ProjectPoint(Pnt2X, Pnt2Y, MapWinIntf.Project.ProjectProjection, LongLatProjection)
         ' Each bbox pair is written latitude first (Y, X), lower-left corner then upper-right
         ' corner.
-        Call Process.Start("http://clipper.missouri.edu/nrcsdata/interactivemaponly.asp?t=state" & _
+        Call ShellOpen("http://clipper.missouri.edu/nrcsdata/interactivemaponly.asp?t=state" & _
             "&state=" & StateAbbrToName(ProjState) & "&bbox=" & Pnt1Y & "," & Pnt1X & "," & _
             Pnt2Y & "," & Pnt2X)
     End Sub

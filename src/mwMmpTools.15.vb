@@ -108,7 +108,7 @@ Partial Public Class mwMmpTools
                     MsgBox("Unable to create file." & vbCrLf & vbCrLf & ErrMsg, MsgBoxStyle.Critical, MmpMenu)
                 Else
                     ' Opens the new file with whatever program Windows associates with .irr.
-                    Process.Start(SaveDlg.FileName)
+                    ShellOpen(SaveDlg.FileName)
                 End If
             End If
         End If
@@ -515,11 +515,11 @@ Partial Public Class mwMmpTools
 
     Private Sub DoHelpCmd()
         ' The help page is expected in the add-in's own folder.
-        Process.Start(PluginDir & Path.DirectorySeparatorChar & "mwMmpTools.html")
+        ShellOpen(PluginDir & Path.DirectorySeparatorChar & "mwMmpTools.html")
     End Sub
 
     Private Sub DoUpdateCmd()
-        Process.Start("http://www.agsoftware.example/mapwindow/CheckForUpdates.html?InternalName=MMP Tools&FileVersion=" & Version)
+        ShellOpen("http://www.agsoftware.example/mapwindow/CheckForUpdates.html?InternalName=MMP Tools&FileVersion=" & Version)
     End Sub
 
 End Class

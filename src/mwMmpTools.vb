@@ -404,8 +404,8 @@ Partial Public Class mwMmpTools
     ''' With Auto, the string arguments are marshalled as Unicode on Windows NT systems. The result
     ''' is IntPtr.Zero when no window matches.
     ''' </summary>
-    Private Declare Auto Function FindWindow Lib "user32" (ByVal lpClassName As String, _
-        ByVal lpWindowName As String) As IntPtr
+    Private Declare Auto Function FindWindow Lib "user32" (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPTStr)> ByVal lpClassName As String, _
+        <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPTStr)> ByVal lpWindowName As String) As IntPtr
 
 #End Region
 

@@ -428,7 +428,7 @@ Partial Public Class mwMmpTools
                     ' released first; the Finally then repeats the same step.
                     MMPApp = Nothing
                     System.GC.Collect()
-                    System.Diagnostics.Process.Start(FilePath)
+                    ShellOpen(FilePath)
                 Else
                     ' Any item name other than Create gets the update wording.
                     If ItemName = MmpExportCreateMmpCmd Then

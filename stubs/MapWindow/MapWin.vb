@@ -327,6 +327,7 @@ Namespace MapWindow
             If Kind = 1 Then Pts.RemoveRange(1, Pts.Count - 1)
             Dim Shp As New MapWinGIS.Shape
             Shp.Create(Sf.ShapefileType)
+            If Kind <> 1 Then Shp.InsertPart(0, 0) ' a line or polygon has its one part
             For Each v In Pts
                 Dim Pt As New MapWinGIS.Point
                 Pt.x = v(0) : Pt.y = v(1)
