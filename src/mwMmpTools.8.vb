@@ -348,6 +348,7 @@ Partial Public Class mwMmpTools
             ' From here on, the imported shapefile refers to the projected copy, not the opened
             ' file.
             ImpFldShpF = ProjShpF
+            MapWinIntf.Project.ProjectProjection = ProjProjection
         End If
         'find columns that are required for imported field shapefile
         FldNmeShpCol = FindShpCol(ImpFldShpF, "FIELD_NAME")

@@ -83,7 +83,6 @@ Public Class ExchangeTests
         F.Host.Project.ProjectProjection = Utm16
         Ui.Fill(Of NewFieldForm)(Sub(x) x.FldNameEdit.Text = "F1")
         F.Draw("fields", Box(500000, 4400000, 500300, 4400200))
-        Console.WriteLine("DBG1 " & FieldsOf(F).Shape(0).NumParts)
         Ui.Input("Waterways")
         F.Click("Practice Layer - Line")
         Ui.Fill(Of NewPracticeForm)(Sub(x)
@@ -91,7 +90,6 @@ Public Class ExchangeTests
                                         x.PracCodeEdit.Text = "412"
                                     End Sub)
         F.Draw("Waterways", "500100 4400050, 500200 4400150")
-        Console.WriteLine("DBG2 " & FieldsOf(F).Shape(0).NumParts)
         Ui.Input("Wells")
         F.Click("Feature Layer - Point")
         Ui.Fill(Of NewFeatureForm)(Sub(x)
@@ -99,7 +97,6 @@ Public Class ExchangeTests
                                        x.SetbackEdit.Text = "150"
                                    End Sub)
         F.Draw("Wells", "500400 4400100")
-        Console.WriteLine("DBG3 " & FieldsOf(F).Shape(0).NumParts)
     End Sub
 
     <Fact>
@@ -126,6 +123,179 @@ Public Class ExchangeTests
             Dim Sf As Shapefile = FieldsOf(F)
             Assert.Equal({"F1"}, Cells(Sf, "FIELD_NAME"))
             Assert.InRange(CDbl(Sf.CellValue(Col(Sf, "ACRES"), 0)), 14.7, 14.9)
+            Assert.Empty(Ui.Unanswered)
+        End Using
+    End Sub
+
+    ''' <summary>The first point (long, lat) of a base64 WKB polygon, line or point.</summary>
+    Private Shared Function WkbStart(ByVal B64 As String) As Double()
+        Dim B() As Byte = Convert.FromBase64String(B64)
+        Dim At As Integer = Choose(BitConverter.ToInt32(B, 1), 5, 9, 13)
+        Return {BitConverter.ToDouble(B, At), BitConverter.ToDouble(B, At + 8)}
+    End Function
+
+    <Fact>
+    Public Sub GisDataIsExportedToXml()
+        Using F As New Farm
+            Farmstead(F)
+            Dim Xml As String = Path.Combine(F.Dir, "North", "North.gis.xml")
+            Ui.File(Xml)
+            Ui.Button("OK")
+            F.Click("GIS Data to XML File")
+            Assert.True(Ui.Seen.Any(Function(s) s.Contains("1 fields exported") And s.Contains("1 features exported") And s.Contains("1 practices exported")), String.Join(" | ", Ui.Seen))
+            Dim Doc As New XmlDocument
+            Doc.Load(Xml)
+            Assert.Equal("IN", Doc.SelectSingleNode("//Farm/StateAbbr").InnerText)
+            Dim Fld As XmlNode = Doc.SelectSingleNode("//CropField")
+            Assert.Equal("F1", Fld.SelectSingleNode("FieldName").InnerText)
+            Assert.InRange(CDbl(Fld.SelectSingleNode("FieldArea").InnerText), 14.7, 14.9)
+            Dim Ll() As Double = WkbStart(Fld.SelectSingleNode("WKBBase64Shape").InnerText)
+            Assert.InRange(Ll(0), -87.001, -86.999)
+            Assert.InRange(Ll(1), 39.7, 39.8)
+            Dim Feat As XmlNode = Doc.SelectSingleNode("//GeographicFeature")
+            Assert.Equal({"Well 1", "150"}, {Feat.SelectSingleNode("Name").InnerText, Feat.SelectSingleNode("SetbackDistance").InnerText})
+            Assert.InRange(WkbStart(Feat.SelectSingleNode("WKBBase64Shape").InnerText)(0), -86.999, -86.99)
+            Dim Prac As XmlNode = Doc.SelectSingleNode("//ConservationPractice")
+            Assert.Equal({"Waterway", "412"}, {Prac.SelectSingleNode("Name").InnerText, Prac.SelectSingleNode("Code").InnerText})
+            Assert.NotEqual("", Prac.SelectSingleNode("WKBBase64Shape").InnerText)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FeaturesAreImportedFromShapefile()
+        Using F As New Farm
+            Farmstead(F)
+            Dim Src As String = MakeShp(Path.Combine(F.Dir, "wells.shp"), ShpfileType.SHP_POINT, LL, "NAME,SB_DIST,IS_WATER",
+                "-86.996 39.7505|Spring|100|y", "-86.995 39.7505|Old well|-5|", "-86.994 39.7505|Pond|50|Y")
+            F.Host.ChooseLayer(F.Handle("Wells"))
+            Ui.File(Src)
+            Ui.Fill(Of ImportPracticesForm)(Sub(x)
+                                                x.PracListBox.SetSelected(0, True)
+                                                x.PracListBox.SetSelected(1, True)
+                                            End Sub)
+            F.Click("Features from Shapefile")
+            Dim Sf As Shapefile = F.Shapes("Wells")
+            Assert.Equal({"Well 1", "Spring", "Old well"}, Cells(Sf, "FEAT_NAME"))
+            Assert.Equal({"150", "100", "0"}, Cells(Sf, "SB_DIST"))
+            Assert.Equal({"N", "Y", "N"}, Cells(Sf, "IS_WATER"))
+            Assert.InRange(Sf.Shape(1).Point(0).x, 500300, 500400)
+            Assert.Equal(2, F.Shapes("setbacks").NumShapes)
+            Assert.Empty(Ui.Unanswered)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PracticesAreImportedFromShapefile()
+        Using F As New Farm
+            Farmstead(F)
+            Dim Src As String = MakeShp(Path.Combine(F.Dir, "ways.shp"), ShpfileType.SHP_POLYLINE, Utm16, "PRACTICE_7,PRACTICE_C,APPLIED_DA",
+                "500010 4400010, 500090 4400090|Terrace|600|20200115", "500020 4400010, 500020 4400190|Diversion|362|")
+            F.Host.ChooseLayer(F.Handle("Waterways"))
+            Ui.File(Src)
+            Ui.Fill(Of ImportPracticesForm)(Sub(x) x.PracListBox.SetSelected(1, True))
+            F.Click("Practices from Shapefile")
+            Dim Sf As Shapefile = F.Shapes("Waterways")
+            Assert.Equal({"Waterway", "Diversion"}, Cells(Sf, "PRAC_NAME"))
+            Assert.Equal({"412", "362"}, Cells(Sf, "PRAC_CODE"))
+            Assert.Equal(500020.0, Sf.Shape(1).Point(0).x, 3)
+            Assert.Empty(Ui.Unanswered)
+        End Using
+    End Sub
+
+    ''' <summary>Colours the fields layer by ACRES (one red break, caption Crop) and the Waterways layer orange.</summary>
+    Private Shared Sub Colour(ByVal F As Farm)
+        Dim Scheme As New ShapefileColorScheme With {.FieldIndex = Col(FieldsOf(F), "ACRES")}
+        Scheme.Add(New ShapefileColorBreak With {.Caption = "Crop", .StartValue = 0, .EndValue = 100, .StartColor = 255, .EndColor = 255})
+        F.Host.Layers(F.Handle("fields")).ColoringScheme = Scheme
+        F.Host.Layers(F.Handle("Waterways")).Color = Drawing.Color.FromArgb(255, 128, 0)
+    End Sub
+
+    Private Shared Sub Check(ByVal ParamArray Names() As String)
+        Ui.Fill(Of ExportiGISForm)(Sub(x)
+                                       For i As Integer = 0 To x.LayerListBox.Items.Count - 1
+                                           x.LayerListBox.SetItemChecked(i, Names.Contains(CStr(x.LayerListBox.Items(i))))
+                                       Next
+                                   End Sub)
+    End Sub
+
+    Private Shared Function Unzip(ByVal Zip As String) As String
+        Dim Dir As String = Zip & ".d"
+        Dim Z As New ICSharpCode.SharpZipLib.Zip.FastZip
+        Z.ExtractZip(Zip, Dir, "")
+        Return Dir
+    End Function
+
+    Private Shared Sub HasShapefile(ByVal Dir As String, ByVal Name As String)
+        For Each Ext As String In {".shp", ".shx", ".dbf", ".prj"}
+            Assert.True(File.Exists(Path.Combine(Dir, Name & Ext)), Name & Ext)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub LayersAreExportedToIgisZip()
+        Using F As New Farm
+            Farmstead(F)
+            Colour(F)
+            FieldsOf(F).Projection = Utm16 ' the export copies each layer's .prj; the plug-in writes none for fields
+            Dim Zip As String = Path.Combine(F.Dir, "North", "North.igis.zip")
+            Check("fields", "Waterways")
+            Ui.File(Zip)
+            Ui.Button("OK")
+            F.Click("Layers to iGIS Zip File")
+            Assert.True(Ui.Seen.Any(Function(s) s.Contains("File successfully created.")), String.Join(" | ", Ui.Seen))
+            Dim Dir As String = Unzip(Zip)
+            HasShapefile(Dir, "North_fields")
+            HasShapefile(Dir, "North_Waterways")
+            Dim Sf As New Shapefile
+            Sf.Open(Path.Combine(Dir, "North_fields.shp"))
+            Assert.Equal({"ff0000"}, Cells(Sf, "COLOR"))
+            Sf.Open(Path.Combine(Dir, "North_Waterways.shp"))
+            Assert.Equal({"ff8000"}, Cells(Sf, "COLOR"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LayersAreExportedToGisRoamFiles()
+        Using F As New Farm
+            Farmstead(F)
+            Colour(F)
+            Check("fields", "Wells")
+            Ui.Button("Yes")
+            Ui.Button("OK")
+            F.Click("Layers to GISRoam Files")
+            Assert.True(Ui.Seen.Any(Function(s) s.Contains("2 GISRoam file(s)")) And Ui.Seen.Any(Function(s) s.Contains("successfully created")), String.Join(" | ", Ui.Seen))
+            Dim Dir As String = Unzip(Path.Combine(F.Dir, "North", "North_fields.poly"))
+            Dim Sf As New Shapefile
+            Assert.True(Sf.Open(Path.Combine(Dir, "North_fields.shp")))
+            Assert.InRange(Sf.Shape(0).Extents.xMin, -87.001, -86.999)
+            Dim Legend As New XmlDocument
+            Legend.Load(Path.Combine(Dir, "North_fields.legend"))
+            Assert.Equal("ACRES", Legend.DocumentElement.GetAttribute("Attribute"))
+            Dim Entry As XmlElement = CType(Legend.SelectSingleNode("//LegendEntry"), XmlElement)
+            Assert.Equal({"Crop", "255,0,0,180"}, {Entry.GetAttribute("Title"), Entry.GetAttribute("Color")})
+            Dir = Unzip(Path.Combine(F.Dir, "North", "North_Wells.point"))
+            HasShapefile(Dir, "North_Wells")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IrrisFileIsExportedForSelectedField()
+        Using F As New Farm
+            Farmstead(F)
+            File.WriteAllText(Path.Combine(F.Dir, "North", "dem.asc"), "ncols 3" & vbLf & "nrows 3" & vbLf & "xllcorner 500000" & vbLf & "yllcorner 4400000" & vbLf &
+                              "cellsize 100" & vbLf & "NODATA_value -9999" & vbLf & "100 100 100" & vbLf & "100 100 100" & vbLf & "100 300 100" & vbLf)
+            F.Host.ChooseLayer(F.Handle("fields"))
+            F.Host.ChooseShapes(0)
+            Dim Irr As String = Path.Combine(F.Dir, "North", "F1.irr")
+            Ui.Button("Yes")
+            Ui.File(Irr)
+            F.Click("Irris Scheduler File for Field")
+            Assert.True(Ui.Seen(0).Contains("does not appear to be installed"), String.Join(" | ", Ui.Seen))
+            Dim Lines() As String = File.ReadAllLines(Irr)
+            Assert.Equal({"[IrrInfo]", "FileVersion=2", "", "[Field]", "FarmName=North", "FieldName=F1", "Location=Indiana"}, Lines.Take(7).ToArray())
+            Assert.InRange(CDbl(Lines(7).Split("="c)(1)), 39.7, 39.8)
+            Assert.InRange(CDbl(Lines(8).Split("="c)(1)), -87.0, -86.99)
+            Assert.Equal("Elevation=984", Lines(9))
             Assert.Empty(Ui.Unanswered)
         End Using
     End Sub

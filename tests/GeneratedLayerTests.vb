@@ -74,12 +74,12 @@ Public Class GeneratedLayerTests
             Ui.File(MakeZip(F, "dem.asc", Dem("xllcenter -87.001816 yllcenter 39.7 cellsize 0.001"), "dem.prj",
                             ProjText.Proj4ToWkt("+proj=longlat +ellps=GRS80 +datum=NAD83 +no_defs")))
             F.Click("Contour Lines Layer")
-            Dim Sf As Shapefile = F.Shapes("contours")
+            Dim Sf As Shapefile = F.Shapes("contours"), Line As Shape = Nothing
             For s As Integer = 0 To Sf.NumShapes - 1
-                If CInt(Cell(Sf, "ELEV_FT", s)) <> 340 Then Continue For
-                Assert.Equal(500000, Sf.Shape(s).Point(0).x, 0)
-                Assert.InRange(Sf.Shape(s).Point(0).y, 4394460, 4394795)
+                If CInt(Cell(Sf, "ELEV_FT", s)) = 340 Then Line = Sf.Shape(s)
             Next
+            Assert.Equal(500000, Line.Point(0).x, 0)
+            Assert.InRange(Line.Point(0).y, 4394460, 4394795)
         End Using
     End Sub
 
@@ -132,6 +132,7 @@ Public Class GeneratedLayerTests
                 Assert.Equal(500042, Sf.Shape(s).Point(0).x, 0)
                 Assert.InRange(Sf.Shape(s).Point(0).y, 4400000, 4400080)
             Next
+            Assert.Empty(Ui.Unanswered)
         End Using
     End Sub
 
@@ -210,7 +211,7 @@ Public Class GeneratedLayerTests
             Assert.Equal(1, Corn.NumShapes)
             Assert.Equal("AbC", Cell(Corn, "MUSYM", 0))
             Assert.Equal("Corn", Cell(Corn, "CROP_NAME", 0))
-            Assert.Equal("F1", Cell(Corn, "FIELD_LBL", 0).ToString.Split(" "c)(0))
+            Assert.StartsWith("F1", CStr(Cell(Corn, "FIELD_LBL", 0)))
             Assert.InRange(CDbl(Cell(Corn, "SOIL_LOSS", 0)), 5.01, 100)
             Assert.Equal(500150.876, Corn.Shape(0).Extents.xMax, 2)
             Assert.Equal(0, F.Shapes("MMP_2025_Soil_Loss").NumShapes)
@@ -263,14 +264,15 @@ Public Class GeneratedLayerTests
 
     <Fact>
     Public Sub StopButtonCancelsLayerGeneration()
-        Using F As Farm = RiskFarm(), Tmr As New Timer With {.Interval = 1}
-            AddHandler Tmr.Tick, Sub()
-                                     If F.Host.Toolbar.ButtonItem("Stop MMP Layers") Is Nothing Then Exit Sub
-                                     Tmr.Stop()
-                                     F.Host.ClickItem("Stop MMP Layers")
-                                 End Sub
+        Using F As Farm = RiskFarm(), Poster As New Control
+            ' Once the stop button is up, a posted click waits for the loop's DoEvents; its box is answered Yes.
+            Dim Posted As Boolean = False, H As IntPtr = Poster.Handle
+            AddHandler F.Host.Changed, Sub(What)
+                                           If Posted OrElse F.Host.Toolbar.ButtonItem("Stop MMP Layers") Is Nothing Then Exit Sub
+                                           Posted = True
+                                           Poster.BeginInvoke(Sub() F.Host.ClickItem("Stop MMP Layers"))
+                                       End Sub
             Ui.Button("Yes") : Ui.Button("Yes")
-            Tmr.Start()
             F.Click("Add MMP Annual P Risk Layers")
             Assert.Contains(Ui.Seen, Function(s) s.Contains("Are you sure you want to cancel"))
             Assert.Contains(Ui.Seen, Function(s) s.Contains("cancelled"))

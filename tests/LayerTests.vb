@@ -26,7 +26,7 @@ Public Class LayerTests
         For Each S In Soils
             Dim Shp As New Shape
             Shp.Create(ShpfileType.SHP_POLYGON)
-            For Each xy In {{S(0), 4399000}, {S(0), 4401000}, {S(1), 4401000}, {S(1), 4399000}, {S(0), 4399000}}
+            For Each xy As Double() In {New Double() {S(0), 4399000}, {S(0), 4401000}, {S(1), 4401000}, {S(1), 4399000}, {S(0), 4399000}}
                 Shp.InsertPoint(New MapWinGIS.Point With {.x = xy(0), .y = xy(1)}, Shp.numPoints)
             Next
             Dim i As Integer = Sf.NumShapes

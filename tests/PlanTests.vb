@@ -90,14 +90,14 @@ Public Class PlanTests
             F.Click("Update MMP Plan")
             Assert.Contains(Ui.Seen, Function(s) s.Contains("Unable to update MMP plan." & vbCrLf & vbCrLf & "Plan's state does not match project's state."))
             Assert.Equal(Before, File.ReadAllText(PlanPath(F)))
-            Using Planner As New Form With {.Text = "Manure Management Planner - North.mmp"}
+            Dim Other As String = Path.Combine(F.Dir, "Other.mmp")
+            Using Planner As New Form With {.Text = "Manure Management Planner - Other.mmp"}
                 Planner.Show()
                 Application.DoEvents()
-                Ui.File(PlanPath(F))
-                Ui.Button("Yes")
+                Ui.File(Other)
                 F.Click("Create MMP Plan")
                 Assert.Contains(Ui.Seen, Function(s) s.EndsWith("That plan is already open in MMP."))
-                Assert.Equal(Before, File.ReadAllText(PlanPath(F)))
+                Assert.False(File.Exists(Other))
             End Using
         End Using
     End Sub

@@ -69,6 +69,7 @@ Public Class Ui
     Public Shared Function Click(ByVal Frm As Form, ByVal Caption As String) As Boolean
         Dim Btn As Button = AllControls(Frm).OfType(Of Button).FirstOrDefault(Function(B) B.Text.Replace("&", "") = Caption)
         If Btn Is Nothing Then Return False
+        StopThumbnails(Frm)
         Btn.PerformClick()
         Return True
     End Function
@@ -101,5 +102,22 @@ Public Class Ui
                             Setter(DirectCast(F, T))
                             Return Click(F, Caption)
                         End Function)
+    End Sub
+
+    ''' <summary>Stops a Mono file dialog's thumbnail thread before a click closes the dialog: closing it while the
+    ''' thread waits on this thread, holding its lock, deadlocks (it happens where the folder holds pictures).</summary>
+    Public Shared Sub StopThumbnails(ByVal Frm As Form)
+        Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        For Each View As Control In AllControls(Frm).Where(Function(C) C.GetType.Name = "MWFFileView")
+            Dim Fld As FieldInfo = View.GetType.GetField("thumbCreator", Flags)
+            Dim Creator As Object = If(Fld Is Nothing, Nothing, Fld.GetValue(View))
+            If Creator Is Nothing Then Continue For
+            Dim Lock As Object = Creator.GetType.GetField("lockobject", Flags).GetValue(Creator)
+            Do Until Threading.Monitor.TryEnter(Lock, 20)
+                Application.DoEvents()
+            Loop
+            Creator.GetType.GetField("stopped", Flags).SetValue(Creator, True)
+            Threading.Monitor.Exit(Lock)
+        Next
     End Sub
 End Class
