@@ -73,13 +73,14 @@ Public Class ExchangeTests
             Assert.Equal("A", CStr(Sf.CellValue(Col(Sf, "SUBFLD_NAM"), 0)))
             Assert.InRange(CDbl(Sf.CellValue(Col(Sf, "ACRES"), 0)), 13.8, 14.4)
             Assert.True(Sf.Shape(0).Extents.xMin > 400000, "reprojected to UTM")
+            Assert.Equal(Utm16, F.Host.Project.ProjectProjection)
             Assert.Empty(Ui.Unanswered)
         End Using
     End Sub
 
     ''' <summary>A farm project in UTM 16 with field F1, a line practice layer Waterways (412) and a point feature layer Wells.</summary>
-    Private Shared Sub Farmstead(ByVal F As Farm)
-        F.NewProject()
+    Private Shared Sub Farmstead(ByVal F As Farm, Optional ByVal Name As String = "North")
+        F.NewProject(Name)
         F.Host.Project.ProjectProjection = Utm16
         Ui.Fill(Of NewFieldForm)(Sub(x) x.FldNameEdit.Text = "F1")
         F.Draw("fields", Box(500000, 4400000, 500300, 4400200))
@@ -117,11 +118,15 @@ Public Class ExchangeTests
             Assert.Equal("F1", Lus(0).SelectSingleNode("LandUnitNumber").InnerText)
             Assert.Equal({"412", "590"}, Lus(0).SelectNodes(".//PracticeCode").Cast(Of XmlNode).Select(Function(n) n.InnerText).OrderBy(Function(s) s).ToArray())
             Assert.Equal("HQ", Lus(1).SelectSingleNode("LandUseCode").InnerText)
+            Lus(0).SelectSingleNode("TractNumber").InnerText = "1234"
+            Lus(0).SelectSingleNode("CountyCode").InnerText = "153"
+            Doc.Save(Xml)
             F.NewProject("South")
             Ui.File(Xml)
             F.Click("Fields from Toolkit XML File")
             Dim Sf As Shapefile = FieldsOf(F)
-            Assert.Equal({"F1"}, Cells(Sf, "FIELD_NAME"))
+            Assert.Equal({"1234-F1"}, Cells(Sf, "FIELD_NAME"))
+            Assert.Equal({"1234", "F1", "18153"}, {Cells(Sf, "FSA_TRACT")(0), Cells(Sf, "FSA_FIELD")(0), Cells(Sf, "COUNTY")(0)})
             Assert.InRange(CDbl(Sf.CellValue(Col(Sf, "ACRES"), 0)), 14.7, 14.9)
             Assert.Empty(Ui.Unanswered)
         End Using
@@ -234,22 +239,22 @@ Public Class ExchangeTests
     <Fact>
     Public Sub LayersAreExportedToIgisZip()
         Using F As New Farm
-            Farmstead(F)
+            Farmstead(F, "Big-Farm")
             Colour(F)
             FieldsOf(F).Projection = Utm16 ' the export copies each layer's .prj; the plug-in writes none for fields
-            Dim Zip As String = Path.Combine(F.Dir, "North", "North.igis.zip")
+            Dim Zip As String = Path.Combine(F.Dir, "Big-Farm", "Big-Farm.igis.zip")
             Check("fields", "Waterways")
             Ui.File(Zip)
             Ui.Button("OK")
             F.Click("Layers to iGIS Zip File")
             Assert.True(Ui.Seen.Any(Function(s) s.Contains("File successfully created.")), String.Join(" | ", Ui.Seen))
             Dim Dir As String = Unzip(Zip)
-            HasShapefile(Dir, "North_fields")
-            HasShapefile(Dir, "North_Waterways")
+            HasShapefile(Dir, "Big_Farm_fields")
+            HasShapefile(Dir, "Big_Farm_Waterways")
             Dim Sf As New Shapefile
-            Sf.Open(Path.Combine(Dir, "North_fields.shp"))
+            Sf.Open(Path.Combine(Dir, "Big_Farm_fields.shp"))
             Assert.Equal({"ff0000"}, Cells(Sf, "COLOR"))
-            Sf.Open(Path.Combine(Dir, "North_Waterways.shp"))
+            Sf.Open(Path.Combine(Dir, "Big_Farm_Waterways.shp"))
             Assert.Equal({"ff8000"}, Cells(Sf, "COLOR"))
         End Using
     End Sub
@@ -297,6 +302,75 @@ Public Class ExchangeTests
             Assert.InRange(CDbl(Lines(8).Split("="c)(1)), -87.0, -86.99)
             Assert.Equal("Elevation=984", Lines(9))
             Assert.Empty(Ui.Unanswered)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FieldImportNamesFsaFieldsAndReportsCoveredOnes()
+        Using F As New Farm
+            F.NewProject()
+            Dim Src As String = MakeShp(Path.Combine(F.Dir, "clu.shp"), ShpfileType.SHP_POLYGON, Utm16, "TRACTNBR,CLUNBR,COMMENTS",
+                Box(500000, 4400000, 500300, 4400200) & "|1234|5|wet", Box(500100, 4400050, 500200, 4400150) & "|1234|6|", Box(500250, 4400000, 500400, 4400200) & "|77||")
+            Ui.File(Src)
+            Ui.Button("OK")
+            F.Click("Fields from Shapefile")
+            Assert.True(Ui.Seen.Any(Function(s) s.Contains("2 of 3 fields imported")), String.Join(" | ", Ui.Seen))
+            Dim Sf As Shapefile = FieldsOf(F)
+            Assert.Equal({"1234-5", "Import 3"}, Cells(Sf, "FIELD_NAME"))
+            Assert.Equal({"wet", ""}, Cells(Sf, "NOTES"))
+            Assert.InRange(CDbl(Sf.CellValue(Col(Sf, "ACRES"), 1)), 4.8, 5.0)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImportsAndExportsRefuseWhatTheyCannotUse()
+        Using F As New Farm
+            F.NewProject()
+            Ui.Button("OK")
+            F.Click("Layers to GISRoam Files")
+            Assert.Equal({"MMP Tools: Project does not have a projection."}, Ui.Seen)
+            F.Host.Project.ProjectProjection = Utm16
+            Ui.Button("OK")
+            F.Click("Irris Scheduler File for Field")
+            Assert.Equal({"MMP Tools: Select a field on the fields layer."}, Ui.Seen)
+            Ui.Button("OK")
+            F.Click("Features from Shapefile")
+            Assert.True(Ui.Seen(0).Contains("First add or select a feature layer"), String.Join(" | ", Ui.Seen))
+            Ui.Input("Wells")
+            F.Click("Feature Layer - Point")
+            F.Host.ChooseLayer(F.Handle("Wells"))
+            Ui.File(MakeShp(Path.Combine(F.Dir, "poly.shp"), ShpfileType.SHP_POLYGON, Utm16, "FEAT_NAME", Box(0, 0, 1, 1) & "|A"))
+            Ui.Button("OK")
+            F.Click("Features from Shapefile")
+            Assert.True(Ui.Seen(1).Contains("type does not match"), String.Join(" | ", Ui.Seen))
+            Dim Xml As String = Path.Combine(F.Dir, "empty.xml")
+            File.WriteAllText(Xml, "<CustomerFolder><StateCode>18</StateCode></CustomerFolder>")
+            Ui.File(Xml)
+            Ui.Button("OK")
+            F.Click("Fields from Toolkit XML File")
+            Assert.True(Ui.Seen(1).Contains("does not contain any land units"), String.Join(" | ", Ui.Seen))
+            Assert.Empty(Ui.Unanswered)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IrrisExportStopsWhenDeclinedAndSkipsNodataElevation()
+        Using F As New Farm
+            Farmstead(F)
+            File.WriteAllText(Path.Combine(F.Dir, "North", "dem.asc"), "ncols 1" & vbLf & "nrows 1" & vbLf & "xllcorner 500000" & vbLf & "yllcorner 4400000" & vbLf &
+                              "cellsize 300" & vbLf & "NODATA_value -9999" & vbLf & "-9999" & vbLf)
+            F.Host.ChooseLayer(F.Handle("fields"))
+            F.Host.ChooseShapes(0)
+            Dim Irr As String = Path.Combine(F.Dir, "North", "F1.irr")
+            Ui.Button("No")
+            F.Click("Irris Scheduler File for Field")
+            Assert.Equal(1, Ui.Seen.Count)
+            Assert.False(File.Exists(Irr))
+            Ui.Button("Yes")
+            Ui.File(Irr)
+            F.Click("Irris Scheduler File for Field")
+            Dim Lines() As String = File.ReadAllLines(Irr)
+            Assert.True(Lines.Any(Function(l) l.StartsWith("Longitude=")) And Not Lines.Any(Function(l) l.StartsWith("Elevation")), String.Join(" ", Lines))
         End Using
     End Sub
 End Class

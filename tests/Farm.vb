@@ -14,6 +14,8 @@ Public Class Farm
     Public Sub New()
         Dir = Path.Combine(Path.GetTempPath(), "mmptest_" & Guid.NewGuid.ToString("N").Substring(0, 8))
         Directory.CreateDirectory(Dir)
+        ' Mono's file dialogs fall back to the Desktop folder when the last one used is gone.
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory))
         Host = New MapWin()
         Plugin = New mwMmpTools()
         Host.LoadPlugin(Plugin)
@@ -58,6 +60,7 @@ Public Class Farm
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
             Host.UnloadPlugins()
+            Directory.Delete(Dir, True)
         Catch
         End Try
     End Sub

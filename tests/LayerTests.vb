@@ -14,25 +14,26 @@ Public Class LayerTests
         Return Path.GetDirectoryName(F.ProjFile)
     End Function
 
-    ''' <summary>A soils shapefile: soil AbC west of x=500050 (frequently flooded), BdB east of it (occasional), CeA far away.</summary>
+    ''' <summary>A soils shapefile: AbC west of x=500050, BdB east of it, CeA far away; flooding (dominant/maximum)
+    ''' AbC frequent/occasional, BdB occasional/none, CeA frequent/very frequent.</summary>
     Private Shared Function MakeSoils(ByVal FileName As String, Optional ByVal AreaCol As String = "AREASYMBOL") As String
         Dim Sf As New Shapefile
         Sf.CreateNew(FileName, ShpfileType.SHP_POLYGON)
         For Each Nm In {AreaCol, "MUSYM", "FLODFREQDC", "FLODFREQMA"}
             Sf.EditInsertField(New Field With {.Name = Nm, .Type = FieldType.STRING_FIELD, .Width = 20}, Sf.NumFields)
         Next
-        Dim Soils = {New Object() {499000, 500050, "AbC", "Frequent"}, New Object() {500050, 501000, "BdB", "Occasional"},
-                     New Object() {520000, 521000, "CeA", "Frequent"}}
+        Dim Soils = {New Object() {499000, 500050, "AbC", "Frequent", "Occasional"}, New Object() {500050, 501000, "BdB", "Occasional", "None"},
+                     New Object() {520000, 521000, "CeA", "Frequent", "Very frequent"}}
         For Each S In Soils
             Dim Shp As New Shape
             Shp.Create(ShpfileType.SHP_POLYGON)
-            For Each xy As Double() In {New Double() {S(0), 4399000}, {S(0), 4401000}, {S(1), 4401000}, {S(1), 4399000}, {S(0), 4399000}}
-                Shp.InsertPoint(New MapWinGIS.Point With {.x = xy(0), .y = xy(1)}, Shp.numPoints)
+            For k = 0 To 4
+                Shp.InsertPoint(New MapWinGIS.Point With {.x = S(If(k Mod 4 < 2, 0, 1)), .y = If(k = 1 Or k = 2, 4401000, 4399000)}, Shp.numPoints)
             Next
             Dim i As Integer = Sf.NumShapes
             Sf.EditInsertShape(Shp, i)
-            Sf.EditCellValue(0, i, "IN001") : Sf.EditCellValue(1, i, S(2))
-            Sf.EditCellValue(2, i, S(3)) : Sf.EditCellValue(3, i, "None")
+            Sf.EditCellValue(0, i, If(AreaCol = "MUID", "IN0" & S(2), "IN001")) : Sf.EditCellValue(1, i, S(2))
+            Sf.EditCellValue(2, i, S(3)) : Sf.EditCellValue(3, i, S(4))
         Next
         Sf.StopEditingShapes(True, True)
         Sf.Close()
@@ -78,6 +79,7 @@ Public Class LayerTests
             Assert.Equal(Path.GetFullPath(Copy), Lyr.FileName)
             Assert.Equal(499900, F.Host.ViewXMin, 3)
             Assert.Contains(Ui.Seen, Function(s) s.Contains("draw the first field"))
+            Assert.Contains("farm.jpg", File.ReadAllText(F.ProjFile))
             Assert.Empty(Ui.Unanswered)
         End Using
     End Sub
@@ -126,16 +128,8 @@ Public Class LayerTests
             Assert.Equal("001BdB", Cell(Fields, "SOIL1", 0))
             Assert.Equal(75.0, CDbl(Cell(Fields, "SOIL1_PCT", 0)), 1)
             Assert.Equal("001AbC", Cell(Fields, "SOIL2", 0))
+            Assert.Equal("18001", Cell(Fields, "COUNTY", 0))
             Assert.True(File.Exists(Path.ChangeExtension(Out, ".lbl")))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub ClipSoilsNeedsAFieldAndOneSoilsLayer()
-        Using F As New Farm
-            F.NewProject()
-            F.Click("Soils Layer - Clip Before Adding")
-            Assert.Contains(Ui.Seen, Function(s) s.Contains("Add at least one field"))
         End Using
     End Sub
 
@@ -150,18 +144,19 @@ Public Class LayerTests
             Dim H As Integer = F.Handle("mysoils")
             Assert.True(H >= 0, String.Join(" | ", Ui.Seen))
             Assert.Equal(3, F.Shapes("mysoils").NumShapes)
-            Assert.Equal("BdB", Cell(F.Shapes("fields"), "SOIL1", 0))
+            Assert.Equal("IN0BdB", Cell(F.Shapes("fields"), "SOIL1", 0))
             Assert.Contains("LABEL_RELABEL " & H, F.Host.MessageLog)
-            ' a second soils layer, and a file that is not soils, are refused
             F.Click("Soils Layer - Already Clipped")
             Assert.Contains(Ui.Seen, Function(s) s.Contains("already has a soils layer"))
         End Using
     End Sub
 
     <Fact>
-    Public Sub NonSoilsFileIsRefused()
+    Public Sub SoilsNeedAFieldToClipAndASoilsFile()
         Using F As New Farm
             F.NewProject()
+            F.Click("Soils Layer - Clip Before Adding")
+            Assert.Contains(Ui.Seen, Function(s) s.Contains("Add at least one field"))
             Ui.File(Path.Combine(Path.GetDirectoryName(F.ProjFile), "fields.shp"))
             F.Click("Soils Layer - Already Clipped")
             Assert.Contains(Ui.Seen, Function(s) s.Contains("Does not appear to be a soils shapefile"))
@@ -205,7 +200,30 @@ Public Class LayerTests
             Assert.Equal("Frequently flooded", Cell(Feat, "FEAT_NAME", 0))
             Assert.Equal("N", Cell(Feat, "CLIP_FLD", 0))
             Assert.Equal(2, F.Shapes("setbacks").NumShapes)
-            ' the flooded strip is no longer spreadable
+            Assert.Equal(7.4, CDbl(Cell(F.Shapes("fields"), "SPRD_ACRE", 0)), 2) ' 9.9 acres less the 2.5 flooded
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OccasionalFloodingFromMaximumStaysSpreadableAndIsMadeOnce()
+        Using F As New Farm
+            FarmWithField(F)
+            Ui.File(MakeSoils(Path.Combine(F.Dir, "s.shp"))) : Ui.Button("Yes") : Ui.Button("No")
+            F.Click("Soils Layer - Already Clipped")
+            Dim Choose As Action(Of SoilFeaturesForm) = Sub(x)
+                                                            x.FreqRadioBtn.Checked = False : x.DcdSrcRadioBtn.Checked = False : x.NonSpreadRadioBtn.Checked = False
+                                                        End Sub
+            Ui.Fill(Choose) : Ui.Button("OK")
+            F.Click("Feature Layer - Soil Flooding Frequency")
+            Dim Feat = F.Shapes("occasionally_flooded_soils")
+            Assert.Equal(1, Feat.NumShapes)
+            Assert.Equal(499000, Feat.Shape(0).Extents.xMin, 3)
+            Assert.Equal("S", Cell(Feat, "CLIP_FLD", 0))
+            Assert.Equal(0, F.Shapes("setbacks").NumShapes)
+            Assert.Equal(9.9, CDbl(Cell(F.Shapes("fields"), "SPRD_ACRE", 0)), 2)
+            Ui.Fill(Choose)
+            F.Click("Feature Layer - Soil Flooding Frequency")
+            Assert.Contains(Ui.Seen, Function(s) s.Contains("already used"))
         End Using
     End Sub
 
@@ -219,7 +237,7 @@ Public Class LayerTests
             Assert.True(F.Handle("buffers") >= 0, String.Join(" | ", Ui.Seen))
             Assert.Equal(ShpfileType.SHP_POLYGON, F.Shapes("buffers").ShapefileType)
             Assert.StartsWith("MWShapeID,PRAC_NAME,PRAC_CODE,PRAC_LBL,SB_DIST", Cols(Shp))
-            Assert.True(File.Exists(Path.ChangeExtension(Shp, ".lbl")))
+            Assert.Contains("Field=""4"" Field2=""6""", File.ReadAllText(Path.ChangeExtension(Shp, ".lbl")))
         End Using
     End Sub
 

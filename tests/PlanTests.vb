@@ -57,8 +57,8 @@ Public Class PlanTests
             Assert.Equal(2, P.RowCount("Field"))
             Assert.Equal({"F1", "F2"}, {P.Value("Field", 0, "ID"), P.Value("Field", 1, "ID")})
             Assert.Equal({1, 2}, {P.Value("Field", 0, "Field"), P.Value("Field", 1, "Field")})
-            Assert.Equal(9.88, CDbl(P.Value("Field", 1, "Size")), 2)
-            Assert.Equal(9.88, CDbl(P.Value("Field", 1, "SpreadSize")), 2)
+            Assert.Equal(9.9, CDbl(P.Value("Field", 1, "Size")), 2)
+            Assert.Equal(9.9, CDbl(P.Value("Field", 1, "SpreadSize")), 2)
         End Using
     End Sub
 
@@ -75,9 +75,9 @@ Public Class PlanTests
             Assert.Equal({"F2", "F1", "F1"}, {P.Value("Field", 0, "ID"), P.Value("Field", 1, "ID"), P.Value("Field", 2, "ID")})
             Assert.Equal({4, 7, 8}, {P.Value("Field", 0, "Field"), P.Value("Field", 1, "Field"), P.Value("Field", 2, "Field")})
             Assert.Equal("kept", P.Value("Field", 0, "Notes"))
-            Assert.Equal(9.88, CDbl(P.Value("Field", 0, "Size")), 2)
+            Assert.Equal(9.9, CDbl(P.Value("Field", 0, "Size")), 2)
             Assert.Equal(2.0, P.Value("Field", 1, "Size"))
-            Assert.Equal(9.88, CDbl(P.Value("Field", 2, "Size")), 2)
+            Assert.Equal(9.9, CDbl(P.Value("Field", 2, "Size")), 2)
         End Using
     End Sub
 

@@ -122,7 +122,7 @@ Public Class ProjectTests
             For Each Name In {"photo", "topo", "soils", "watershed", "contours", "setbacks"}
                 Assert.True(F.Handle(Name) >= 0, Name)
             Next
-            Assert.True(F.Shapes("contours").NumShapes > 5)
+            Assert.Equal(9, F.Shapes("contours").NumShapes) ' one line a level, 660 to 740 ft
             Assert.False(F.Host.Layers(F.Handle("contours")).Visible)
             Assert.Equal(F.Handle("photo"), F.Host.Layers.GetHandle(0))
             Assert.Equal(F.Handle("fields"), F.Host.Layers.CurrentLayer)
@@ -231,8 +231,10 @@ Public Class ProjectTests
                 Assert.Contains(Ui.Seen, Function(s) s.Contains("File is in use by MMP"))
                 Assert.True(File.Exists(Prj))
             End Using
+            Dim Cwd As String = Directory.GetCurrentDirectory()
             Ui.File(Prj) : Ui.File(Path.Combine(F.Dir, "North", "South.mwprj"))
             F.Click("Rename a Project")
+            Directory.SetCurrentDirectory(Cwd) ' the command moves into the renamed folder, which the Farm deletes
             Assert.Empty(Ui.Unanswered)
             Assert.False(Directory.Exists(Path.Combine(F.Dir, "North")))
             For Each Name In {"South.mwprj", "South.mwmmp", "South.mmp", "South.gdb", "fields.shp"}
