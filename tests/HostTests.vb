@@ -24,6 +24,7 @@ Public Class HostTests
             Return ""
         Finally
             Environment.SetEnvironmentVariable("PATH", OldPath)
+            Directory.Delete(Dir, True)
         End Try
     End Function
 

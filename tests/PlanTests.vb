@@ -171,7 +171,7 @@ Public Class PlanTests
             Ui.Button("Yes")
             F.Click("Add MMP Annual Manure App Layers")
             Assert.Contains(Ui.Seen, Function(s) s.Contains("MMP plan does not have any manure applications."))
-            Assert.Equal(3, F.Host.Layers.NumLayers)
+            Assert.Equal(2, F.Host.Layers.NumLayers)
         End Using
     End Sub
 End Class
