@@ -181,6 +181,10 @@ Public Class FieldToolTests
             Ui.Button("OK")
             F.Click("Subdivide Field into Grid")
             Assert.Contains("MMP Tools: Map data units must be meters.", Ui.Seen)
+            F.Host.ChooseShapes()
+            Ui.Button("OK")
+            F.Click("Subdivide Field into Grid")
+            Assert.Equal({"MMP Tools: Select a field on the fields layer."}, Ui.Seen)
         End Using
     End Sub
 

@@ -29,10 +29,13 @@ Public Class Ui
     End Sub
 
     Private Shared Sub Tick(ByVal sender As Object, ByVal e As EventArgs)
+        For Each Frm As Form In Handled.Keys.Where(Function(H) Not H.Visible).ToList()
+            Handled.Remove(Frm) ' a form shown again (a dialog repeated after a refusal) is a new box
+        Next
         For Each Frm As Form In Application.OpenForms.Cast(Of Form)().ToList()
             If Handled.ContainsKey(Frm) AndAlso Frm.Visible AndAlso Frm.Modal AndAlso (DateTime.Now - Handled(Frm)).TotalSeconds > 5 Then
                 Unanswered.Add("still open: " & BoxText(Frm))
-                Frm.Close()
+                Frm.DialogResult = DialogResult.Cancel ' Mono's Close keeps an earlier OK
             End If
             If Not Frm.Visible OrElse Handled.ContainsKey(Frm) OrElse Not (Frm.Modal OrElse Frm.GetType.Assembly Is GetType(mwMmpTools).Assembly) Then Continue For
             Handled(Frm) = DateTime.Now
