@@ -1,38 +1,15 @@
 ' Modeless prompt while the user draws the split line in the host; the caller polls DoneClicked and CancelClicked.
 Public Class DrawSplitLineForm
-    Inherits Form
-
-    Public DoneClicked As Boolean = False
-    Public CancelClicked As Boolean = False
-    Private PromptLbl As New Label With {.Name = "PromptLbl", .Text = "Draw one line across the field on the split_line layer, then click Done.", .Location = New Point(12, 12), .Size = New Size(476, 18)}
-    Private WithEvents DoneBtn As New Button With {.Name = "DoneBtn", .Text = "Done", .Location = New Point(332, 38), .Size = New Size(75, 23)}
-    Private WithEvents CancelBtn As New Button With {.Name = "CancelBtn", .Text = "Cancel", .Location = New Point(413, 38), .Size = New Size(75, 23)}
+    Inherits HostStepForm
 
     Public Sub New()
-        Name = "DrawSplitLineForm"
-        Text = "Split Field with Line"
-        FormBorderStyle = FormBorderStyle.FixedToolWindow
-        ShowInTaskbar = False
-        StartPosition = FormStartPosition.CenterScreen
-        ClientSize = New Size(500, 73)
-        Controls.AddRange(New Control() {PromptLbl, DoneBtn, CancelBtn})
-        AcceptButton = DoneBtn
-        CancelButton = CancelBtn
+        MyBase.New("DrawSplitLineForm", "Split Field with Line", "Draw one line across the field on the split_line layer, then click Done.", "Done")
     End Sub
 
-    Private Sub DoneBtn_Click(ByVal sender As Object, ByVal e As EventArgs) Handles DoneBtn.Click
-        DoneClicked = True
-        Hide()
-    End Sub
-
-    Private Sub CancelBtn_Click(ByVal sender As Object, ByVal e As EventArgs) Handles CancelBtn.Click
-        CancelClicked = True
-        Hide()
-    End Sub
-
-    ' Closing the window counts as Cancel, so the caller's wait ends.
-    Private Sub DrawSplitLineForm_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing
-        If Not DoneClicked Then CancelClicked = True
-    End Sub
+    Public ReadOnly Property DoneClicked() As Boolean
+        Get
+            Return GoClicked
+        End Get
+    End Property
 
 End Class
