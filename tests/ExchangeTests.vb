@@ -7,51 +7,6 @@ Public Class ExchangeTests
     Const LL As String = "+proj=longlat +ellps=GRS80 +datum=NAD83 +no_defs"
     Const Utm16 As String = "+proj=utm +zone=16 +ellps=GRS80 +datum=NAD83 +units=m +no_defs"
 
-    ''' <summary>Writes a shapefile of string columns; each row is "x y, x y, ...|value|value".</summary>
-    Private Shared Function MakeShp(ByVal FileName As String, ByVal Type As ShpfileType, ByVal Proj As String, ByVal Cols As String, ByVal ParamArray Rows() As String) As String
-        Dim Sf As New Shapefile
-        Sf.CreateNew(FileName, Type)
-        Dim Names() As String = Cols.Split(","c)
-        For i As Integer = 0 To Names.Length - 1
-            Sf.EditInsertField(New Field With {.Name = Names(i), .Type = FieldType.STRING_FIELD, .Width = 30}, i)
-        Next
-        For Each Row As String In Rows
-            Dim Parts() As String = Row.Split("|"c)
-            Dim Shp As New Shape
-            Shp.Create(Type)
-            If Type <> ShpfileType.SHP_POINT Then Shp.InsertPart(0, 0)
-            For Each Pair As String In Parts(0).Split(","c)
-                Dim Xy() As String = Pair.Trim.Split(" "c)
-                Shp.InsertPoint(New MapWinGIS.Point(Val(Xy(0)), Val(Xy(1))), Shp.numPoints)
-            Next
-            Dim n As Integer = Sf.NumShapes
-            Sf.EditInsertShape(Shp, n)
-            For i As Integer = 1 To Parts.Length - 1
-                Sf.EditCellValue(i - 1, n, Parts(i))
-            Next
-        Next
-        Sf.Projection = Proj
-        Sf.StopEditingShapes(True, True)
-        Sf.Close()
-        Return FileName
-    End Function
-
-    ''' <summary>A clockwise square ring "x0 y0, x0 y1, x1 y1, x1 y0, x0 y0".</summary>
-    Private Shared Function Box(ByVal x0 As Double, ByVal y0 As Double, ByVal x1 As Double, ByVal y1 As Double) As String
-        Return String.Format(Globalization.CultureInfo.InvariantCulture, "{0} {1}, {0} {3}, {2} {3}, {2} {1}, {0} {1}", x0, y0, x1, y1)
-    End Function
-
-    Private Shared Function Col(ByVal Sf As Shapefile, ByVal Name As String) As Integer
-        For i As Integer = 0 To Sf.NumFields - 1
-            If Sf.Field(i).Name = Name Then Return i
-        Next
-        Return -1
-    End Function
-
-    Private Shared Function Cells(ByVal Sf As Shapefile, ByVal Name As String) As String()
-        Return Enumerable.Range(0, Sf.NumShapes).Select(Function(i) CStr(Sf.CellValue(Col(Sf, Name), i))).ToArray()
-    End Function
-
     Private Shared Function FieldsOf(ByVal F As Farm) As Shapefile
         For i As Integer = 0 To F.Host.Layers.NumLayers - 1
             Dim L = F.Host.Layers(F.Host.Layers.GetHandle(i))
@@ -70,8 +25,8 @@ Public Class ExchangeTests
             F.Click("Fields from Shapefile")
             Dim Sf As Shapefile = FieldsOf(F)
             Assert.Equal({"North", "Import 2"}, Cells(Sf, "FIELD_NAME"))
-            Assert.Equal("A", CStr(Sf.CellValue(Col(Sf, "SUBFLD_NAM"), 0)))
-            Assert.InRange(CDbl(Sf.CellValue(Col(Sf, "ACRES"), 0)), 13.8, 14.4)
+            Assert.Equal("A", CStr(Cell(Sf, "SUBFLD_NAM", 0)))
+            Assert.InRange(CDbl(Cell(Sf, "ACRES", 0)), 13.8, 14.4)
             Assert.True(Sf.Shape(0).Extents.xMin > 400000, "reprojected to UTM")
             Assert.Equal(Utm16, F.Host.Project.ProjectProjection)
             Assert.Empty(Ui.Unanswered)
@@ -82,8 +37,7 @@ Public Class ExchangeTests
     Private Shared Sub Farmstead(ByVal F As Farm, Optional ByVal Name As String = "North")
         F.NewProject(Name)
         F.Host.Project.ProjectProjection = Utm16
-        Ui.Fill(Of NewFieldForm)(Sub(x) x.FldNameEdit.Text = "F1")
-        F.Draw("fields", Box(500000, 4400000, 500300, 4400200))
+        F.DrawField("F1", Box(500000, 4400000, 500300, 4400200))
         Ui.Input("Waterways")
         F.Click("Practice Layer - Line")
         Ui.Fill(Of NewPracticeForm)(Sub(x)
@@ -127,7 +81,7 @@ Public Class ExchangeTests
             Dim Sf As Shapefile = FieldsOf(F)
             Assert.Equal({"1234-F1"}, Cells(Sf, "FIELD_NAME"))
             Assert.Equal({"1234", "F1", "18153"}, {Cells(Sf, "FSA_TRACT")(0), Cells(Sf, "FSA_FIELD")(0), Cells(Sf, "COUNTY")(0)})
-            Assert.InRange(CDbl(Sf.CellValue(Col(Sf, "ACRES"), 0)), 14.7, 14.9)
+            Assert.InRange(CDbl(Cell(Sf, "ACRES", 0)), 14.7, 14.9)
             Assert.Empty(Ui.Unanswered)
         End Using
     End Sub
@@ -318,7 +272,7 @@ Public Class ExchangeTests
             Dim Sf As Shapefile = FieldsOf(F)
             Assert.Equal({"1234-5", "Import 3"}, Cells(Sf, "FIELD_NAME"))
             Assert.Equal({"wet", ""}, Cells(Sf, "NOTES"))
-            Assert.InRange(CDbl(Sf.CellValue(Col(Sf, "ACRES"), 1)), 4.8, 5.0)
+            Assert.InRange(CDbl(Cell(Sf, "ACRES", 1)), 4.8, 5.0)
         End Using
     End Sub
 

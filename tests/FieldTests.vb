@@ -11,54 +11,19 @@ Public Class FieldTests
         Return String.Format(Globalization.CultureInfo.InvariantCulture, "{0} {1}, {2} {1}, {2} {3}, {0} {3}", x1, y1, x2, y2)
     End Function
 
-    Private Shared Function Cell(ByVal Sf As Shapefile, ByVal Col As String, ByVal Row As Integer) As Object
-        For i As Integer = 0 To Sf.NumFields - 1
-            If Sf.Field(i).Name = Col Then Return Sf.CellValue(i, Row)
-        Next
-        Throw New ArgumentException(Col)
-    End Function
-
     ' A blank project with field F1 on the 10-acre square at 500000 4400000.
-    Private Shared Function FieldFarm(Optional ByVal Name As String = "F1") As Farm
+    Private Shared Function FieldFarm() As Farm
         Dim F As New Farm
         F.NewProject()
-        Ui.Fill(Of NewFieldForm)(Sub(d) d.FldNameEdit.Text = Name)
-        F.Draw("fields", Square(500000, 4400000))
+        F.DrawField("F1", Square(500000, 4400000))
         Return F
     End Function
 
-    ' A polygon shapefile in the project folder with columns Cols ("NAME" strings) and one row a shape, added to the map.
-    Private Shared Sub AddPolygons(ByVal F As Farm, ByVal Name As String, ByVal Cols As String(), ByVal ParamArray Rows As String()())
-        Dim Sf As New Shapefile
-        Dim Fn As String = Path.Combine(Path.GetDirectoryName(F.ProjFile), Name & ".shp")
-        Sf.CreateNew(Fn, ShpfileType.SHP_POLYGON)
-        For c As Integer = 0 To Cols.Length - 1
-            Sf.EditInsertField(New Field With {.Name = Cols(c), .Type = FieldType.STRING_FIELD, .Width = 20}, c)
-        Next
-        For Each Row In Rows
-            Dim Shp As New Shape
-            Shp.Create(ShpfileType.SHP_POLYGON)
-            Dim P = Row(0).Split(","c)
-            For Each v In P.Concat({P(0)}).Reverse()
-                Dim Xy = v.Trim.Split(" "c)
-                Shp.InsertPoint(New MapWinGIS.Point With {.x = CDbl(Xy(0)), .y = CDbl(Xy(1))}, Shp.numPoints)
-            Next
-            Dim Idx As Integer = Sf.NumShapes
-            Sf.EditInsertShape(Shp, Idx)
-            For c As Integer = 0 To Cols.Length - 1
-                Sf.EditCellValue(c, Idx, Row(c + 1))
-            Next
-        Next
-        Sf.StopEditingShapes(True, True)
-        Sf.Close()
-        F.Host.Layers.Add(Fn)
-    End Sub
-
     ' A soils layer splitting the F1 square 3/4 : 1/4 west to east, and a watershed covering it.
     Private Shared Sub AddSoilsAndWatershed(ByVal F As Farm)
-        AddPolygons(F, "soils", {"AREASYMBOL", "MUSYM"}, {Rect(499900, 4399900, 500150.876, 4400300), "IN041", "AbC"},
-                    {Rect(500150.876, 4399900, 500500, 4400300), "IN041", "Wa"})
-        AddPolygons(F, "watershed", {"HUC_12", "HU_12_NAME"}, {Square(499000, 4399000, 3000), "051202011105", "Big Creek"})
+        F.AddShapefile("soils", ShpfileType.SHP_POLYGON, "AREASYMBOL,MUSYM", Rect(499900, 4399900, 500150.876, 4400300) & "|IN041|AbC",
+                       Rect(500150.876, 4399900, 500500, 4400300) & "|IN041|Wa")
+        F.AddShapefile("watershed", ShpfileType.SHP_POLYGON, "HUC_12,HU_12_NAME", Square(499000, 4399000, 3000) & "|051202011105|Big Creek")
     End Sub
 
     <Fact>
@@ -93,8 +58,7 @@ Public Class FieldTests
     <Fact>
     Public Sub FieldLosesOverlapWithEarlierFields()
         Using F As Farm = FieldFarm()
-            Ui.Fill(Of NewFieldForm)(Sub(d) d.FldNameEdit.Text = "F2")
-            F.Draw("fields", Square(500100.584, 4400000))
+            F.DrawField("F2", Square(500100.584, 4400000))
             Dim Sf = F.Shapes("fields")
             Assert.Equal(2, Sf.NumShapes)
             Assert.Equal(10.0, Cell(Sf, "ACRES", 0))
@@ -111,8 +75,7 @@ Public Class FieldTests
         Using F As Farm = FieldFarm()
             Ui.Fill(Of NewFieldForm)(Sub(d) d.FldNameEdit.Text = "f1")
             Ui.Button("OK")
-            Ui.Fill(Of NewFieldForm)(Sub(d) d.FldNameEdit.Text = "F2")
-            F.Draw("fields", Square(501000, 4400000))
+            F.DrawField("F2", Square(501000, 4400000))
             Assert.Contains(Ui.Seen, Function(s) s.Contains("That name is already used"))
             Assert.Equal("F2", Cell(F.Shapes("fields"), "FIELD_LBL", 1))
             Ui.Fill(Of NewFieldForm)(Sub(d) d.FldNameEdit.Text = "F3", "Cancel")
@@ -209,7 +172,7 @@ Public Class FieldTests
             F.Draw("setbacks", Square(502000, 4400000))
             Assert.Contains(Ui.Seen, Function(s) s.Contains("added a shape to the setbacks layer"))
             Assert.Equal(0, F.Shapes("setbacks").NumShapes)
-            AddPolygons(F, "soils", {"AREASYMBOL", "MUSYM"}, {Square(499000, 4399000, 3000), "IN041", "AbC"})
+            F.AddShapefile("soils", ShpfileType.SHP_POLYGON, "AREASYMBOL,MUSYM", Square(499000, 4399000, 3000) & "|IN041|AbC")
             Ui.Button("No")
             F.Draw("soils", Square(502000, 4400000))
             Assert.Contains(Ui.Seen, Function(s) s.Contains("added a shape to the soils layer"))
@@ -220,8 +183,7 @@ Public Class FieldTests
     <Fact>
     Public Sub RenameField()
         Using F As Farm = FieldFarm()
-            Ui.Fill(Of NewFieldForm)(Sub(d) d.FldNameEdit.Text = "F2")
-            F.Draw("fields", Square(501000, 4400000))
+            F.DrawField("F2", Square(501000, 4400000))
             F.Host.ChooseLayer(F.Handle("fields"))
             F.Host.ChooseShapes(1)
             Assert.True(F.Host.Toolbar.ButtonItem("Rename Field").Enabled)

@@ -6,8 +6,7 @@ Public Class FieldToolTests
     Private Shared Function FieldFarm() As Farm
         Dim F As New Farm
         F.NewProject()
-        Ui.Fill(Of NewFieldForm)(Sub(d) d.FldNameEdit.Text = "F1")
-        F.Draw("fields", "500000 4400000, 500400 4400000, 500400 4400200, 500000 4400200")
+        F.DrawField("F1", "500000 4400000, 500400 4400000, 500400 4400200, 500000 4400200")
         ChooseField(F, 0)
         Return F
     End Function
@@ -19,38 +18,20 @@ Public Class FieldToolTests
 
     ' Adds soils with the plug-in's Already Clipped command: each "MUSYM x1 x2 [x3 x4]" is one soil of strips (x1-x2, x3-x4) over the field.
     Private Shared Sub AddSoils(ByVal F As Farm, ByVal ParamArray Soils() As String)
-        Dim Shp As String = Path.Combine(F.Dir, "soils.shp"), Sf As New MapWinGIS.Shapefile
-        Sf.CreateNew(Shp, MapWinGIS.ShpfileType.SHP_POLYGON)
-        For Each C In {"MUSYM", "AREASYMBOL", "MUNAME"}
-            Sf.EditInsertField(New MapWinGIS.Field With {.Name = C, .Width = 20}, Sf.NumFields)
-        Next
+        Dim Rows As New List(Of String)
         For Each Soil In Soils
-            Dim V = Soil.Split(" "c), Shape As New MapWinGIS.Shape
-            Shape.Create(MapWinGIS.ShpfileType.SHP_POLYGON)
+            Dim V = Soil.Split(" "c), Rings As New List(Of String)
             For p = 1 To V.Length - 1 Step 2
-                Shape.InsertPart(Shape.numPoints, Shape.NumParts)
-                For k = 0 To 4
-                    Shape.InsertPoint(New MapWinGIS.Point With {.x = CDbl(V(p + (k \ 2) Mod 2)), .y = If((k + 1) Mod 4 < 2, 4399900, 4400300)}, Shape.numPoints)
-                Next
+                Rings.Add(Box(V(p), 4399900, V(p + 1), 4400300))
             Next
-            Sf.EditInsertShape(Shape, Sf.NumShapes)
-            Sf.EditCellValue(0, Sf.NumShapes - 1, V(0))
-            Sf.EditCellValue(1, Sf.NumShapes - 1, "IN001")
-            Sf.EditCellValue(2, Sf.NumShapes - 1, V(0) & " loam")
+            Rows.Add(String.Join(";", Rings) & "|" & V(0) & "|IN001|" & V(0) & " loam")
         Next
-        Sf.StopEditingShapes(True, True)
-        Sf.Close()
-        Ui.File(Shp)
+        Ui.File(MakeShp(Path.Combine(F.Dir, "soils.shp"), MapWinGIS.ShpfileType.SHP_POLYGON, "", "MUSYM,AREASYMBOL,MUNAME", Rows.ToArray()))
         Ui.Button("Yes")
         Ui.Button("No")
         F.Click("Soils Layer - Already Clipped")
         ChooseField(F, 0)
     End Sub
-
-    Private Shared Function Values(ByVal Sf As MapWinGIS.Shapefile, ByVal Name As String) As String()
-        Dim C As Integer = Enumerable.Range(0, Sf.NumFields).First(Function(i) Sf.Field(i).Name = Name)
-        Return Enumerable.Range(0, Sf.NumShapes).Select(Function(i) CStr(Sf.CellValue(C, i))).ToArray()
-    End Function
 
     Private Shared Function Sorted(ByVal V As IEnumerable(Of String)) As String()
         Return V.OrderBy(Function(s) s).ToArray()
@@ -64,9 +45,9 @@ Public Class FieldToolTests
             F.Click("Subdivide Field by Soil")
             Assert.Empty(Ui.Unanswered)
             Dim Sf = F.Shapes("fields")
-            Assert.Equal({"F1 (AbC)", "F1 (XyB)"}, Values(Sf, "FIELD_LBL"))
-            Assert.Equal({"12.4", "7.4"}, Values(Sf, "ACRES"))
-            Assert.Equal({"001AbC", "001XyB"}, Values(Sf, "SOIL1"))
+            Assert.Equal({"F1 (AbC)", "F1 (XyB)"}, Cells(Sf, "FIELD_LBL"))
+            Assert.Equal({"12.4", "7.4"}, Cells(Sf, "ACRES"))
+            Assert.Equal({"001AbC", "001XyB"}, Cells(Sf, "SOIL1"))
         End Using
     End Sub
 
@@ -77,10 +58,10 @@ Public Class FieldToolTests
             Ui.Button("No")
             F.Click("Subdivide Field by Soil")
             Dim Sf = F.Shapes("fields")
-            Assert.Equal({"1", "2", "3", "4"}, Values(Sf, "SUBFLD_NAM"))
-            Assert.Equal("7.4", Values(Sf, "ACRES")(2))
-            Assert.Equal({"001AbC", "001AbC", "001AbC", "001XyB"}, Sorted(Values(Sf, "SOIL1")))
-            Assert.Equal({"2.5", "4.9", "4.9", "7.4"}, Sorted(Values(Sf, "ACRES")))
+            Assert.Equal({"1", "2", "3", "4"}, Cells(Sf, "SUBFLD_NAM"))
+            Assert.Equal("7.4", Cells(Sf, "ACRES")(2))
+            Assert.Equal({"001AbC", "001AbC", "001AbC", "001XyB"}, Sorted(Cells(Sf, "SOIL1")))
+            Assert.Equal({"2.5", "4.9", "4.9", "7.4"}, Sorted(Cells(Sf, "ACRES")))
         End Using
     End Sub
 
@@ -104,7 +85,7 @@ Public Class FieldToolTests
             Ui.Button("OK")
             F.Click("Subdivide Field by Soil")
             Assert.Contains("MMP Tools: Field's subfield name must be blank to subdivide by soil.", Ui.Seen)
-            Assert.Equal({"F1", "F2 (A)"}, Values(F.Shapes("fields"), "FIELD_LBL"))
+            Assert.Equal({"F1", "F2 (A)"}, Cells(F.Shapes("fields"), "FIELD_LBL"))
         End Using
     End Sub
 
@@ -118,8 +99,8 @@ Public Class FieldToolTests
             F.Click("Split Field with Line")
             Assert.Empty(Ui.Unanswered)
             Dim Sf = F.Shapes("fields")
-            Assert.Equal({"F1 (W)", "F1 (E)"}, Values(Sf, "FIELD_LBL"))
-            Assert.Equal({"12.4", "7.4"}, Sorted(Values(Sf, "ACRES")))
+            Assert.Equal({"F1 (W)", "F1 (E)"}, Cells(Sf, "FIELD_LBL"))
+            Assert.Equal({"12.4", "7.4"}, Sorted(Cells(Sf, "ACRES")))
             Assert.Equal(-1, F.Handle("split_line"))
             Assert.False(File.Exists(Path.Combine(Path.GetDirectoryName(F.ProjFile), "split_line.shp")))
         End Using
@@ -137,7 +118,7 @@ Public Class FieldToolTests
             Ui.Fill(Of NewFieldForm)(Sub(d) Exit Sub, "Cancel")
             F.Click("Split Field with Line")
             Assert.Contains("MMP Tools: That name is already used or is invalid.", Ui.Seen)
-            Assert.Equal({"F1"}, Values(F.Shapes("fields"), "FIELD_LBL"))
+            Assert.Equal({"F1"}, Cells(F.Shapes("fields"), "FIELD_LBL"))
             ' A line that ends inside the field cuts nothing.
             ChooseField(F, 0)
             Ui.Button("Yes")
@@ -160,8 +141,8 @@ Public Class FieldToolTests
             Assert.Empty(Ui.Unanswered)
             Dim Sf = F.Shapes("fields")
             ' 100.6 m cells from the top left corner: four columns (the last 98.3 m wide) in two rows.
-            Assert.Equal({"F1 (1)", "F1 (2)", "F1 (3)", "F1 (4)", "F1 (5)", "F1 (6)", "F1 (7)", "F1 (8)"}, Values(Sf, "FIELD_LBL"))
-            Assert.Equal({"2.5", "2.5", "2.5", "2.4", "2.5", "2.5", "2.5", "2.4"}, Values(Sf, "ACRES"))
+            Assert.Equal({"F1 (1)", "F1 (2)", "F1 (3)", "F1 (4)", "F1 (5)", "F1 (6)", "F1 (7)", "F1 (8)"}, Cells(Sf, "FIELD_LBL"))
+            Assert.Equal({"2.5", "2.5", "2.5", "2.4", "2.5", "2.5", "2.5", "2.4"}, Cells(Sf, "ACRES"))
             Assert.Equal(-1, F.Handle("grid_cells"))
         End Using
     End Sub
@@ -173,7 +154,7 @@ Public Class FieldToolTests
             Ui.Fill(Of GridCellSizeForm)(Sub(d) d.CellSizeEdit.Text = "2.5")
             Ui.Fill(Of GridCellsMoveForm)(Sub(d) Exit Sub, "Cancel")
             F.Click("Subdivide Field into Grid")
-            Assert.Equal({"F1"}, Values(F.Shapes("fields"), "FIELD_LBL"))
+            Assert.Equal({"F1"}, Cells(F.Shapes("fields"), "FIELD_LBL"))
             Assert.Equal(-1, F.Handle("grid_cells"))
             F.Host.Project.MapUnits = "Feet"
             ChooseField(F, 0)
@@ -216,8 +197,8 @@ Public Class FieldToolTests
             Assert.Contains("Research Plots Design: Plots available: Number of reps: Number of treatments: 5", Ui.Seen)
             ' 30.5 m strips across the 200 m field: six whole ones kept, the 17 m one deleted, plot 2 excluded.
             Dim Sf = F.Shapes("plots")
-            Assert.Equal({"1", "", "1", "2", "2", ""}, Values(Sf, "REP_NUM"))
-            Dim Treat = Values(Sf, "TREAT_NUM"), Names = Values(Sf, "TREAT_NAME")
+            Assert.Equal({"1", "", "1", "2", "2", ""}, Cells(Sf, "REP_NUM"))
+            Dim Treat = Cells(Sf, "TREAT_NUM"), Names = Cells(Sf, "TREAT_NAME")
             Assert.Equal({"1", "", "2"}, Treat.Take(3))
             Assert.Equal({"1", "2"}, Sorted({Treat(3), Treat(4)}))
             Assert.Equal(Treat.Select(Function(t) If(t = "1", "Low", If(t = "2", "High", ""))), Names)
@@ -244,8 +225,7 @@ Public Class FieldToolTests
             F.Click("Design Research Plots")
             Assert.Contains("MMP Tools: The design edge layer must have exactly one line.", Ui.Seen)
             Assert.Equal(-1, F.Handle("design_edge"))
-            Ui.Fill(Of NewFieldForm)(Sub(d) d.FldNameEdit.Text = "F2")
-            F.Draw("fields", "501000 4400000, 501100 4400000, 501100 4400100")
+            F.DrawField("F2", "501000 4400000, 501100 4400000, 501100 4400100")
             Ui.Button("OK")
             F.Click("Design Research Plots")
             Assert.Contains("MMP Tools: Project's fields layer must have exactly one field that will be used for research plots.", Ui.Seen)

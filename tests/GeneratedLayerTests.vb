@@ -6,13 +6,6 @@ Imports MapWinGIS
 Public Class GeneratedLayerTests
     Const Utm16 As String = "+proj=utm +zone=16 +ellps=GRS80 +datum=NAD83 +units=m +no_defs"
 
-    Private Shared Function Cell(ByVal Sf As Shapefile, ByVal Col As String, ByVal Row As Integer) As Object
-        For i As Integer = 0 To Sf.NumFields - 1
-            If Sf.Field(i).Name = Col Then Return Sf.CellValue(i, Row)
-        Next
-        Throw New ArgumentException(Col)
-    End Function
-
     Private Shared Function Seen() As String
         Return String.Join(" | ", Ui.Seen)
     End Function
@@ -158,11 +151,9 @@ Public Class GeneratedLayerTests
     Private Shared Function RiskFarm(Optional ByVal Plan As Boolean = True) As Farm
         Dim F As New Farm
         F.NewProject()
-        Ui.Fill(Of NewFieldForm)(Sub(d) d.FldNameEdit.Text = "F1")
-        F.Draw("fields", "500000 4400000, 500201.168 4400000, 500201.168 4400201.168, 500000 4400201.168")
-        AddShapes(F, "soils", ShpfileType.SHP_POLYGON, {"AREASYMBOL", "MUSYM"},
-                  {"499900 4399900, 499900 4400300, 500150.876 4400300, 500150.876 4399900", "IN041", "AbC"},
-                  {"500150.876 4399900, 500150.876 4400300, 500500 4400300, 500500 4399900", "IN041", "Wa"})
+        F.DrawField("F1", "500000 4400000, 500201.168 4400000, 500201.168 4400201.168, 500000 4400201.168")
+        F.AddShapefile("soils", ShpfileType.SHP_POLYGON, "AREASYMBOL,MUSYM", "499900 4399900, 499900 4400300, 500150.876 4400300, 500150.876 4399900|IN041|AbC",
+                       "500150.876 4399900, 500150.876 4400300, 500500 4400300, 500500 4399900|IN041|Wa")
         Dim Tab As String = vbTab
         If Plan Then File.WriteAllText(Path.ChangeExtension(F.ProjFile, ".mmp"), Join({"MMP plan", "[InitInfo]", "StateAbbr", "IN",
             "[PlanInfo]", "PlanYears", "2", "[Operation]", "StartCrpYr", "2024", "[Field]", "Field" & Tab & "ID" & Tab & "SubID", "1" & Tab & "F1" & Tab,
@@ -174,32 +165,6 @@ Public Class GeneratedLayerTests
             "[Crops]", "Crop" & Tab & "C", "Corn" & Tab & "0.3", "Hay" & Tab & "0.005"}, vbLf))
         Return F
     End Function
-
-    ' A shapefile in the project folder with string columns Cols and one row a shape ("x y, x y, ..." then cells), added to the map.
-    Private Shared Sub AddShapes(ByVal F As Farm, ByVal Name As String, ByVal Kind As ShpfileType, ByVal Cols As String(), ByVal ParamArray Rows As String()())
-        Dim Sf As New Shapefile, Fn As String = Path.Combine(Path.GetDirectoryName(F.ProjFile), Name & ".shp")
-        Sf.CreateNew(Fn, Kind)
-        For c As Integer = 0 To Cols.Length - 1
-            Sf.EditInsertField(New Field With {.Name = Cols(c), .Type = FieldType.STRING_FIELD, .Width = 20}, c)
-        Next
-        For Each Row In Rows
-            Dim Shp As New Shape, Pts As List(Of String) = Row(0).Split(","c).ToList()
-            Shp.Create(Kind)
-            If Kind = ShpfileType.SHP_POLYGON Then Pts.Add(Pts(0))
-            For Each P In Pts
-                Dim Xy = P.Trim.Split(" "c)
-                Shp.InsertPoint(New MapWinGIS.Point With {.x = CDbl(Xy(0)), .y = CDbl(Xy(1))}, Shp.numPoints)
-            Next
-            Dim Idx As Integer = Sf.NumShapes
-            Sf.EditInsertShape(Shp, Idx)
-            For c As Integer = 0 To Cols.Length - 1
-                Sf.EditCellValue(c, Idx, Row(c + 1))
-            Next
-        Next
-        Sf.StopEditingShapes(True, True)
-        Sf.Close()
-        F.Host.Layers.Add(Fn)
-    End Sub
 
     <Fact>
     Public Sub SoilLossLayersShowSoilsAboveT()
@@ -224,9 +189,9 @@ Public Class GeneratedLayerTests
     Public Sub PRiskLayersRateFieldsByLossManureWaterAndPractices()
         Using F As Farm = RiskFarm()
             ' Water 50 m (164 ft) east of the field; a buffer practice along its east edge.
-            AddShapes(F, "water", ShpfileType.SHP_POINT, {"IS_WATER"}, {"500251.168 4400100", "Y"})
-            AddShapes(F, "buffer", ShpfileType.SHP_POLYGON, {"PRAC_NAME", "PRAC_CODE"},
-                      {"500201.168 4400000, 500201.168 4400201.168, 500211.168 4400201.168, 500211.168 4400000", "Filter Strip", "393"})
+            F.AddShapefile("water", ShpfileType.SHP_POINT, "IS_WATER", "500251.168 4400100|Y")
+            F.AddShapefile("buffer", ShpfileType.SHP_POLYGON, "PRAC_NAME,PRAC_CODE",
+                           "500201.168 4400000, 500201.168 4400201.168, 500211.168 4400201.168, 500211.168 4400000|Filter Strip|393")
             Ui.Button("Yes")
             F.Click("Add MMP Annual P Risk Layers")
             Assert.True(F.Handle("MMP_2024_P_Risk") >= 0 And F.Handle("MMP_2025_P_Risk") >= 0, Seen())

@@ -39,11 +39,6 @@ Public Class HostTests
         Return F.Handle("photo")
     End Function
 
-    Private Shared Function DrawField(ByVal F As Farm, ByVal Name As String, ByVal x As Integer) As Integer
-        Ui.Fill(Of NewFieldForm)(Sub(d) d.FldNameEdit.Text = Name)
-        Return F.Draw("fields", String.Format("{0} 4400000, {1} 4400000, {1} 4400200, {0} 4400200", x, x + 200))
-    End Function
-
     Private Shared Function Enabled(ByVal F As Farm, ByVal Key As String) As Boolean
         Return F.Host.Menus(Key).Enabled
     End Function
@@ -101,8 +96,8 @@ Public Class HostTests
     Public Sub FieldCommandsFollowTheSelection()
         Using F As New Farm
             F.NewProject()
-            DrawField(F, "F1", 500000)
-            DrawField(F, "F2", 500300)
+            F.DrawField("F1", 500000)
+            F.DrawField("F2", 500300)
             Dim Fields As Integer = F.Handle("fields")
             F.Host.ChooseLayer(Fields)
             F.Host.ChooseShapes(1)
@@ -144,7 +139,7 @@ Public Class HostTests
             Assert.Equal({500000.0, 4400500.0, 501000.0, 4401000.0}, {F.Host.ViewXMin, F.Host.ViewYMin, F.Host.ViewXMax, F.Host.ViewYMax})
             F.Click("Fields")
             Assert.Equal(500000.0, F.Host.ViewXMin) ' no fields yet: the view stays
-            DrawField(F, "F1", 500200)
+            F.DrawField("F1", 500200)
             F.Click("Fields")
             Assert.Equal({500200.0, 4400000.0, 500400.0, 4400200.0}, {F.Host.ViewXMin, F.Host.ViewYMin, F.Host.ViewXMax, F.Host.ViewYMax})
         End Using

@@ -4,47 +4,19 @@ Imports ICSharpCode.SharpZipLib.Zip
 Imports MapWinGIS
 
 Public Class LayerTests
-    Const Fld As String = "500000 4400000, 500200 4400000, 500200 4400200, 500000 4400200"
-
     ''' <summary>A farm project with one 200 m square field F1.</summary>
     Private Shared Function FarmWithField(ByVal F As Farm) As String
         F.NewProject()
-        Ui.Fill(Of NewFieldForm)(Sub(x) x.FldNameEdit.Text = "F1")
-        F.Draw("fields", Fld)
+        F.DrawField("F1", 500000)
         Return Path.GetDirectoryName(F.ProjFile)
     End Function
 
     ''' <summary>A soils shapefile: AbC west of x=500050, BdB east of it, CeA far away; flooding (dominant/maximum)
     ''' AbC frequent/occasional, BdB occasional/none, CeA frequent/very frequent.</summary>
     Private Shared Function MakeSoils(ByVal FileName As String, Optional ByVal AreaCol As String = "AREASYMBOL") As String
-        Dim Sf As New Shapefile
-        Sf.CreateNew(FileName, ShpfileType.SHP_POLYGON)
-        For Each Nm In {AreaCol, "MUSYM", "FLODFREQDC", "FLODFREQMA"}
-            Sf.EditInsertField(New Field With {.Name = Nm, .Type = FieldType.STRING_FIELD, .Width = 20}, Sf.NumFields)
-        Next
-        Dim Soils = {New Object() {499000, 500050, "AbC", "Frequent", "Occasional"}, New Object() {500050, 501000, "BdB", "Occasional", "None"},
-                     New Object() {520000, 521000, "CeA", "Frequent", "Very frequent"}}
-        For Each S In Soils
-            Dim Shp As New Shape
-            Shp.Create(ShpfileType.SHP_POLYGON)
-            For k = 0 To 4
-                Shp.InsertPoint(New MapWinGIS.Point With {.x = S(If(k Mod 4 < 2, 0, 1)), .y = If(k = 1 Or k = 2, 4401000, 4399000)}, Shp.numPoints)
-            Next
-            Dim i As Integer = Sf.NumShapes
-            Sf.EditInsertShape(Shp, i)
-            Sf.EditCellValue(0, i, If(AreaCol = "MUID", "IN0" & S(2), "IN001")) : Sf.EditCellValue(1, i, S(2))
-            Sf.EditCellValue(2, i, S(3)) : Sf.EditCellValue(3, i, S(4))
-        Next
-        Sf.StopEditingShapes(True, True)
-        Sf.Close()
-        Return FileName
-    End Function
-
-    Private Shared Function Cell(ByVal Sf As Shapefile, ByVal Col As String, ByVal Row As Integer) As String
-        For c = 0 To Sf.NumFields - 1
-            If Sf.Field(c).Name = Col Then Return CStr(Sf.CellValue(c, Row))
-        Next
-        Return Nothing
+        Dim Soil = Function(x0 As Double, x1 As Double, Sym As String) Box(x0, 4399000, x1, 4401000) & "|" & If(AreaCol = "MUID", "IN0" & Sym, "IN001") & "|" & Sym
+        Return MakeShp(FileName, ShpfileType.SHP_POLYGON, "", AreaCol & ",MUSYM,FLODFREQDC,FLODFREQMA", Soil(499000, 500050, "AbC") & "|Frequent|Occasional",
+                       Soil(500050, 501000, "BdB") & "|Occasional|None", Soil(520000, 521000, "CeA") & "|Frequent|Very frequent")
     End Function
 
     Private Shared Function Cols(ByVal ShpFile As String) As String

@@ -12,15 +12,10 @@ Public Class PlanTests
     Private Shared Function FieldFarm() As Farm
         Dim F As New Farm
         F.NewProject()
-        DrawField(F, "F1", 500000)
-        DrawField(F, "F2", 500300)
+        F.DrawField("F1", 500000)
+        F.DrawField("F2", 500300)
         Return F
     End Function
-
-    Private Shared Sub DrawField(ByVal F As Farm, ByVal Name As String, ByVal x As Integer)
-        Ui.Fill(Of NewFieldForm)(Sub(d) d.FldNameEdit.Text = Name)
-        F.Draw("fields", String.Format("{0} 4400000, {1} 4400000, {1} 4400200, {0} 4400200", x, x + 200))
-    End Sub
 
     Private Shared Function PlanPath(ByVal F As Farm) As String
         Return Path.ChangeExtension(F.ProjFile, ".mmp")
@@ -32,13 +27,6 @@ Public Class PlanTests
 
     Private Shared Function OpenPlan(ByVal FileName As String) As MMP.PlanFile
         Return New MMP.Application().OpenPlanFile(FileName)
-    End Function
-
-    Private Shared Function Col(ByVal Sf As Shapefile, ByVal Name As String) As Integer
-        For i As Integer = 0 To Sf.NumFields - 1
-            If Sf.Field(i).Name = Name Then Return i
-        Next
-        Return -1
     End Function
 
     Private Shared Function Acres(ByVal Shp As Shape) As Double
@@ -115,11 +103,11 @@ Public Class PlanTests
             Assert.Equal(Y1, F.Host.Layers.CurrentLayer)
             Dim S1 = F.Shapes("MMP_2024_Crops"), S2 = F.Shapes("MMP_2025_Crops")
             Assert.Equal(1, S1.NumShapes)
-            Assert.Equal("Corn", S1.CellValue(Col(S1, "CROP_NAME"), 0))
-            Assert.Equal(1, CInt(S1.CellValue(Col(S1, "GROUP_CODE"), 0)))
-            Assert.Equal("F1", S1.CellValue(Col(S1, "FIELD_LBL"), 0))
-            Assert.Equal("Alfalfa", S2.CellValue(Col(S2, "GROUP_NAME"), 0))
-            Assert.Equal(5, CInt(S2.CellValue(Col(S2, "GROUP_CODE"), 0)))
+            Assert.Equal("Corn", Cell(S1, "CROP_NAME", 0))
+            Assert.Equal(1, CInt(Cell(S1, "GROUP_CODE", 0)))
+            Assert.Equal("F1", Cell(S1, "FIELD_LBL", 0))
+            Assert.Equal("Alfalfa", Cell(S2, "GROUP_NAME", 0))
+            Assert.Equal(5, CInt(Cell(S2, "GROUP_CODE", 0)))
             Dim Cs = CType(F.Host.Layers(Y1).ColoringScheme, ShapefileColorScheme)
             Assert.Equal(1, Cs.NumBreaks)
             Assert.Equal("Corn grain", Cs.ColorBreak(0).Caption)
@@ -148,8 +136,8 @@ Public Class PlanTests
             Assert.Empty(Ui.Unanswered)
             Dim Fld = F.Shapes("fields"), S1 = F.Shapes("MMP_2024_Manure_Apps"), S2 = F.Shapes("MMP_2025_Manure_Apps")
             Assert.Equal({1, 1}, {S1.NumShapes, S2.NumShapes})
-            Assert.Equal(Fld.CellValue(Col(Fld, "MWShapeID"), 1), S1.CellValue(Col(S1, "FLD_SHPID"), 0))
-            Assert.Equal(Fld.CellValue(Col(Fld, "MWShapeID"), 0), S2.CellValue(Col(S2, "FLD_SHPID"), 0))
+            Assert.Equal(Cell(Fld, "MWShapeID", 1), Cell(S1, "FLD_SHPID", 0))
+            Assert.Equal(Cell(Fld, "MWShapeID", 0), Cell(S2, "FLD_SHPID", 0))
             Assert.Equal(Acres(Fld.Shape(1)) / 2, Acres(S1.Shape(0)), 3)
             Assert.Equal(Acres(Fld.Shape(0)), Acres(S2.Shape(0)), 3)
             Assert.True(F.Host.Layers(F.Handle("MMP_2024_Manure_Apps")).Visible)

@@ -13,27 +13,6 @@ Public Class ProjectTests
         Return Doc.DocumentElement(Node).InnerText
     End Function
 
-    ' A one-square polygon shapefile (200 m) with string columns.
-    Private Shared Sub MakeShp(ByVal FileName As String, ByVal Cols() As String, ByVal Vals() As String)
-        Dim Sf As New MapWinGIS.Shapefile, Shp As New MapWinGIS.Shape, Idx As Integer
-        Sf.CreateNew(FileName, MapWinGIS.ShpfileType.SHP_POLYGON)
-        Shp.Create(MapWinGIS.ShpfileType.SHP_POLYGON)
-        For Each XY In {"0 0", "0 200", "200 200", "200 0", "0 0"}
-            Dim Pt As New MapWinGIS.Point
-            Pt.x = 500000 + CDbl(XY.Split(" "c)(0)) : Pt.y = 4400000 + CDbl(XY.Split(" "c)(1))
-            Shp.InsertPoint(Pt, Shp.numPoints)
-        Next
-        Sf.EditInsertShape(Shp, 0)
-        For i As Integer = 0 To Cols.Length - 1
-            Idx = i
-            Sf.EditInsertField(New MapWinGIS.Field With {.Name = Cols(i), .Width = 20}, Idx)
-            Sf.EditCellValue(i, 0, Vals(i))
-        Next
-        Sf.Projection = Utm
-        Sf.StopEditingShapes(True, True)
-        Sf.Close()
-    End Sub
-
     ' A small jpg with its world file.
     Private Shared Sub MakeJpg(ByVal FileName As String)
         Using Bmp As New Bitmap(20, 20)
@@ -99,8 +78,8 @@ Public Class ProjectTests
             Directory.CreateDirectory(Src)
             MakeJpg(Base & "_doqq.jpg")
             MakeJpg(Base & "_drg.jpg")
-            MakeShp(Base & "_soils.shp", {"MUSYM", "AREASYMBOL"}, {"AbC", "IN001"})
-            MakeShp(Base & "_wbd.shp", {"HUC_12", "HU_12_NAME"}, {"051201110101", "Big Creek"})
+            MakeShp(Base & "_soils.shp", MapWinGIS.ShpfileType.SHP_POLYGON, Utm, "MUSYM,AREASYMBOL", Box(500000, 4400000, 500200, 4400200) & "|AbC|IN001")
+            MakeShp(Base & "_wbd.shp", MapWinGIS.ShpfileType.SHP_POLYGON, Utm, "HUC_12,HU_12_NAME", Box(500000, 4400000, 500200, 4400200) & "|051201110101|Big Creek")
             Dim Asc As New System.Text.StringBuilder("ncols 5" & vbLf & "nrows 5" & vbLf & "xllcorner 500000" & vbLf & "yllcorner 4400000" & vbLf & "cellsize 50" & vbLf & "NODATA_value -9999" & vbLf)
             For r As Integer = 0 To 4
                 Asc.AppendLine(String.Join(" ", Enumerable.Range(0, 5).Select(Function(c) CStr(200 + 6 * c + r))))
@@ -166,7 +145,7 @@ Public Class ProjectTests
         Using F As New Farm
             Dim Prj As String = F.NewProject()
             Dim Ponds As String = Path.Combine(Path.GetDirectoryName(Prj), "ponds.shp")
-            MakeShp(Ponds, {"NAME"}, {"P1"})
+            MakeShp(Ponds, MapWinGIS.ShpfileType.SHP_POLYGON, Utm, "NAME", Box(500000, 4400000, 500200, 4400200) & "|P1")
             File.WriteAllText(Path.ChangeExtension(Ponds, ".lbl"), "<MapWindow />")
             F.Host.Layers.Add(Ponds)
             F.Host.Project.Save(Prj)

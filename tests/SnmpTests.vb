@@ -1,5 +1,4 @@
 ' Tests of the farm project made from an SNMP 1.1 operation (New Farm Project > From SNMP 1.1 Operation).
-Imports System.Linq
 Imports System.Xml
 Imports MapWinGIS
 
@@ -8,36 +7,12 @@ Public Class SnmpTests
 
     ''' <summary>An operation folder with snmp.apr and a long/lat fields.shp of two 300 m x 220 m fields; returns snmp.apr.</summary>
     Private Shared Function Operation(ByVal F As Farm, ByVal Name As String, ByVal WithFields As Boolean) As String
-        Dim OpDir As String = Path.Combine(F.Dir, Name), Cols() As String = {"FIELD_NAME", "SUBFLD_NAM", "COUNTY", "FSA_TRACT", "FSA_FIELD"}
+        Dim OpDir As String = Path.Combine(F.Dir, Name)
         Directory.CreateDirectory(OpDir)
         File.WriteAllText(Path.Combine(OpDir, "snmp.apr"), "/3.1")
-        If Not WithFields Then Return Path.Combine(OpDir, "snmp.apr")
-        Dim Sf As New Shapefile, Rows()() As String = {New String() {"North", "A", "18153", "", ""}, New String() {"", "", "", "1234", "5"}}
-        Sf.CreateNew(Path.Combine(OpDir, "fields.shp"), ShpfileType.SHP_POLYGON)
-        For i As Integer = 0 To Cols.Length - 1
-            Sf.EditInsertField(New Field With {.Name = Cols(i), .Type = FieldType.STRING_FIELD, .Width = 20}, i)
-        Next
-        For r As Integer = 0 To 1
-            Dim Shp As New Shape, x0 As Double = -87.0 + r * 0.004
-            Shp.Create(ShpfileType.SHP_POLYGON)
-            Shp.InsertPart(0, 0)
-            For Each Xy In {({x0, 39.75}), ({x0, 39.752}), ({x0 + 0.003, 39.752}), ({x0 + 0.003, 39.75}), ({x0, 39.75})}
-                Shp.InsertPoint(New MapWinGIS.Point(Xy(0), Xy(1)), Shp.numPoints)
-            Next
-            Sf.EditInsertShape(Shp, r)
-            For c As Integer = 0 To Cols.Length - 1
-                Sf.EditCellValue(c, r, Rows(r)(c))
-            Next
-        Next
-        Sf.Projection = LL
-        Sf.StopEditingShapes(True, True)
-        Sf.Close()
+        If WithFields Then MakeShp(Path.Combine(OpDir, "fields.shp"), ShpfileType.SHP_POLYGON, LL, "FIELD_NAME,SUBFLD_NAM,COUNTY,FSA_TRACT,FSA_FIELD",
+                                   Box(-87.0, 39.75, -86.997, 39.752) & "|North|A|18153||", Box(-86.996, 39.75, -86.993, 39.752) & "||||1234|5")
         Return Path.Combine(OpDir, "snmp.apr")
-    End Function
-
-    Private Shared Function Cells(ByVal Sf As Shapefile, ByVal Name As String) As String()
-        Dim c As Integer = Enumerable.Range(0, Sf.NumFields).First(Function(i) Sf.Field(i).Name = Name)
-        Return Enumerable.Range(0, Sf.NumShapes).Select(Function(i) CStr(Sf.CellValue(c, i))).ToArray()
     End Function
 
     <Fact>
