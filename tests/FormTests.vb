@@ -23,11 +23,6 @@ Public Class FormTests
         Ui.Button("OK")
     End Sub
 
-    Private Shared Function Cells(ByVal Sf As Shapefile, ByVal Col As String) As String()
-        Dim c As Integer = Enumerable.Range(0, Sf.NumFields).First(Function(i) Sf.Field(i).Name = Col)
-        Return Enumerable.Range(0, Sf.NumShapes).Select(Function(i) CStr(Sf.CellValue(c, i))).ToArray()
-    End Function
-
     Private Shared Function Refused(ByVal Msg As String) As Boolean
         Return Ui.Seen.Contains("MMP Tools: " & Msg) AndAlso Ui.Unanswered.Count = 0
     End Function
