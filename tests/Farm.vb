@@ -18,6 +18,8 @@ Public Class Farm
         Directory.CreateDirectory(Dir)
         ' Mono's file dialogs fall back to the Desktop folder when the last one used is gone.
         Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory))
+        ' Pages and documents the plug-in opens with xdg-open go to no browser during tests.
+        Environment.SetEnvironmentVariable("BROWSER", "true")
         Host = New MapWin()
         Plugin = New mwMmpTools()
         Host.LoadPlugin(Plugin)
