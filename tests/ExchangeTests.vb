@@ -86,6 +86,27 @@ Public Class ExchangeTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ConservationPlanTakesStartDateAndManureFromPlan()
+        Using F As New Farm
+            Farmstead(F)
+            File.WriteAllText(Path.ChangeExtension(F.ProjFile, ".mmp"), String.Format("MMP plan|[InitInfo]|StateAbbr|IN|[Operation]|StartPlnYr{0}StartPlnMo|2025{0}3|" &
+                "[Field]|Field{0}ID|4{0}F1|[ManureApp]|Field{0}CropYrNum|3{0}1|4{0}2|4{0}3", vbTab).Replace("|", vbLf))
+            Dim Xml As String = Path.Combine(F.Dir, "North", "North.consplan.xml")
+            Ui.File(Xml)
+            Ui.Button("OK")
+            F.Click("Conservation Plan to XML File")
+            Dim Doc As New XmlDocument
+            Doc.Load(Xml)
+            Dim Pracs = Doc.SelectNodes("//ConservationPlanningLandUnit[LandUnitNumber='F1']//PracticeInstance").Cast(Of XmlNode) _
+                .Select(Function(n) n("PracticeCode").InnerText & " " & n("PlannedDate").InnerText & " " & n("PlannedAmount").InnerText & " " & n("PracticeDisplay").InnerText)
+            Dim Ac As String = CStr(Cell(FieldsOf(F), "ACRES", 0)), Sp As String = CStr(Cell(FieldsOf(F), "SPRD_ACRE", 0))
+            Assert.Equal({"412   Waterway", "590 2025-03-01 " & Ac & " Nutrient Management", "633 2025-03-01 " & Sp & " Waste Utilization"}, Pracs.OrderBy(Function(s) s).ToArray())
+            Assert.Empty(Doc.SelectNodes("//ConservationPlanningLandUnit[LandUseCode='HQ']//PracticeInstance"))
+            Assert.Empty(Ui.Unanswered)
+        End Using
+    End Sub
+
     ''' <summary>The first point (long, lat) of a base64 WKB polygon, line or point.</summary>
     Private Shared Function WkbStart(ByVal B64 As String) As Double()
         Dim B() As Byte = Convert.FromBase64String(B64)
