@@ -106,8 +106,8 @@ Partial Public Class mwMmpTools
         If Not (PlanFileObj Is Nothing) Then
             ' Both year and month must be present. Otherwise YrMoDaDashSep stays empty and
             ' filled-in practices carry no planned date.
-            If Not PlanFileObj.Value("Operation", 0, "StartPlnYr") Is Nothing And _
-                        Not PlanFileObj.Value("Operation", 0, "StartPlnMo") Is Nothing Then
+            If Not IsDBNull(PlanFileObj.Value("Operation", 0, "StartPlnYr")) And _
+                        Not IsDBNull(PlanFileObj.Value("Operation", 0, "StartPlnMo")) Then
                 YrMoDaDashSep = PlanFileObj.Value("Operation", 0, "StartPlnYr") & "-"
                 ' A one-digit month is padded and the day is always "01", so month 3 gives
                 ' "YYYY-03-01".

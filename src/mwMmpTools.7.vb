@@ -422,7 +422,7 @@ Partial Public Class mwMmpTools
         For LayerIndex As Integer = 0 To LayerHandles.Length - 1
             inProjName = System.IO.Path.GetFileNameWithoutExtension(MapWinIntf.Layers(LayerHandles(LayerIndex)).FileName)
             ' Source files are looked up in the project folder, not in the layer's own folder. The
-            ' .dbf, .shp, .shx and .prj must all exist there, or File.Copy throws.
+            ' .dbf, .shp and .shx must all exist there, or File.Copy throws; a missing .prj is left out.
             inName = outProjDir & System.IO.Path.DirectorySeparatorChar & inProjName
             outName = DirTemp & System.IO.Path.DirectorySeparatorChar & outProjName & "_" & inProjName
             outName = DirTemp & System.IO.Path.DirectorySeparatorChar & System.IO.Path.GetFileName(outName).Replace("-", "_")
@@ -432,7 +432,7 @@ Partial Public Class mwMmpTools
                 File.Copy(inName & ".dbf", outName & ".dbf")
                 File.Copy(inName & ".shp", outName & ".shp")
                 File.Copy(inName & ".shx", outName & ".shx")
-                File.Copy(inName & ".prj", outName & ".prj")
+                If File.Exists(inName & ".prj") Then File.Copy(inName & ".prj", outName & ".prj")
             End If
             ' Only the copy in the temporary folder is edited. The project's own shapefiles are
             ' never written here.

@@ -90,18 +90,21 @@ Public Class ExchangeTests
     Public Sub ConservationPlanTakesStartDateAndManureFromPlan()
         Using F As New Farm
             Farmstead(F)
-            File.WriteAllText(Path.ChangeExtension(F.ProjFile, ".mmp"), String.Format("MMP plan|[InitInfo]|StateAbbr|IN|[Operation]|StartPlnYr{0}StartPlnMo|2025{0}3|" &
-                "[Field]|Field{0}ID|4{0}F1|[ManureApp]|Field{0}CropYrNum|3{0}1|4{0}2|4{0}3", vbTab).Replace("|", vbLf))
-            Dim Xml As String = Path.Combine(F.Dir, "North", "North.consplan.xml")
-            Ui.File(Xml)
-            Ui.Button("OK")
-            F.Click("Conservation Plan to XML File")
-            Dim Doc As New XmlDocument
-            Doc.Load(Xml)
-            Dim Pracs = Doc.SelectNodes("//ConservationPlanningLandUnit[LandUnitNumber='F1']//PracticeInstance").Cast(Of XmlNode) _
-                .Select(Function(n) n("PracticeCode").InnerText & " " & n("PlannedDate").InnerText & " " & n("PlannedAmount").InnerText & " " & n("PracticeDisplay").InnerText)
             Dim Ac As String = CStr(Cell(FieldsOf(F), "ACRES", 0)), Sp As String = CStr(Cell(FieldsOf(F), "SPRD_ACRE", 0))
-            Assert.Equal({"412   Waterway", "590 2025-03-01 " & Ac & " Nutrient Management", "633 2025-03-01 " & Sp & " Waste Utilization"}, Pracs.OrderBy(Function(s) s).ToArray())
+            Dim Doc As New XmlDocument
+            ' A plan without a start date gives no planned dates; one with a start date gives its first day.
+            For Each Start As String In {"", "2025-03-01"}
+                File.WriteAllText(Path.ChangeExtension(F.ProjFile, ".mmp"), String.Format("MMP plan|[InitInfo]|StateAbbr|IN|[Operation]|StartPlnYr{0}StartPlnMo|{1}|" &
+                    "[Field]|Field{0}ID|4{0}F1|[ManureApp]|Field{0}CropYrNum|3{0}1|4{0}2|4{0}3", vbTab, If(Start = "", vbTab, "2025" & vbTab & "3")).Replace("|", vbLf))
+                Dim Xml As String = Path.Combine(F.Dir, "North", "North" & Start & ".consplan.xml")
+                Ui.File(Xml)
+                Ui.Button("OK")
+                F.Click("Conservation Plan to XML File")
+                Doc.Load(Xml)
+                Dim Pracs = Doc.SelectNodes("//ConservationPlanningLandUnit[LandUnitNumber='F1']//PracticeInstance").Cast(Of XmlNode) _
+                    .Select(Function(n) n("PracticeCode").InnerText & " " & n("PlannedDate").InnerText & " " & n("PlannedAmount").InnerText & " " & n("PracticeDisplay").InnerText)
+                Assert.Equal({"412   Waterway", "590 " & Start & " " & Ac & " Nutrient Management", "633 " & Start & " " & Sp & " Waste Utilization"}, Pracs.OrderBy(Function(s) s).ToArray())
+            Next
             Assert.Empty(Doc.SelectNodes("//ConservationPlanningLandUnit[LandUseCode='HQ']//PracticeInstance"))
             Assert.Empty(Ui.Unanswered)
         End Using
@@ -216,7 +219,6 @@ Public Class ExchangeTests
         Using F As New Farm
             Farmstead(F, "Big-Farm")
             Colour(F)
-            FieldsOf(F).Projection = Utm16 ' the export copies each layer's .prj; the plug-in writes none for fields
             Dim Zip As String = Path.Combine(F.Dir, "Big-Farm", "Big-Farm.igis.zip")
             Check("fields", "Waterways")
             Ui.File(Zip)
@@ -224,7 +226,8 @@ Public Class ExchangeTests
             F.Click("Layers to iGIS Zip File")
             Assert.True(Ui.Seen.Any(Function(s) s.Contains("File successfully created.")), String.Join(" | ", Ui.Seen))
             Dim Dir As String = Unzip(Zip)
-            HasShapefile(Dir, "Big_Farm_fields")
+            ' The fields layer has no .prj and goes in without one.
+            Assert.True(File.Exists(Path.Combine(Dir, "Big_Farm_fields.shp")) And Not File.Exists(Path.Combine(Dir, "Big_Farm_fields.prj")))
             HasShapefile(Dir, "Big_Farm_Waterways")
             Dim Sf As New Shapefile
             Sf.Open(Path.Combine(Dir, "Big_Farm_fields.shp"))
@@ -239,6 +242,11 @@ Public Class ExchangeTests
         Using F As New Farm
             Farmstead(F)
             Colour(F)
+            ' A pond inside the field cuts a hole in it, which the long/lat copy keeps.
+            Ui.Input("Ponds")
+            F.Click("Feature Layer - Polygon")
+            Ui.Fill(Of NewFeatureForm)(Sub(x) x.FeatNameEdit.Text = "Pond")
+            F.Draw("Ponds", Box(500100, 4400050, 500200, 4400150))
             Check("fields", "Wells")
             Ui.Button("Yes")
             Ui.Button("OK")
@@ -248,6 +256,7 @@ Public Class ExchangeTests
             Dim Sf As New Shapefile
             Assert.True(Sf.Open(Path.Combine(Dir, "North_fields.shp")))
             Assert.InRange(Sf.Shape(0).Extents.xMin, -87.001, -86.999)
+            Assert.Equal(2, Sf.Shape(0).NumParts)
             Dim Legend As New XmlDocument
             Legend.Load(Path.Combine(Dir, "North_fields.legend"))
             Assert.Equal("ACRES", Legend.DocumentElement.GetAttribute("Attribute"))

@@ -112,6 +112,14 @@ Public Class FieldTests
             F.Draw("ponds", Square(499000, 4399000, 3000))
             Assert.Contains(Ui.Seen, Function(s) s.Contains("Shape would delete a field"))
             Assert.Equal(1, F.Shapes("ponds").NumShapes)
+            ' Each feature keeps the MWShapeID of its own setback.
+            Ui.Fill(Of NewFeatureForm)(Sub(d)
+                                           d.FeatNameEdit.Text = "Well 2"
+                                           d.SetbackEdit.Text = "100"
+                                       End Sub)
+            F.Draw("wells", "499000 4399000")
+            Assert.Equal(Cells(F.Shapes("setbacks"), "MWShapeID"), Cells(W, "SB_MWSHPID"))
+            Assert.Equal(2, Cells(W, "SB_MWSHPID").Distinct().Count())
         End Using
     End Sub
 

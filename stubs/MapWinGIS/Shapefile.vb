@@ -77,6 +77,14 @@ Namespace MapWinGIS
                         w.Write()
                     Next
                 End Using
+                ' With no shapes the writer leaves the headers' file length at 0; it is the 50 words of the header.
+                If Shapes.Count = 0 Then
+                    For Each Ext As String In {".shp", ".shx"}
+                        Using fs As New FileStream(Path.ChangeExtension(ShapefileName, Ext), FileMode.Open)
+                            fs.Position = 24 : fs.Write(New Byte() {0, 0, 0, 50}, 0, 4)
+                        End Using
+                    Next
+                End If
                 WritePrj(ShapefileName)
                 Dirty = False
                 Return True
@@ -199,12 +207,15 @@ Namespace MapWinGIS
             Return True
         End Function
 
-        ''' <summary>Inserts the shape object itself (not a copy) with a row of empty cells.</summary>
+        ''' <summary>Inserts the shape object itself (not a copy) with a row of empty cells (but MWShapeID).</summary>
         Public Function EditInsertShape(Shape As Shape, ByRef ShapeIndex As Integer) As Boolean
             If Shape Is Nothing Then Return False
             ShapeIndex = Math.Max(0, Math.Min(ShapeIndex, Shapes.Count))
             Shapes.Insert(ShapeIndex, Shape)
             Tbl.Rows.Insert(ShapeIndex, Tbl.NewRow())
+            ' A new row of a shapefile with an MWShapeID column gets one more than the largest ID there.
+            Dim IdCol As Integer = Tbl.Fields.FindIndex(Function(f) String.Equals(f.Name, "MWShapeID", StringComparison.OrdinalIgnoreCase))
+            If IdCol >= 0 Then Tbl.Rows(ShapeIndex)(IdCol) = Tbl.Coerce(IdCol, Enumerable.Range(0, Shapes.Count).Max(Function(r) CInt(Val(Tbl.CellValue(IdCol, r)))) + 1)
             Dirty = True
             Return True
         End Function

@@ -49,9 +49,6 @@ Namespace MapWinGeoProc
                 For s As Integer = 0 To InShapefile.NumShapes - 1
                     Dim shp As MapWinGIS.Shape = InShapefile.Shape(s), ns As New MapWinGIS.Shape
                     ns.Create(shp.ShapeType)
-                    For p As Integer = 0 To shp.NumParts - 1
-                        ns.InsertPart(shp.Part(p), p)
-                    Next
                     For i As Integer = 0 To shp.numPoints - 1
                         Dim pt As MapWinGIS.Point = shp.Point(i), np As New MapWinGIS.Point
                         Dim x As Double = pt.x, y As Double = pt.y
@@ -62,6 +59,10 @@ Namespace MapWinGeoProc
                         End If
                         np.x = x : np.y = y
                         ns.InsertPoint(np, i)
+                    Next
+                    ' Parts go in after the points, since InsertPoint moves the start of each later part.
+                    For p As Integer = 0 To shp.NumParts - 1
+                        ns.InsertPart(shp.Part(p), p)
                     Next
                     res.EditInsertShape(ns, s)
                     For f As Integer = 0 To InShapefile.NumFields - 1

@@ -125,6 +125,7 @@ Namespace MapWindow
                 p.Message(Message, Handled)
                 If Handled Then Exit For
             Next
+            Notify("layers")
         End Sub
 
         Public Sub SetViewExtents(ByVal xMin As Double, ByVal yMin As Double, ByVal xMax As Double, ByVal yMax As Double)
@@ -206,14 +207,15 @@ Namespace MapWindow
             End Get
         End Property
 
-        ''' <summary>The user clicks a menu item or toolbar button by key. Host items go to the plug-ins first (Handled stops them).</summary>
+        ''' <summary>The user clicks a menu item or toolbar button by key. Host items go to the plug-ins first (Handled stops them); the window then shows the layers afresh.</summary>
         Public Sub ClickItem(ByVal Key As String)
             Dim Handled As Boolean = False
             For Each p In PluginList.ToArray()
                 p.ItemClicked(Key, Handled)
-                If Handled Then Exit Sub
+                If Handled Then Exit For
             Next
-            If Array.IndexOf(HostItems, Key) >= 0 Then RunHostItem(Key)
+            Notify("layers")
+            If Not Handled AndAlso Array.IndexOf(HostItems, Key) >= 0 Then RunHostItem(Key)
         End Sub
 
         Private Sub RunHostItem(ByVal Key As String)
