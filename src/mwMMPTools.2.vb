@@ -269,9 +269,11 @@ ErrOut:
                     'Merge the multiple setback layer shapes.
                     SprdShape = ClipLayer.Shape(0)
                     For c As Integer = 1 To ClipLayer.NumShapes - 1
+                        ' A piece that cannot be merged is taken off on its own, so it still counts.
                         Try
-                            MapWinGeoProc.SpatialOperations.MergeShapes(SprdShape, ClipLayer.Shape(c), SprdShape)
+                            If Not MapWinGeoProc.SpatialOperations.MergeShapes(SprdShape, ClipLayer.Shape(c), SprdShape) Then SprdAcres = SprdAcres - MapWinGeoProc.Utils.Area(ClipLayer.Shape(c))
                         Catch
+                            SprdAcres = SprdAcres - MapWinGeoProc.Utils.Area(ClipLayer.Shape(c))
                         End Try
                     Next c
 

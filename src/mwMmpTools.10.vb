@@ -228,7 +228,8 @@ NextFldID:
         Dim CropBreak As MapWinGIS.ShapefileColorBreak
         Dim ColorName As Drawing.Color
         ' The first index is the plan year and the second is the group code. Index 0 is unused in
-        ' both. A true entry means that code occurs in that year.
+        ' both. A true entry means that code occurs in that year. It is sized to the plan's years
+        ' once they are read.
         Dim UsedCropGroupArray(10, 8) As Boolean
         Dim ClassifiedCategoryColor(7) As Drawing.Color
 
@@ -306,6 +307,7 @@ NextFldID:
             MaxYrs = CInt(PlanFileObj.Value("PlanInfo", 0, "PlanYears"))
 
             ReDim Preserve CropShpfileName(MaxYrs), CropShpfileObj(MaxYrs)
+            ReDim UsedCropGroupArray(MaxYrs, 8)
 
             For YrNum = 1 To MaxYrs
                 CropShpfileName(YrNum) = System.IO.Path.GetDirectoryName(MapWinIntf.Project.FileName) & _

@@ -295,9 +295,19 @@ Partial Public Class mwMmpTools
                         Dim m2 As Double = 0
                         If dy2 <> 0 Then m2 = (dx2) / (dy2)
                         Dim b2 As Double = y1n - m2 * x1n
-                        If m1 = m2 Then  ' lines are parallel, use the original point
-                            newVertices(i).x = x2o
-                            newVertices(i).y = y2o
+                        ' A line within a millimetre of vertical counts as vertical, and lines whose
+                        ' directions differ by under a microradian count as parallel.
+                        Dim Vert1 As Boolean = Math.Abs(dy1) < 0.001
+                        Dim Vert2 As Boolean = Math.Abs(dy2) < 0.001
+                        If (Vert1 And Vert2) Or (Not (Vert1 Or Vert2) AndAlso Math.Abs(Math.Atan(m1) - Math.Atan(m2)) < 0.000001) Then  ' lines are parallel, use the end of the previous offset line
+                            newVertices(i).x = x2p
+                            newVertices(i).y = y2p
+                        ElseIf Vert1 Then  ' previous offset line is vertical
+                            newVertices(i).x = x1p
+                            newVertices(i).y = (b2 + m2 * newVertices(i).x)
+                        ElseIf Vert2 Then  ' next offset line is vertical
+                            newVertices(i).x = x1n
+                            newVertices(i).y = (b1 + m1 * newVertices(i).x)
                         Else
                             newVertices(i).x = -(b1 - b2) / (m1 - m2)
                             newVertices(i).y = (b1 + m1 * newVertices(i).x)

@@ -300,7 +300,12 @@ Partial Public Class mwMmpTools
             System.IO.File.Delete(TempFolder)
             System.IO.Directory.CreateDirectory(TempFolder)
             FZip.RestoreDateTimeOnExtract = True
-            FZip.ExtractZip(OpenProjDialog.FileName, TempFolder, "")
+            Try
+                FZip.ExtractZip(OpenProjDialog.FileName, TempFolder, "")
+            Catch
+                System.IO.Directory.Delete(TempFolder, True)
+                Throw
+            End Try
 
             Dim UsgsZipSubDirs() As String = System.IO.Directory.GetDirectories(TempFolder)
             Dim PhotoCounter As Integer

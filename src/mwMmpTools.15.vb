@@ -213,15 +213,24 @@ Partial Public Class mwMmpTools
             ' Copies by zipping the source folder and extracting into the new one.
             ' CreateEmptyDirectories keeps empty subfolders, and RestoreDateTimeOnExtract keeps
             ' the original file times.
+            Dim NewFolderMade As Boolean = Not Directory.Exists(SaveDlg.FileName)
             Directory.CreateDirectory(SaveDlg.FileName)
-            ' The temporary zip is written inside the new folder and deleted once extraction ends.
-            ' Because it is built from the source folder, it is not part of its own contents.
+            ' The temporary zip is written inside the new folder and deleted once extraction ends,
+            ' or fails. Because it is built from the source folder, it is not part of its own
+            ' contents.
             Dim TempZip As String = SaveDlg.FileName & Path.DirectorySeparatorChar & "temp.zip"
             Zipper.CreateEmptyDirectories = True
-            Zipper.CreateZip(TempZip, Path.GetDirectoryName(OpenDlg.FileName), True, "")
-            Zipper.RestoreDateTimeOnExtract = True
-            Zipper.ExtractZip(TempZip, SaveDlg.FileName, "")
-            File.Delete(TempZip)
+            Try
+                Zipper.CreateZip(TempZip, Path.GetDirectoryName(OpenDlg.FileName), True, "")
+                Zipper.RestoreDateTimeOnExtract = True
+                Zipper.ExtractZip(TempZip, SaveDlg.FileName, "")
+                File.Delete(TempZip)
+            Catch ex As Exception
+                File.Delete(TempZip)
+                ' A folder made here is removed again, so no half-made copy is left.
+                If NewFolderMade Then Directory.Delete(SaveDlg.FileName, True)
+                MsgBox("Unable to duplicate project. Make sure none of the files in project folder are in use by other software." & vbCrLf & vbCrLf & ex.Message, MsgBoxStyle.Critical, MmpMenu)
+            End Try
         End If
     End Sub
 

@@ -247,6 +247,8 @@ Partial Public Class mwMmpTools
             tmpdata = HttpResponse.ReadLine()
             If tmpdata IsNot Nothing Then retdata += tmpdata + vbCrLf
         Loop
+        ' Closing the reader closes the response stream and frees the connection.
+        HttpResponse.Close()
         Return retdata
     End Function
 
@@ -273,7 +275,7 @@ Partial Public Class mwMmpTools
         If Not CrpXmlDoc.DocumentElement.HasChildNodes Then Exit Function
         For Ind = 0 To CrpXmlDoc.DocumentElement.ChildNodes.Count - 1
             CropDef = CrpXmlDoc.DocumentElement.ChildNodes(Ind)
-            If CropDef.Name = "CropDef" And GetXmlNodeText(FindXmlNode(CropDef, "ToMaxCrop")) = MaxCrop Then
+            If CropDef.Name = "CropDef" AndAlso Val(GetXmlNodeText(FindXmlNode(CropDef, "ToMaxCrop"))) = MaxCrop Then
                 If Nutrient = "N" Then
                     RemNodeName = "NRemoved"
                 ElseIf Nutrient = "P" Then
@@ -283,7 +285,7 @@ Partial Public Class mwMmpTools
                 Else
                     Exit For
                 End If
-                GetXmlCropRemovalRate = GetXmlNodeText(FindXmlNode(CropDef, RemNodeName))
+                GetXmlCropRemovalRate = Val(GetXmlNodeText(FindXmlNode(CropDef, RemNodeName)))
                 Exit For
             End If
         Next Ind

@@ -98,6 +98,7 @@ Partial Public Class mwMmpTools
                     ' export still runs without plan data.
                     If LCase(PlanFileObj.Value("InitInfo", 0, "StateAbbr")) <> LCase(ProjState) Then PlanFileObj = Nothing
                 Catch
+                    PlanFileObj = Nothing
                 End Try
             End If
         End If

@@ -142,9 +142,8 @@ Partial Public Class mwMmpTools
                 Do While Not GridMoveFrm.DoneClicked And Not GridMoveFrm.CancelClicked
                     Application.DoEvents()
                 Loop
-                ' Cancel exits through both Finally blocks, so the grid layer leaves the map but
-                ' grid_cells.shp stays on disk, and the next subdivide is refused by the
-                ' File.Exists check until that file is removed.
+                ' Cancel exits through both Finally blocks, so the grid layer leaves the map and
+                ' grid_cells.shp is deleted from disk.
                 If (GridMoveFrm.CancelClicked) Then Exit Function
             Finally
                 GridMoveFrm.Dispose()
@@ -188,6 +187,11 @@ Partial Public Class mwMmpTools
                     GridCellPt.x = pt_x
                     GridCellPt.y = pt_y - CellSpacing
                     GridCellShp.InsertPoint(GridCellPt, GridCellShp.numPoints)
+                    ' The fifth point repeats the first to close the ring.
+                    GridCellPt = New MapWinGIS.Point
+                    GridCellPt.x = pt_x
+                    GridCellPt.y = pt_y
+                    GridCellShp.InsertPoint(GridCellPt, GridCellShp.numPoints)
                     'add new grid cell to grid shapefile
                     GridShpF.EditInsertShape(GridCellShp, GridShpF.NumShapes)
                     GridShpF.EditCellValue(0, GridShpF.NumShapes - 1, 1)
@@ -226,7 +230,7 @@ Partial Public Class mwMmpTools
             'calculate acreage
             CalcAndLabelFields(3, True, False)
         Finally
-            'remove grid shapefile from MapWindow (but not disk)
+            'remove grid shapefile from MapWindow and disk
             DeleteLayer(GridLayer.Handle)
         End Try
         ' Only reached when no early exit occurred; every Exit Function above leaves Success
@@ -323,11 +327,10 @@ Partial Public Class mwMmpTools
             If ProjProjection = "" Then
                 Dim UtmZone As Integer
 
-                Dim AddyX, AddyY As Integer
-                ' Only the first point of the first shape chooses the UTM zone; it is converted to
-                ' integers before projecting to longitude/latitude.
-                AddyX = CInt(ImpFldShpF.Shape(0).Point(0).x)
-                AddyY = CInt(ImpFldShpF.Shape(0).Point(0).y)
+                Dim AddyX, AddyY As Double
+                ' Only the first point of the first shape chooses the UTM zone.
+                AddyX = ImpFldShpF.Shape(0).Point(0).x
+                AddyY = ImpFldShpF.Shape(0).Point(0).y
                 If (Not MapWinGeoProc.SpatialReference.ProjectPoint(AddyX, AddyY, InpProjection, LongLatProjection)) Then
                     ImpFldShpF.Close()
                     ErrMsg = "Unable to project shapfile. Try setting project's projection (see File | Settings)."

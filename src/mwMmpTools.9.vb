@@ -147,8 +147,8 @@ Partial Public Class mwMmpTools
                 ' This logic below assumes that if the project projection is empty,
                 ' that the import shapefile is in longlat.  Project the first point
                 ' to longlat to determine the UTM zone
-                Dim x As Integer = CType(ImportPracticesSHP.Shape(0).Point(0).x, Integer)
-                Dim y As Integer = CType(ImportPracticesSHP.Shape(0).Point(0).y, Integer)
+                Dim x As Double = ImportPracticesSHP.Shape(0).Point(0).x
+                Dim y As Double = ImportPracticesSHP.Shape(0).Point(0).y
                 If SpatialReference.ProjectPoint(x, y, SrcPrj, LongLatProjection) = False Then
                     ImportPracticesSHP.Close()
                     ErrMsg = "Unable to project shapfile. Try setting project's projection (see File | Settings)."
@@ -428,6 +428,7 @@ ExitImportPracticeShapefile:
             CType(1, Buffer_HoleTreatment), _
             CType(1, Buffer_CapStyle)) = False Then
 
+            DataManagement.DeleteShapefile(BufShpFileName)
             GoTo ExitClipAndAddSoils
         End If
 

@@ -517,7 +517,7 @@ Partial Public Class mwMmpTools
         Try
             Dim FlsExported, FtrsExported, PracExported As Integer
             If Not ExportGISDataToXML(SaveFileDialog.FileName, MMPApp, FlsExported, FtrsExported, PracExported, RetMsg) Then
-                MsgBox("Unable to export GIS data.", vbCritical, MmpMenu)
+                MsgBox("Unable to export GIS data." & vbCrLf & vbCrLf & RetMsg, vbCritical, MmpMenu)
             Else
                 MsgBox(SaveFileDialog.FileName & vbCrLf & vbCrLf & _
                        FlsExported & " fields exported" & vbCrLf & _

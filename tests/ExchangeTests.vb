@@ -20,7 +20,7 @@ Public Class ExchangeTests
         Using F As New Farm
             F.NewProject()
             Dim Src As String = MakeShp(Path.Combine(F.Dir, "imp.shp"), ShpfileType.SHP_POLYGON, LL, "FIELD_NAME,SUBFLD_NAM",
-                Box(-87.0, 39.75, -86.997, 39.752) & "|North|A", Box(-86.996, 39.75, -86.993, 39.752) & "||")
+                Box(-84.4, 39.75, -84.397, 39.752) & "|North|A", Box(-84.396, 39.75, -84.393, 39.752) & "||")
             Ui.File(Src)
             F.Click("Fields from Shapefile")
             Dim Sf As Shapefile = FieldsOf(F)
@@ -181,6 +181,12 @@ Public Class ExchangeTests
             Assert.Equal({"Waterway", "Diversion"}, Cells(Sf, "PRAC_NAME"))
             Assert.Equal({"412", "362"}, Cells(Sf, "PRAC_CODE"))
             Assert.Equal(500020.0, Sf.Shape(1).Point(0).x, 3)
+            ' With no project projection, long/lat practices go to the UTM zone of their first point (16, near 84 W).
+            F.Host.Project.ProjectProjection = ""
+            Ui.File(MakeShp(Path.Combine(F.Dir, "ll.shp"), ShpfileType.SHP_POLYLINE, LL, "PRAC_NAME,PRAC_CODE", "-84.4 39.75, -84.398 39.751|Terrace|600"))
+            Ui.Fill(Of ImportPracticesForm)(Sub(x) x.PracListBox.SetSelected(0, True))
+            F.Click("Practices from Shapefile")
+            Assert.InRange(F.Shapes("Waterways").Shape(2).Point(0).x, 700000, 750000)
             Assert.Empty(Ui.Unanswered)
         End Using
     End Sub

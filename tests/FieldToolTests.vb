@@ -211,6 +211,22 @@ Public Class FieldToolTests
             Assert.False(F.Host.Menus("SnapToAllLayers").Checked)
             Assert.Equal(-1, F.Handle("design_edge"))
         End Using
+        ' An edge that turns a corner, then runs on in a straight line through a vertex, gives unclipped strips that
+        ' follow it: the first runs 30.5 m wide along both sides.
+        Using F As Farm = FieldFarm()
+            Ui.Fill(Of PlotsDrawingForm)(Sub(d) d.PlotWidthEdit.Text = "100")
+            Ui.Fill(Of PlotsDrawEdgeForm)(Sub(d) F.Host.AddShape("500000 4400200, 500000 4400000, 500200 4400000, 500400 4400000"), "Next")
+            Ui.Fill(Of PlotsClippingForm)(Sub(d) d.ClipCheckBox.Checked = False)
+            Ui.Fill(Of PlotsExcludeForm)(Sub(d) Exit Sub, "Next")
+            Ui.Fill(Of PlotsDesignForm)(Sub(d)
+                                            d.RepsEdit.Text = "1"
+                                            d.TreatsEdit.Text = "1"
+                                        End Sub)
+            Ui.Fill(Of PlotsTreatmentsForm)(Sub(d) Exit Sub)
+            F.Click("Design Research Plots")
+            Assert.Empty(Ui.Unanswered)
+            Assert.Equal(200 * 30.48 + 400 * 30.48 - 30.48 * 30.48, MapWinGeoProc.Utils.Area(F.Shapes("plots").Shape(0)), 1)
+        End Using
     End Sub
 
     <Fact>

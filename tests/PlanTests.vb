@@ -117,6 +117,13 @@ Public Class PlanTests
             F.Click("Add MMP Crop Layers")
             Assert.Contains(Ui.Seen, Function(s) s.Contains("At least one crop shapefile already exists."))
         End Using
+        ' A plan of more than ten years gets a layer for each year.
+        Using F As Farm = FieldFarm()
+            WritePlan(F, Plan.Replace("PlanYears|2", "PlanYears|11").Replace("2{0}1{0}20{0}No", "2{0}11{0}20{0}Yes"))
+            Ui.Button("Yes")
+            F.Click("Add MMP Crop Layers")
+            Assert.Equal("Alfalfa", Cell(F.Shapes("MMP_2034_Crops"), "GROUP_NAME", 0))
+        End Using
     End Sub
 
     <Fact>

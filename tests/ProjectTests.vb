@@ -176,6 +176,12 @@ Public Class ProjectTests
             Assert.Equal("IN", Mmp(Path.Combine(Copy, "North.mwprj"), "State"))
             Assert.True(File.Exists(Path.Combine(Copy, "fields.shp")))
             Assert.False(File.Exists(Path.Combine(Copy, "temp.zip")))
+            ' A project file that cannot be read stops the copy with a message, and no half-made folder is left.
+            Process.Start("ln", "-s " & Path.Combine(F.Dir, "gone.jpg") & " " & Path.Combine(F.Dir, "North", "photo.jpg")).WaitForExit()
+            Ui.File(Prj) : Ui.File(Path.Combine(F.Dir, "Copy2")) : Ui.Button("Yes") : Ui.Button("OK")
+            F.Click("Duplicate a Project")
+            Assert.Contains(Ui.Seen, Function(s) s.Contains("Unable to duplicate project."))
+            Assert.False(Directory.Exists(Path.Combine(F.Dir, "Copy2")))
         End Using
     End Sub
 
