@@ -269,12 +269,13 @@ ErrOut:
                     'Merge the multiple setback layer shapes.
                     SprdShape = ClipLayer.Shape(0)
                     For c As Integer = 1 To ClipLayer.NumShapes - 1
-                        ' A piece that cannot be merged is taken off on its own, so it still counts.
+                        Dim Merged As Boolean = False
                         Try
-                            If Not MapWinGeoProc.SpatialOperations.MergeShapes(SprdShape, ClipLayer.Shape(c), SprdShape) Then SprdAcres = SprdAcres - MapWinGeoProc.Utils.Area(ClipLayer.Shape(c))
+                            Merged = MapWinGeoProc.SpatialOperations.MergeShapes(SprdShape, ClipLayer.Shape(c), SprdShape)
                         Catch
-                            SprdAcres = SprdAcres - MapWinGeoProc.Utils.Area(ClipLayer.Shape(c))
                         End Try
+                        ' A piece that cannot be merged is taken off on its own, so it still counts.
+                        If Not Merged Then SprdAcres = SprdAcres - MapWinGeoProc.Utils.Area(ClipLayer.Shape(c))
                     Next c
 
                     SprdAcres = SprdAcres - MapWinGeoProc.Utils.Area(SprdShape)
