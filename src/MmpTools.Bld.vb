@@ -5,8 +5,6 @@ Imports System
 Imports System.IO
 Imports MapWinGIS
 Imports MapWindow.Interfaces
-Imports MWLite = MapWinGeoProc.SpatialOperations
-Imports MWProjection = MapWinGeoProc.SpatialReference
 Imports System.Windows.Forms
 
 Partial Public Class mwMmpTools
@@ -27,8 +25,8 @@ Partial Public Class mwMmpTools
         Dim LayerName As String
         Dim NewFileName As String
         Dim TempDirName As String, TempFileName As String
-        Dim Field As Integer
-        Dim LegendFileName As String
+        Dim BrkNum As Integer
+        Dim ProjectedFileName As String
 
         Dim LayerFile As Shapefile = New Shapefile
         Dim CSFile As Shapefile = New Shapefile
@@ -41,16 +39,16 @@ Partial Public Class mwMmpTools
         Dim XmlAttr As System.Xml.XmlAttribute
         Dim XmlTitle As System.Xml.XmlAttribute
         Dim XmlValue As System.Xml.XmlAttribute
-        Dim XmlRed As System.Xml.XmlAttribute
+        Dim XmlColor As System.Xml.XmlAttribute
         Dim XmlColorTbl As System.Xml.XmlElement
 
-        Dim mwstate As String
+        Dim ProjPath As String
 
         Dim zipObj As ICSharpCode.SharpZipLib.Zip.FastZip
         zipObj = New ICSharpCode.SharpZipLib.Zip.FastZip
 
         CreateGISRoamFiles = False
-        mwstate = Path.GetDirectoryName(MapWinIntf.Project.FileName)
+        ProjPath = Path.GetDirectoryName(MapWinIntf.Project.FileName)
         Dim sProjectName As String = Path.GetFileNameWithoutExtension(MapWinIntf.Project.FileName)
         For Lg = 0 To LayerHandles.Length - 1
             LayerFile = MapWinIntf.Layers(LayerHandles(Lg)).GetObject()
@@ -58,7 +56,7 @@ Partial Public Class mwMmpTools
             LayerName = sProjectName & "_" & _
                 System.IO.Path.GetFileNameWithoutExtension(LayerFile.Filename)
 
-            NewFileName = mwstate & Path.DirectorySeparatorChar & LayerName
+            NewFileName = ProjPath & Path.DirectorySeparatorChar & LayerName
             Select Case MapWinIntf.Layers(LayerHandles(Lg)).LayerType
                 Case MapWindow.Interfaces.eLayerType.PointShapefile
                     NewFileName = NewFileName & ".point"
@@ -69,12 +67,12 @@ Partial Public Class mwMmpTools
             End Select
 
             'Project the shapefile to LongLat
-            If Not MWProjection.ProjectShapefile(MapWinIntf.Project.ProjectProjection, "+proj=longlat +ellps=WGS84 +datum=WGS84 +no_defs", _
+            If Not MapWinGeoProc.SpatialReference.ProjectShapefile(MapWinIntf.Project.ProjectProjection, "+proj=longlat +ellps=WGS84 +datum=WGS84 +no_defs", _
                                                  LayerFile, CSFile) Then
                 ErrMsg = MapWinIntf.Layers(LayerHandles(Lg)).FileName & "Unable to project shapefile."
                 Return False
             End If
-            LegendFileName = CSFile.Filename
+            ProjectedFileName = CSFile.Filename
             CSFile.Close()
             'rename the projected shapefile to the new file name
             TempDirName = System.IO.Path.GetTempFileName
@@ -86,10 +84,10 @@ Partial Public Class mwMmpTools
 
             ' The projected .shp, .shx, .dbf and .prj are renamed to LayerName so the zipped
             ' entries carry the export name rather than the temporary one.
-            File.Move(LegendFileName, TempFileName)
-            File.Move(Path.ChangeExtension(LegendFileName, ".shx"), Path.ChangeExtension(TempFileName, ".shx"))
-            File.Move(Path.ChangeExtension(LegendFileName, ".dbf"), Path.ChangeExtension(TempFileName, ".dbf"))
-            File.Move(Path.ChangeExtension(LegendFileName, ".prj"), Path.ChangeExtension(TempFileName, ".prj"))
+            File.Move(ProjectedFileName, TempFileName)
+            File.Move(Path.ChangeExtension(ProjectedFileName, ".shx"), Path.ChangeExtension(TempFileName, ".shx"))
+            File.Move(Path.ChangeExtension(ProjectedFileName, ".dbf"), Path.ChangeExtension(TempFileName, ".dbf"))
+            File.Move(Path.ChangeExtension(ProjectedFileName, ".prj"), Path.ChangeExtension(TempFileName, ".prj"))
 
             csc = MapWinIntf.Layers(LayerHandles(Lg)).ColoringScheme
             If Not (csc Is Nothing) Then
@@ -125,27 +123,27 @@ Partial Public Class mwMmpTools
                 XmlLegend = TempxmlDoc.CreateElement("Legend")
                 ' This runs NumBreaks + 1 times. With 3 breaks it writes 4 entries, and the last
                 ' has an empty title and colour 0,0,0,180.
-                For Field = 0 To csc.NumBreaks
+                For BrkNum = 0 To csc.NumBreaks
                     XmlEntry = TempxmlDoc.CreateElement("LegendEntry")
                     XmlTitle = TempxmlDoc.CreateAttribute("Title")
                     XmlValue = TempxmlDoc.CreateAttribute("DataVisible")
-                    XmlRed = TempxmlDoc.CreateAttribute("Color")
+                    XmlColor = TempxmlDoc.CreateAttribute("Color")
                     XmlValue.InnerText = "true"
-                    If Field < csc.NumBreaks Then
-                        XmlTitle.InnerText = CType(csc.ColorBreak(Field), ShapefileColorBreak).Caption
+                    If BrkNum < csc.NumBreaks Then
+                        XmlTitle.InnerText = csc.ColorBreak(BrkNum).Caption
                         ' FromOle turns the stored OLE colour into R, G and B. 180 is appended as
                         ' a fourth component to every entry.
-                        XmlRed.InnerText = Drawing.ColorTranslator.FromOle(CInt(CType(csc.ColorBreak(Field), ShapefileColorBreak).StartColor)).R & _
-                            "," & Drawing.ColorTranslator.FromOle(CInt(CType(csc.ColorBreak(Field), ShapefileColorBreak).StartColor)).G & _
-                            "," & Drawing.ColorTranslator.FromOle(CInt(CType(csc.ColorBreak(Field), ShapefileColorBreak).StartColor)).B & _
+                        XmlColor.InnerText = Drawing.ColorTranslator.FromOle(CInt(csc.ColorBreak(BrkNum).StartColor)).R & _
+                            "," & Drawing.ColorTranslator.FromOle(CInt(csc.ColorBreak(BrkNum).StartColor)).G & _
+                            "," & Drawing.ColorTranslator.FromOle(CInt(csc.ColorBreak(BrkNum).StartColor)).B & _
                             ",180"
                     Else
                         XmlTitle.InnerText = ""
-                        XmlRed.InnerText = "0,0,0,180"
+                        XmlColor.InnerText = "0,0,0,180"
                     End If
                     XmlEntry.Attributes.Append(XmlTitle)
                     XmlEntry.Attributes.Append(XmlValue)
-                    XmlEntry.Attributes.Append(XmlRed)
+                    XmlEntry.Attributes.Append(XmlColor)
                     XmlLegend.AppendChild(XmlEntry)
                 Next
                 TempxmlN.AppendChild(XmlLegend)
@@ -192,7 +190,7 @@ Partial Public Class mwMmpTools
         Dim Sl As Integer
         Dim i As Integer
         Dim SclInd As Integer
-        Dim mwstate As String
+        Dim ProjPath As String
         Dim FlX As Double, FlY As Double, newX As Double, newY As Double
         Dim j As Integer
 
@@ -230,13 +228,13 @@ Partial Public Class mwMmpTools
         newY = FlY
         ' Only the copies are projected, so FlX and FlY stay in project units for the DEM lookup
         ' below.
-        MWProjection.ProjectPoint(newX, newY, MapWinIntf.Project.ProjectProjection, LongLatProjection)
+        MapWinGeoProc.SpatialReference.ProjectPoint(newX, newY, MapWinIntf.Project.ProjectProjection, LongLatProjection)
         IrrFile.WriteLine("Latitude=" & Math.Round(newY, 4))
         IrrFile.WriteLine("Longitude=" & Math.Round(newX, 4))
 
         'Find the elevation value
-        mwstate = Path.GetDirectoryName(MapWinIntf.Project.FileName)
-        If DemFile.Open(mwstate & Path.DirectorySeparatorChar & "dem.asc", GridDataType.UnknownDataType, True, CType(12, GridFileType)) Then
+        ProjPath = Path.GetDirectoryName(MapWinIntf.Project.FileName)
+        If DemFile.Open(ProjPath & Path.DirectorySeparatorChar & "dem.asc", GridDataType.UnknownDataType, True, GridFileType.UseExtension) Then
             'Find i & j, the grid-coordinate indexes for the extents center
             i = CInt(Math.Truncate((FlX - DemFile.Header.XllCenter) / DemFile.Header.dX))
             j = CInt(Math.Truncate(((DemFile.Header.YllCenter + (DemFile.Header.NumberRows * DemFile.Header.dY)) - FlY) / DemFile.Header.dY))
@@ -295,8 +293,8 @@ Partial Public Class mwMmpTools
         ByRef ErrMsg As String) As Boolean
 
         Dim slyrF As New Shapefile, prtF As New Shapefile
-        Dim prtN As Integer, slyrN As Integer, FldLblFld As Integer, FldNamFld As Integer
-        Dim NewFldName As String, ProjPath As String, NewFldFile As String, NewFldSubName As String
+        Dim prtN As Integer, Ci As Integer, FldNameFld As Integer, SubFldNamFld As Integer
+        Dim NewFldName As String, ProjPath As String, SplitLineFile As String, NewFldSubName As String
         Dim InsertionSuccess As Boolean
 
         SplitFieldWithLine = False
@@ -308,34 +306,34 @@ Partial Public Class mwMmpTools
 
         ErrMsg = ""
 
-        FldLblFld = FindShpCol(FldShpF, "FIELD_NAME")
-        FldNamFld = FindShpCol(FldShpF, "SUBFLD_NAM")
-        If FldLblFld < 0 Or FldNamFld < 0 Then
+        FldNameFld = FindShpCol(FldShpF, "FIELD_NAME")
+        SubFldNamFld = FindShpCol(FldShpF, "SUBFLD_NAM")
+        If FldNameFld < 0 Or SubFldNamFld < 0 Then
             ErrMsg = "Project does not have a valid fields layer."
             Return False
         End If
 
         'Create a temporary layer of the field being split
         ProjPath = Path.GetDirectoryName(MapWinIntf.Project.FileName)
-        NewFldFile = ProjPath & Path.DirectorySeparatorChar & SplitFldLayer
+        SplitLineFile = ProjPath & Path.DirectorySeparatorChar & SplitFldLayer
         ' An existing split_line.shp is never overwritten, because the layer made from it is
         ' deleted afterwards.
-        If File.Exists(NewFldFile) Then
-            ErrMsg = NewFldFile & vbCrLf & vbCrLf & "'split_line' is already used by another file in project folder."
+        If File.Exists(SplitLineFile) Then
+            ErrMsg = SplitLineFile & vbCrLf & vbCrLf & "'split_line' is already used by another file in project folder."
             Return False
         End If
-        slyrF.CreateNew(NewFldFile, ShpfileType.SHP_POLYLINE)
+        slyrF.CreateNew(SplitLineFile, ShpfileType.SHP_POLYLINE)
         ' Saves the empty polyline file so it can be added as a layer.
         slyrF.StopEditingShapes(True, True)
         If MapWinIntf.Project.ProjectProjection <> "" Then slyrF.Projection = MapWinIntf.Project.ProjectProjection
         slyrF.Close()
 
-        Dim n As Layer = MapWinIntf.Layers.Add(NewFldFile)
-        n.Color = Drawing.Color.Red
-        n.LineOrPointSize = 1.0
-        n.Name = System.IO.Path.GetFileNameWithoutExtension(NewFldFile)
+        Dim SplitLayer As Layer = MapWinIntf.Layers.Add(SplitLineFile)
+        SplitLayer.Color = Drawing.Color.Red
+        SplitLayer.LineOrPointSize = 1.0
+        SplitLayer.Name = System.IO.Path.GetFileNameWithoutExtension(SplitLineFile)
         ' Moved to the top so the drawn line shows above the fields.
-        n.MoveTo(MapWinIntf.Layers.NumLayers - 1, 0)
+        SplitLayer.MoveTo(MapWinIntf.Layers.NumLayers - 1, 0)
 
         MapWinIntf.Toolbar.ButtonItem("AddShapeButton").Pressed = True
         Try
@@ -353,12 +351,12 @@ Partial Public Class mwMmpTools
                 SpltLineFrm.Dispose()
             End Try
 
-            slyrF = MapWinIntf.Layers(n.Handle).GetObject
+            slyrF = MapWinIntf.Layers(SplitLayer.Handle).GetObject
             If slyrF.NumShapes <> 1 Then
                 ErrMsg = "The split-line layer must have exactly one line."
                 Return False
             End If
-            If Not MWLite.ClipPolygonWithLine(FldShpF.Shape(FldShpNum), slyrF.Shape(0), prtF) Then
+            If Not MapWinGeoProc.SpatialOperations.ClipPolygonWithLine(FldShpF.Shape(FldShpNum), slyrF.Shape(0), prtF) Then
                 ErrMsg = "Unable to split field."
                 Return False
             End If
@@ -369,7 +367,7 @@ Partial Public Class mwMmpTools
         Finally
             ' The temporary split-line layer is removed on every exit path, including cancel and
             ' errors.
-            Me.DeleteLayer(n.Handle)
+            Me.DeleteLayer(SplitLayer.Handle)
         End Try
 
         MapWinIntf.Layers.CurrentLayer = GetFieldsHandle() 'Make the fields shapefile current
@@ -383,12 +381,12 @@ Partial Public Class mwMmpTools
 
             Dim ShapeNameForm As NewFieldForm = New NewFieldForm()
             Try
-                ShapeNameForm.FldNameEdit.MaxLength = 15
-                ShapeNameForm.FldSubNameEdit.MaxLength = 5
+                ShapeNameForm.FldNameEdit.MaxLength = MaxFieldNameLen
+                ShapeNameForm.FldSubNameEdit.MaxLength = MaxFieldSubnameLen
                 ShapeNameForm.MsgTitle = MmpMenu
                 ShapeNameForm.Text = "Edit Field" & prtN + 1 & "'s Name"
-                ShapeNameForm.FldNameEdit.Text = FldShpF.CellValue(FldLblFld, FldShpNum)
-                ShapeNameForm.FldSubNameEdit.Text = FldShpF.CellValue(FldNamFld, FldShpNum)
+                ShapeNameForm.FldNameEdit.Text = FldShpF.CellValue(FldNameFld, FldShpNum)
+                ShapeNameForm.FldSubNameEdit.Text = FldShpF.CellValue(SubFldNamFld, FldShpNum)
                 InsertionSuccess = False
                 ' Repeats until the name passes validation. Cancelling the dialog abandons the
                 ' whole split.
@@ -418,11 +416,11 @@ Partial Public Class mwMmpTools
             End Try
             ' All attributes are copied from the original first. The name columns are then
             ' overwritten, so the order of these steps matters.
-            For slyrN = 0 To FldShpF.NumFields - 1
-                FldShpF.EditCellValue(slyrN, FldShpF.NumShapes - 1, FldShpF.CellValue(slyrN, FldShpNum))
-            Next slyrN
-            FldShpF.EditCellValue(FldLblFld, FldShpF.NumShapes - 1, NewFldName)
-            FldShpF.EditCellValue(FldNamFld, FldShpF.NumShapes - 1, NewFldSubName)
+            For Ci = 0 To FldShpF.NumFields - 1
+                FldShpF.EditCellValue(Ci, FldShpF.NumShapes - 1, FldShpF.CellValue(Ci, FldShpNum))
+            Next Ci
+            FldShpF.EditCellValue(FldNameFld, FldShpF.NumShapes - 1, NewFldName)
+            FldShpF.EditCellValue(SubFldNamFld, FldShpF.NumShapes - 1, NewFldSubName)
             FldShpF.EditCellValue(FindShpCol(FldShpF, "FIELD_LBL"), FldShpF.NumShapes - 1, ToFieldLabel(NewFldName, NewFldSubName))
         Next
 
@@ -431,7 +429,7 @@ Partial Public Class mwMmpTools
         FldShpF.EditDeleteShape(FldShpNum)
         FldShpF.StopEditingShapes(True, True)
 
-        Call CalcAndLabelFields(3, True, False)
+        Call CalcAndLabelFields(CalcSoilsAlways, True, False)
 
         SplitFieldWithLine = True
     End Function

@@ -5,12 +5,6 @@ Imports MMP
 Partial Public Class mwMmpTools
     Implements IPlugin
 
-#Region "Variables and Constants"
-
-    'Source Data Projection State (two letter abbreviation), set when the track file is opened.
-
-#End Region
-
 #Region "Field Procedures"
 
     Private Function GetMmpFieldRowNum(ByVal MmpPlan As PlanFile, ByVal FldName As String, ByVal FldSubName As String) As Integer
@@ -90,12 +84,12 @@ Partial Public Class mwMmpTools
     Private Function ClipField(ByVal FldShpF As Shapefile, ByVal FldShpNum As Integer, ByVal CalcSoils As Integer) As Boolean
 
         '*** Used to clip a shape in a field shapefile.  FldShpF is the shapefile, FldShpNum
-        '*** is the shapenumber.  Set CalcSoils to 0 for no calcs, 2 to calc soils and watershed
-        '*** only if the clip shape has changed, 3 to always calc them.
+        '*** is the shapenumber.  Set CalcSoils to CalcSoilsNever for no calcs, CalcSoilsIfClipped to calc soils and
+        '*** watershed only if the clip shape has changed, CalcSoilsAlways to always calc them.
 
         Dim ClipShp As New Shapefile
         Dim ClipLayCol As Integer
-        Dim ClipLow As Integer, TempLayHandle As Integer
+        Dim SkipClip As Integer, LayNum As Integer
         Dim ShpC As Integer, ClipShpC As Integer
         Dim FldShape As Shape, ClipShpChanged As Boolean
 
@@ -118,13 +112,13 @@ Partial Public Class mwMmpTools
         Next ShpC
 
         '*** Clip the shape using any other polygon clip layers
-        For TempLayHandle = 0 To MapWinIntf.Layers.NumLayers - 1
+        For LayNum = 0 To MapWinIntf.Layers.NumLayers - 1
             ' The Fields layer is excluded. Only polygon layers with a FEAT_NAME or PRAC_NAME
             ' column take part.
-            If MapWinIntf.Layers.Item(MapWinIntf.Layers.GetHandle(TempLayHandle)).LayerType = eLayerType.PolygonShapefile _
-                    And MapWinIntf.Layers.GetHandle(TempLayHandle) <> GetFieldsHandle() Then
+            If MapWinIntf.Layers.Item(MapWinIntf.Layers.GetHandle(LayNum)).LayerType = eLayerType.PolygonShapefile _
+                    And MapWinIntf.Layers.GetHandle(LayNum) <> GetFieldsHandle() Then
 
-                ClipShp = MapWinIntf.Layers.Item(MapWinIntf.Layers.GetHandle(TempLayHandle)).GetObject
+                ClipShp = MapWinIntf.Layers.Item(MapWinIntf.Layers.GetHandle(LayNum)).GetObject
 
                 If FindShpCol(ClipShp, "FEAT_NAME") >= 0 Or FindShpCol(ClipShp, "PRAC_NAME") >= 0 Then
 
@@ -134,13 +128,13 @@ Partial Public Class mwMmpTools
                         ' A clip shape cuts the field when its layer has no CLIP_FLD column or its
                         ' CLIP_FLD is "C". Any other value leaves the field untouched.
                         If ClipLayCol < 0 Then
-                            ClipLow = 0
+                            SkipClip = 0
                         ElseIf ClipShp.CellValue(ClipLayCol, ClipShpC) = "C" Then
-                            ClipLow = 0
+                            SkipClip = 0
                         Else
-                            ClipLow = 1
+                            SkipClip = 1
                         End If
-                        If ClipLow = 0 Then
+                        If SkipClip = 0 Then
                             If (ShapeHasPoints(MapWinGeoProc.SpatialOperations.Intersection(FldShape, ClipShp.Shape(ClipShpC)))) Then
                                 FldShape = MapWinGeoProc.SpatialOperations.Difference(FldShape, ClipShp.Shape(ClipShpC))
                                 ClipShpChanged = True
@@ -152,7 +146,7 @@ Partial Public Class mwMmpTools
 
             End If
 
-        Next TempLayHandle
+        Next LayNum
 
         '*** Save the modified field shape and calc new stuff
         If ClipShpChanged Then
@@ -177,7 +171,7 @@ Partial Public Class mwMmpTools
         End If
 
         '*** Update the field soils
-        If (CalcSoils = 3) Or (CalcSoils = 2 And ClipShpChanged) Then
+        If (CalcSoils = CalcSoilsAlways) Or (CalcSoils = CalcSoilsIfClipped And ClipShpChanged) Then
             CalcFieldSoils(FldShpF, FldShpNum)
             CalcFieldWatershed(FldShpF, FldShpNum)
         End If
@@ -233,9 +227,9 @@ ErrOut:
 
         Dim SetbacksHandle As Integer
         Dim ClipLayer As New Shapefile, SetbackLayer As Shapefile
-        Dim SprdShape As Shape, SprdAcre As Integer, SprdAcreLbl As Integer, SprdAcres As Double
+        Dim SprdShape As Shape, SprdAcreFld As Integer, SprdLblFld As Integer, SprdAcres As Double
 
-        'Find any columns we need that are missing.
+        'Find the columns we need.
         FieldNameFld = FindShpCol(FldShpF, "FIELD_NAME") : SubFieldNameFld = FindShpCol(FldShpF, "SUBFLD_NAM")
         FieldLabelFld = FindShpCol(FldShpF, "FIELD_LBL")
         If FieldNameFld >= 0 And SubFieldNameFld >= 0 And FieldLabelFld >= 0 Then
@@ -244,16 +238,16 @@ ErrOut:
 
         AcresFld = FindShpCol(FldShpF, "ACRES")
         If AcresFld >= 0 Then
-            FldShpF.EditCellValue(AcresFld, FldShpNum, Math.Round(GetShapeSize(FldShpF, FldShpNum), 1))
+            FldShpF.EditCellValue(AcresFld, FldShpNum, Math.Round(GetShapeSize(FldShpF, FldShpNum), AcresDec))
             AcresLblFld = FindShpCol(FldShpF, "ACRES_LBL")
             If AcresLblFld >= 0 Then
                 ' The label is the rounded value with an "A" suffix, for example "12.3A".
-                FldShpF.EditCellValue(AcresLblFld, FldShpNum, FormatNumber(FldShpF.CellValue(AcresFld, FldShpNum), 1) & "A")
+                FldShpF.EditCellValue(AcresLblFld, FldShpNum, FormatNumber(FldShpF.CellValue(AcresFld, FldShpNum), AcresDec) & "A")
             End If
         End If
 
-        SprdAcre = FindShpCol(FldShpF, "SPRD_ACRE")
-        If SprdAcre >= 0 Then
+        SprdAcreFld = FindShpCol(FldShpF, "SPRD_ACRE")
+        If SprdAcreFld >= 0 Then
 
             SetbacksHandle = GetSetbacksHandle()
             If SetbacksHandle >= 0 Then
@@ -283,18 +277,18 @@ ErrOut:
                     If SprdAcres < 0 Then SprdAcres = 0
                 End If
                 ' Same square-metre-to-acre conversion as GetShapeSize, rounded to one decimal.
-                FldShpF.EditCellValue(SprdAcre, FldShpNum, Math.Round(SprdAcres * 10.76391 / 43560, 1))
+                FldShpF.EditCellValue(SprdAcreFld, FldShpNum, Math.Round(SprdAcres * 10.76391 / 43560, AcresDec))
 
             ElseIf AcresFld >= 0 Then
 
                 ' With no Setbacks layer, spreadable acres equal the already rounded ACRES value.
-                FldShpF.EditCellValue(SprdAcre, FldShpNum, FldShpF.CellValue(AcresFld, FldShpNum))
+                FldShpF.EditCellValue(SprdAcreFld, FldShpNum, FldShpF.CellValue(AcresFld, FldShpNum))
 
             End If
 
-            SprdAcreLbl = FindShpCol(FldShpF, "SPRD_LBL")
-            If SprdAcreLbl >= 0 Then
-                FldShpF.EditCellValue(SprdAcreLbl, FldShpNum, FormatNumber(FldShpF.CellValue(SprdAcre, FldShpNum), 1) & "A")
+            SprdLblFld = FindShpCol(FldShpF, "SPRD_LBL")
+            If SprdLblFld >= 0 Then
+                FldShpF.EditCellValue(SprdLblFld, FldShpNum, FormatNumber(FldShpF.CellValue(SprdAcreFld, FldShpNum), AcresDec) & "A")
             End If
         End If
 
@@ -302,7 +296,7 @@ ErrOut:
 
     Private Sub AddSetback(ByVal ShpF As Shapefile, ByVal ShpNum As Integer)
 
-        Dim FeatNameFld As Integer, ClipLow As Integer, SetbackLayerHandle As Integer, MWSHPID As Integer
+        Dim FeatNameFld As Integer, ClipFld As Integer, SetbackLayerHandle As Integer, MwShpIdFld As Integer
         Dim NewSetback As Shape, DistanceFld As Integer, DistLabelFld As Integer
         Dim SetbackShpF As Shapefile, NewShpIndex As Integer
 
@@ -310,24 +304,24 @@ ErrOut:
 
         DistanceFld = FindShpCol(ShpF, "SB_DIST")
         DistLabelFld = FindShpCol(ShpF, "SB_DST_LBL")
-        MWSHPID = FindShpCol(ShpF, "SB_MWSHPID")
+        MwShpIdFld = FindShpCol(ShpF, "SB_MWSHPID")
         ' All three setback columns must exist, or nothing is changed.
-        If DistanceFld < 0 Or DistLabelFld < 0 Or MWSHPID < 0 Then Exit Sub
+        If DistanceFld < 0 Or DistLabelFld < 0 Or MwShpIdFld < 0 Then Exit Sub
 
         FeatNameFld = FindShpCol(ShpF, "FEAT_NAME")
         If FeatNameFld < 0 Then FeatNameFld = FindShpCol(ShpF, "PRAC_NAME")
-        ClipLow = -1
+        ClipFld = -1
         If ShpF.ShapefileType = ShpfileType.SHP_POLYGON Then
-            ClipLow = FindShpCol(ShpF, "CLIP_FLD")
+            ClipFld = FindShpCol(ShpF, "CLIP_FLD")
         End If
 
         If ShpF.CellValue(DistanceFld, ShpNum) = 0 Then
             ShpF.EditCellValue(DistLabelFld, ShpNum, "")
-            ' Or and OrElse share precedence and are evaluated left to right. When ClipLow < 0 the
+            ' Or and OrElse share precedence and are evaluated left to right. When ClipFld < 0 the
             ' OrElse stops evaluation, so CellValue is never read with column -1. With a zero
             ' distance, only a polygon with a name column and CLIP_FLD = "N" goes on to get a
             ' setback.
-            If FeatNameFld < 0 Or ClipLow < 0 OrElse ShpF.CellValue(ClipLow, ShpNum) <> "N" Then GoTo ErrOut
+            If FeatNameFld < 0 Or ClipFld < 0 OrElse ShpF.CellValue(ClipFld, ShpNum) <> "N" Then GoTo ErrOut
         End If
         SetbackLayerHandle = GetSetbacksHandle()
         If SetbackLayerHandle < 0 Then GoTo ErrOut
@@ -340,8 +334,8 @@ ErrOut:
             ' SB_DIST is in feet and the buffer is in map metres. For example, 100 ft gives 30.48
             ' m.
             MapWinGeoProc.SpatialOperations.BufferShape(ShpF.Shape(ShpNum), ShpF.CellValue(DistanceFld, ShpNum) * 0.3048, NewSetback)
-            If FeatNameFld >= 0 And ClipLow >= 0 Then
-                If ShpF.CellValue(ClipLow, ShpNum) = "N" Then
+            If FeatNameFld >= 0 And ClipFld >= 0 Then
+                If ShpF.CellValue(ClipFld, ShpNum) = "N" Then
                     ' For "N" polygons the feature itself is joined to its buffer, so its area is
                     ' also kept out of the spreadable acres.
                     MapWinGeoProc.SpatialOperations.MergeShapes(NewSetback, ShpF.Shape(ShpNum), NewSetback)
@@ -354,7 +348,7 @@ ErrOut:
         SetbackShpF.EditInsertShape(NewSetback, NewShpIndex)
         ' Column 0 of the new setback row is stored in SB_MWSHPID, which links the feature to its
         ' setback shape.
-        ShpF.EditCellValue(MWSHPID, ShpNum, SetbackShpF.CellValue(0, NewShpIndex))
+        ShpF.EditCellValue(MwShpIdFld, ShpNum, SetbackShpF.CellValue(0, NewShpIndex))
         SetbackShpF.StopEditingShapes(True, True)
 
 ErrOut:
@@ -362,9 +356,9 @@ ErrOut:
 
     Private Sub CalcFieldSoils(ByVal ShpF As Shapefile, ByVal ShapeNum As Integer)
 
-        Dim CountyFld As Integer, ClipC As Integer, FldSoil As Shapefile
+        Dim CountyFld As Integer, ClipC As Integer, SoilsF As Shapefile
         Dim FldSoilClipFile As New Shapefile, SrchKey As String, SrchValue As Double, SoilsTbl As New Dictionary(Of String, Double)
-        Dim FldSoilArea As Double, AreaSum As Double, SoilsHandle As Integer
+        Dim FldSoilArea As Double, MaxArea As Double, SoilsHandle As Integer
         Dim SoilPct(3) As Integer, SoilNam(3) As Integer, SoilNamStr As String
         Dim CountyNum As Integer, MuidFld As Integer, MusymFld As Integer, AreaSymFld As Integer
 
@@ -375,22 +369,22 @@ ErrOut:
         ' All six soil columns must exist, or the field's soils are left unchanged. COUNTY is
         ' optional.
         If SoilNam(1) < 0 Or SoilNam(2) < 0 Or SoilNam(3) < 0 Or SoilPct(1) < 0 Or SoilPct(2) < 0 Or SoilPct(3) < 0 Then GoTo ErrOut
-        CountyFld = FindShpCol((ShpF), "COUNTY")
+        CountyFld = FindShpCol(ShpF, "COUNTY")
 
-        '*** Clip all the soil polygons to MmpPln.Field.Shape
-        FldSoil = MapWinIntf.Layers(SoilsHandle).GetObject
-        MusymFld = FindShpCol(FldSoil, "MUSYM")
+        '*** Clip all the soil polygons to the field shape
+        SoilsF = MapWinIntf.Layers(SoilsHandle).GetObject
+        MusymFld = FindShpCol(SoilsF, "MUSYM")
 
-        AreaSymFld = FindShpCol(FldSoil, "AREASYMBOL")
-        If AreaSymFld < 0 Then MuidFld = FindShpCol(FldSoil, "MUID")
-        MapWinGeoProc.SpatialOperations.ClipShapesWithPolygon(FldSoil, ShpF.Shape(ShapeNum), FldSoilClipFile, True, True)
+        AreaSymFld = FindShpCol(SoilsF, "AREASYMBOL")
+        If AreaSymFld < 0 Then MuidFld = FindShpCol(SoilsF, "MUID")
+        MapWinGeoProc.SpatialOperations.ClipShapesWithPolygon(SoilsF, ShpF.Shape(ShapeNum), FldSoilClipFile, True, True)
 
         For ClipC = 0 To FldSoilClipFile.NumShapes - 1
             If AreaSymFld >= 0 Then
                 ' The key is three characters starting at position 3 of AREASYMBOL plus MUSYM. For
                 ' example, "XX041" and "AbC" give "041AbC". The first three characters are read
                 ' back later as the county number.
-                SrchKey = (Mid(FldSoilClipFile.CellValue(AreaSymFld, ClipC), 3, 3) & FldSoilClipFile.CellValue(MusymFld, ClipC))
+                SrchKey = Mid(FldSoilClipFile.CellValue(AreaSymFld, ClipC), 3, 3) & FldSoilClipFile.CellValue(MusymFld, ClipC)
             Else
                 SrchKey = FldSoilClipFile.CellValue(MuidFld, ClipC)
             End If
@@ -410,19 +404,19 @@ ErrOut:
         ' 0.
         For c As Integer = 1 To 3
             SoilNamStr = ""
-            AreaSum = 0
+            MaxArea = 0
             For Each de As KeyValuePair(Of String, Double) In SoilsTbl
-                If de.Value > AreaSum Then
+                If de.Value > MaxArea Then
                     SoilNamStr = de.Key
-                    AreaSum = de.Value
+                    MaxArea = de.Value
                 End If
             Next
             ' A share that rounds to 0.0% is written with no soil name.
-            If Math.Round(AreaSum / FldSoilArea * 100, 1) = 0 Then
+            If Math.Round(MaxArea / FldSoilArea * 100, 1) = 0 Then
                 SoilNamStr = ""
             End If
             ShpF.EditCellValue(SoilNam(c), ShapeNum, SoilNamStr)
-            ShpF.EditCellValue(SoilPct(c), ShapeNum, Math.Round(AreaSum / FldSoilArea * 100, 1))
+            ShpF.EditCellValue(SoilPct(c), ShapeNum, Math.Round(MaxArea / FldSoilArea * 100, 1))
             SoilsTbl.Remove(SoilNamStr)
 
             '*** Calc the primary soil's FIPS code
@@ -480,20 +474,20 @@ ErrOut:
 
     Private Sub CalcFieldWatershed(ByVal ShpF As Shapefile, ByVal ShapeNum As Integer)
 
-        Dim WtrSheenFld As Shapefile, ClipC As Integer
+        Dim WtrshedF As Shapefile, ClipC As Integer
         Dim WtrshedClipFile As New Shapefile, SrchValue As Double, WtrshedTbl As New Dictionary(Of String, Double)
-        Dim AreaSum As Double, WtrSheenHandle As Integer
+        Dim MaxArea As Double, WtrshedHandle As Integer
         Dim HUC12Fld As Integer, Wtrshd As String, WtrshdFld As Integer
 
-        WtrSheenHandle = GetWatershedHandle()
-        If WtrSheenHandle < 0 Then Exit Sub
+        WtrshedHandle = GetWatershedHandle()
+        If WtrshedHandle < 0 Then Exit Sub
         WtrshdFld = FindShpCol(ShpF, "WTRSHD_HUC")
         If WtrshdFld < 0 Then GoTo ErrOut
 
-        '*** Clip all the watershed polygons to MmpPln.Field.Shape
-        WtrSheenFld = MapWinIntf.Layers(WtrSheenHandle).GetObject
-        HUC12Fld = FindShpCol(WtrSheenFld, "HUC_12")
-        MapWinGeoProc.SpatialOperations.ClipShapesWithPolygon(WtrSheenFld, ShpF.Shape(ShapeNum), WtrshedClipFile, True, True)
+        '*** Clip all the watershed polygons to the field shape
+        WtrshedF = MapWinIntf.Layers(WtrshedHandle).GetObject
+        HUC12Fld = FindShpCol(WtrshedF, "HUC_12")
+        MapWinGeoProc.SpatialOperations.ClipShapesWithPolygon(WtrshedF, ShpF.Shape(ShapeNum), WtrshedClipFile, True, True)
 
         For ClipC = 0 To WtrshedClipFile.NumShapes - 1
             ' The HUC_12 value with the largest total clipped area is chosen. With no overlap, an
@@ -507,11 +501,11 @@ ErrOut:
         Next ClipC
 
         Wtrshd = ""
-        AreaSum = 0
+        MaxArea = 0
         For Each de As KeyValuePair(Of String, Double) In WtrshedTbl
-            If de.Value > AreaSum Then
+            If de.Value > MaxArea Then
                 Wtrshd = de.Key
-                AreaSum = de.Value
+                MaxArea = de.Value
             End If
         Next
 
@@ -524,7 +518,7 @@ ErrOut:
     Private Function CalcDistance(ByVal DistShpF As Shapefile, ByVal DistShpNum As Integer, ByRef ErrMsg As String) As Boolean
         '*****************************************************************************
         '**Compute the distance to water and distance to storage lenth of the DistShp
-        '**and store it in the proper field on the DistFile.  If CalcDistance returns
+        '**and store it in the proper field on DistShpF.  If CalcDistance returns
         '**False, then ErrMsg may contain an error message describing why CalcDistance 
         '**returned False.
         '*****************************************************************************
@@ -553,7 +547,7 @@ ErrOut:
         If DistStorFld < 0 Then
             'Look for slope length field if water length field isn't found
             DistStorFld = FindShpCol(DistShpF, "SLOPE_LEN")
-            MinLen = 1
+            MinLen = MinMmpSlopeLen
             MaxLen = MaxMmpSlopeLen
         End If
         If DistStorFld >= 0 Then
@@ -572,8 +566,8 @@ ErrOut:
             If DistStorFld < 0 Then GoTo ErrOut
             ' Metres to miles, to two decimals. For example, 1609.344 m gives 1.00 mi. Values over
             ' 99 mi are rejected.
-            DistStor = Math.Round(DistStor / 0.3048 / 5280, 2)
-            If DistStor > 99.0 Then GoTo ErrOut
+            DistStor = Math.Round(DistStor / 0.3048 / 5280, MilesDec)
+            If DistStor > MaxMmpDistToStor Then GoTo ErrOut
             DistShpF.EditCellValue(DistStorFld, DistShpNum, DistStor)
             DistStorLblFld = FindShpCol(DistShpF, "DIST_LBL")
             If DistStorLblFld >= 0 Then

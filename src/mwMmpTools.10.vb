@@ -6,20 +6,17 @@ Imports System.IO
 Partial Public Class mwMmpTools
     Implements MapWindow.Interfaces.IPlugin
 
-#Region "Declarations"
-#End Region
-
     Private Function GenerateAndAddMmpManureAppLayers(ByRef ErrMsg As String) As Boolean
 
         Dim MmpManureAppLyr As Integer, ManureAppLyr As MapWindow.Interfaces.Layer
         Dim FldsLyrObj As MapWinGIS.Shapefile, FldLyrFldsMwShpIDCol As Integer
         Dim FldLyrFldNameCol As Integer, FldLyrSubFldNamCol As Integer
         Dim ManureAppShpfileName() As String
-        Dim ManureAppShpfileObj() As MapWinGIS.Shapefile, ManureAppMwShpIDCol As Integer
+        Dim ManureAppShpfileObj() As MapWinGIS.Shapefile, ManureAppFldShpIDCol As Integer
         Dim FldShp As MapWinGIS.Shape
         Dim RowNum As Integer
         Dim SetbacksLyrObj As MapWinGIS.Shapefile, SetbackNum As Integer
-        Dim p As Integer, s2 As Integer
+        Dim p As Integer, s As Integer
         Dim FldID As Integer
 
         Dim MmpObj As MMP.Application, PlanFileObj As MMP.PlanFile, PlanFileName As String
@@ -109,7 +106,7 @@ Partial Public Class mwMmpTools
             Next
             ' The column index is read from the year 1 file and used for every year, because each
             ' year's file gets the same columns in the same order.
-            ManureAppMwShpIDCol = FindShpCol(ManureAppShpfileObj(1), "FLD_SHPID")
+            ManureAppFldShpIDCol = FindShpCol(ManureAppShpfileObj(1), "FLD_SHPID")
 
             For FldID = 0 To GetNumFields() - 1
                 RowNum = GetMmpFieldRowNum(PlanFileObj, FldsLyrObj.CellValue(FldLyrFldNameCol, FldID), _
@@ -139,9 +136,9 @@ Partial Public Class mwMmpTools
                             If CDbl(PlanFileObj.Value("ManureApp", p, "CropYrNum").ToString) = YrNum Then
                                 ' New shapes are appended, so the row index equals the count
                                 ' before insertion.
-                                s2 = ManureAppShpfileObj(YrNum).NumShapes
-                                ManureAppShpfileObj(YrNum).EditInsertShape(FldShp, s2)
-                                ManureAppShpfileObj(YrNum).EditCellValue(ManureAppMwShpIDCol, s2, _
+                                s = ManureAppShpfileObj(YrNum).NumShapes
+                                ManureAppShpfileObj(YrNum).EditInsertShape(FldShp, s)
+                                ManureAppShpfileObj(YrNum).EditCellValue(ManureAppFldShpIDCol, s, _
                                         FldsLyrObj.CellValue(FldLyrFldsMwShpIDCol, FldID))
                                 GoTo NextYrNum
                             End If
@@ -209,7 +206,7 @@ NextFldID:
         Dim FldsLyrFldsMwShpIDCol As Integer, FldLyrFldLblCol As Integer
         Dim FldLyrFldNameCol As Integer, FldLyrSubFldNamCol As Integer
         Dim CropShpfileName() As String
-        Dim CropShpfileObj() As MapWinGIS.Shapefile, CropMwShpIDCol As Integer
+        Dim CropShpfileObj() As MapWinGIS.Shapefile, CropFldShpIDCol As Integer
         Dim CropFldLblCol As Integer, CropGroupCodeCol As Integer
         Dim CropGroupNameCol As Integer, CropDefCol As Integer
         Dim CropNameCol As Integer
@@ -226,7 +223,7 @@ NextFldID:
         Dim c As Integer, ClassifiedCategoryName(7) As String
         Dim CropScheme As MapWinGIS.ShapefileColorScheme
         Dim CropBreak As MapWinGIS.ShapefileColorBreak
-        Dim ColorName As Drawing.Color
+        Dim GroupColor As Drawing.Color
         ' The first index is the plan year and the second is the group code. Index 0 is unused in
         ' both. A true entry means that code occurs in that year. It is sized to the plan's years
         ' once they are read.
@@ -330,12 +327,12 @@ NextFldID:
                 AddShpCol(CropShpfileObj(YrNum), "GROUP_CODE", MapWinGIS.FieldType.INTEGER_FIELD, 2, 0)
                 ' The width is 12. The longest category name, "Grass-legume", is 12 characters, so
                 ' it fits.
-                AddShpCol(CropShpfileObj(YrNum), "GROUP_NAME", MapWinGIS.FieldType.STRING_FIELD, MaxWatershedHucLen, 0)
+                AddShpCol(CropShpfileObj(YrNum), "GROUP_NAME", MapWinGIS.FieldType.STRING_FIELD, 12, 0)
                 AddShpCol(CropShpfileObj(YrNum), "CROP_DEF", MapWinGIS.FieldType.INTEGER_FIELD, 4, 0)
                 AddShpCol(CropShpfileObj(YrNum), "CROP_NAME", MapWinGIS.FieldType.STRING_FIELD, 25, 0)
             Next
             ' All years share the column layout of year 1.
-            CropMwShpIDCol = FindShpCol(CropShpfileObj(1), "FLD_SHPID")
+            CropFldShpIDCol = FindShpCol(CropShpfileObj(1), "FLD_SHPID")
             CropFldLblCol = FindShpCol(CropShpfileObj(1), "FIELD_LBL")
             CropGroupCodeCol = FindShpCol(CropShpfileObj(1), "GROUP_CODE")
             CropGroupNameCol = FindShpCol(CropShpfileObj(1), "GROUP_NAME")
@@ -368,7 +365,7 @@ NextFldID:
                             ' matches, the shape stays with empty crop and group cells.
                             s = CropShpfileObj(YrNum).NumShapes
                             CropShpfileObj(YrNum).EditInsertShape(FldShp, s)
-                            CropShpfileObj(YrNum).EditCellValue(CropMwShpIDCol, s, _
+                            CropShpfileObj(YrNum).EditCellValue(CropFldShpIDCol, s, _
                                     FldsLyrObj.CellValue(FldsLyrFldsMwShpIDCol, FldID))
                             If FldLyrFldLblCol >= 0 Then
                                 CropShpfileObj(YrNum).EditCellValue(CropFldLblCol, s, _
@@ -466,10 +463,10 @@ NextFldID:
                         ' Start and end are the same value, so each break covers exactly one code.
                         CropBreak.StartValue = c
                         CropBreak.EndValue = c
-                        ColorName = ClassifiedCategoryColor(c - 1)
+                        GroupColor = ClassifiedCategoryColor(c - 1)
                         ' RGB packs R + G*256 + B*65536. For example, Navy (0, 0, 128) becomes
                         ' 8388608.
-                        CropBreak.StartColor = System.Convert.ToUInt32(RGB(ColorName.R, ColorName.G, ColorName.B))
+                        CropBreak.StartColor = System.Convert.ToUInt32(RGB(GroupColor.R, GroupColor.G, GroupColor.B))
                         CropBreak.EndColor = CropBreak.StartColor
                         CropScheme.Add(CropBreak)
                     End If

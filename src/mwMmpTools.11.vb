@@ -31,9 +31,9 @@ Partial Public Class mwMmpTools
 
         Dim fieldsShp As Shapefile = MapWinIntf.Layers.Item(GetFieldsHandle()).GetObject
         Dim fieldNameCol As Integer = FindShpCol(fieldsShp, "FIELD_NAME")
-        Dim subFieldId As Integer = FindShpCol(fieldsShp, "SUBFLD_NAM")
+        Dim subFieldNameCol As Integer = FindShpCol(fieldsShp, "SUBFLD_NAM")
 
-        If fieldNameCol < 0 Or subFieldId < 0 Then
+        If fieldNameCol < 0 Or subFieldNameCol < 0 Then
             ErrMsg = "Project does not have a valid fields layer."
             Exit Function
         End If
@@ -108,17 +108,17 @@ Partial Public Class mwMmpTools
         newFldLayer.MoveTo(MapWinIntf.Layers.NumLayers - 1, 0)  ' move to top
 
         ' if snapping to all layers, hide all shapefile layers except the fields layer and the design edge layer
-        Dim lyrHndl As Integer
+        Dim lyrPos As Integer
         Dim CurSnapToAllLayers As Boolean
         If SnapToLayers Then
             ' The current snap setting is saved so the Finally block can put it back.
             CurSnapToAllLayers = MapWinIntf.Menus.Item("SnapToAllLayers").Checked
             MapWinIntf.Menus.Item("SnapToAllLayers").Checked = True  ' turn snap on
-            For lyrHndl = 0 To MapWinIntf.Layers.NumLayers - 1
-                If LayerIsShapefile(MapWinIntf.Layers.GetHandle(lyrHndl)) Then
-                    If Not (MapWinIntf.Layers.GetHandle(lyrHndl) = GetFieldsHandle()) _
-                       And Not (MapWinIntf.Layers.GetHandle(lyrHndl) = newFldLayer.Handle) Then
-                        MapWinIntf.Layers.Item(MapWinIntf.Layers.GetHandle(lyrHndl)).Visible = False  ' turn off
+            For lyrPos = 0 To MapWinIntf.Layers.NumLayers - 1
+                If LayerIsShapefile(MapWinIntf.Layers.GetHandle(lyrPos)) Then
+                    If Not (MapWinIntf.Layers.GetHandle(lyrPos) = GetFieldsHandle()) _
+                       And Not (MapWinIntf.Layers.GetHandle(lyrPos) = newFldLayer.Handle) Then
+                        MapWinIntf.Layers.Item(MapWinIntf.Layers.GetHandle(lyrPos)).Visible = False  ' turn off
                     End If
                 End If
             Next
@@ -285,20 +285,20 @@ Partial Public Class mwMmpTools
                         ' Inner vertices go where the previous and next offset lines meet, found
                         ' from slope-intercept form, so corners stay joined instead of leaving
                         ' gaps or overlaps.
-                        Dim dy1 As Double = x2p - x1p
-                        Dim dx1 As Double = y2p - y1p
+                        Dim dx1 As Double = x2p - x1p
+                        Dim dy1 As Double = y2p - y1p
                         Dim m1 As Double = 0
-                        If dy1 <> 0 Then m1 = (dx1) / (dy1)
+                        If dx1 <> 0 Then m1 = (dy1) / (dx1)
                         Dim b1 As Double = y1p - m1 * x1p
-                        Dim dy2 As Double = x2n - x1n
-                        Dim dx2 As Double = y2n - y1n
+                        Dim dx2 As Double = x2n - x1n
+                        Dim dy2 As Double = y2n - y1n
                         Dim m2 As Double = 0
-                        If dy2 <> 0 Then m2 = (dx2) / (dy2)
+                        If dx2 <> 0 Then m2 = (dy2) / (dx2)
                         Dim b2 As Double = y1n - m2 * x1n
                         ' A line within a millimetre of vertical counts as vertical, and lines whose
                         ' directions differ by under a microradian count as parallel.
-                        Dim Vert1 As Boolean = Math.Abs(dy1) < 0.001
-                        Dim Vert2 As Boolean = Math.Abs(dy2) < 0.001
+                        Dim Vert1 As Boolean = Math.Abs(dx1) < 0.001
+                        Dim Vert2 As Boolean = Math.Abs(dx2) < 0.001
                         If (Vert1 And Vert2) Or (Not (Vert1 Or Vert2) AndAlso Math.Abs(Math.Atan(m1) - Math.Atan(m2)) < 0.000001) Then  ' lines are parallel, use the end of the previous offset line
                             newVertices(i).x = x2p
                             newVertices(i).y = y2p
@@ -461,9 +461,9 @@ Partial Public Class mwMmpTools
 
             ' assign reps and treatments to each plot
             Dim randomGen As New System.Random
-            Dim RepNumArray() As Integer = Nothing
+            Dim RandomKeyArray() As Integer = Nothing
             Dim TreatNumArray() As Integer = Nothing
-            Array.Resize(RepNumArray, NumTreats)
+            Array.Resize(RandomKeyArray, NumTreats)
             Array.Resize(TreatNumArray, NumTreats)
             ShpNum = -1
             Dim pRepNum As Integer = 0
@@ -490,13 +490,13 @@ Partial Public Class mwMmpTools
                     For i = 1 To NumTreats
                         ' A fresh random key for every treatment each rep. Sorting the treatment
                         ' numbers by these keys gives a random order of 1..NumTreats.
-                        RepNumArray(i - 1) = randomGen.Next
+                        RandomKeyArray(i - 1) = randomGen.Next
                         TreatNumArray(i - 1) = i
                     Next
                     ' The first rep keeps treatments in order 1..NumTreats unless random order was
                     ' requested for it.
                     If pRepNum > 1 Or FirstRepAtRandom Then
-                        Array.Sort(RepNumArray, TreatNumArray)
+                        Array.Sort(RandomKeyArray, TreatNumArray)
                     End If
                     pTreatNum = 1
                 End If

@@ -14,13 +14,6 @@ Partial Public Class mwMmpTools
     'with like commands, it makes things easier to find.
 
 
-    'Declare variables and constants
-
-
-    'Plugin directory
-
-    'MMP project state
-
     'MapWindow menu names
 
     ''' <summary>
@@ -106,9 +99,6 @@ Partial Public Class mwMmpTools
 
     'Custom toolbar names
     Private Const MmpFieldToolbar As String = "Field Tools"
-
-    'File extension for project-specific info that is saved
-
 
     'Initialize plugin
     Public Sub Initialize(ByVal MapWin As MapWindow.Interfaces.IMapWin, ByVal ParentHandle As Integer) Implements MapWindow.Interfaces.IPlugin.Initialize

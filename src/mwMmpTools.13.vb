@@ -4,10 +4,6 @@ Imports System.Xml
 Partial Public Class mwMmpTools
     Implements MapWindow.Interfaces.IPlugin
 
-#Region "Class variables"
-
-#End Region
-
 #Region "Project/shapefile handling"
     ''' <summary>
     ''' Writes ProjDir\&lt;dirname&gt;.mwprj, loads it, adds empty setbacks and fields layers, then
@@ -137,7 +133,7 @@ Partial Public Class mwMmpTools
         'Create the empty setbacks and fields shapefiles
         NewShpfile.CreateNew(ProjDir & System.IO.Path.DirectorySeparatorChar & "setbacks.shp", MapWinGIS.ShpfileType.SHP_POLYGON)
         AddShpCol(NewShpfile, "MWShapeID", MapWinGIS.FieldType.INTEGER_FIELD, 10, 0)
-        AddShpCol(NewShpfile, "SB_LBL", MapWinGIS.FieldType.STRING_FIELD, 20, 0)
+        AddShpCol(NewShpfile, "SB_LBL", MapWinGIS.FieldType.STRING_FIELD, MaxSbNameLen, 0)
         ' Commits the field definitions before closing, because the same Shapefile object is
         ' reused for fields.shp.
         NewShpfile.StopEditingShapes(True, True)
@@ -151,8 +147,8 @@ Partial Public Class mwMmpTools
         NewLayer.ShapeLayerFillTransparency = 0.2!
         NewShpfile.CreateNew(ProjDir & System.IO.Path.DirectorySeparatorChar & "fields.shp", MapWinGIS.ShpfileType.SHP_POLYGON)
         AddShpCol(NewShpfile, "MWShapeID", MapWinGIS.FieldType.INTEGER_FIELD, 10, 0)     'shape ID used by label file
-        AddShpCol(NewShpfile, "FIELD_NAME", MapWinGIS.FieldType.STRING_FIELD, 15, 0)
-        AddShpCol(NewShpfile, "SUBFLD_NAM", MapWinGIS.FieldType.STRING_FIELD, 5, 0)
+        AddShpCol(NewShpfile, "FIELD_NAME", MapWinGIS.FieldType.STRING_FIELD, MaxFieldNameLen, 0)
+        AddShpCol(NewShpfile, "SUBFLD_NAM", MapWinGIS.FieldType.STRING_FIELD, MaxFieldSubnameLen, 0)
         AddShpCol(NewShpfile, "FIELD_LBL", MapWinGIS.FieldType.STRING_FIELD, 23, 0)     'label for the field polygon
         AddShpCol(NewShpfile, "COUNTY", MapWinGIS.FieldType.STRING_FIELD, 5, 0)
         ' In dBase numeric columns the width counts the decimal point, so width 7 with 2 decimals
@@ -174,10 +170,10 @@ Partial Public Class mwMmpTools
         ' The width comes from MaxWatershedHucLen, so HUC values written here must be no longer
         ' than that constant.
         AddShpCol(NewShpfile, "WTRSHD_HUC", MapWinGIS.FieldType.STRING_FIELD, MaxWatershedHucLen, 0)
-        AddShpCol(NewShpfile, "FARM_NAME", MapWinGIS.FieldType.STRING_FIELD, 15, 0)
-        AddShpCol(NewShpfile, "FSA_FARM", MapWinGIS.FieldType.STRING_FIELD, 5, 0)
-        AddShpCol(NewShpfile, "FSA_TRACT", MapWinGIS.FieldType.STRING_FIELD, 10, 0)
-        AddShpCol(NewShpfile, "FSA_FIELD", MapWinGIS.FieldType.STRING_FIELD, 4, 0)
+        AddShpCol(NewShpfile, "FARM_NAME", MapWinGIS.FieldType.STRING_FIELD, MaxFarmNameLen, 0)
+        AddShpCol(NewShpfile, "FSA_FARM", MapWinGIS.FieldType.STRING_FIELD, MaxFsaFarmLen, 0)
+        AddShpCol(NewShpfile, "FSA_TRACT", MapWinGIS.FieldType.STRING_FIELD, MaxFsaTractLen, 0)
+        AddShpCol(NewShpfile, "FSA_FIELD", MapWinGIS.FieldType.STRING_FIELD, MaxFsaFieldLen, 0)
         ' NOTES width is MaxNotesLen, so longer notes cannot be stored in full.
         AddShpCol(NewShpfile, "NOTES", MapWinGIS.FieldType.STRING_FIELD, MaxNotesLen, 0)
         NewShpfile.StopEditingShapes(True, True)
@@ -232,7 +228,7 @@ Partial Public Class mwMmpTools
     ''' </summary>
     Private Function CreateProjectFromClipZip(ByVal ClipZipName As String, ByVal ProjDir As String, ByRef ErrMsg As String) As Boolean
         Dim i As Integer, FileNames() As String, FileName As String
-        Dim JpgFileName As String, ShortFieldName As String
+        Dim JpgFileName As String, BaseFileName As String
         Dim SoilFileName As String, WbdFileName As String, StateAbbr As String
         Dim DsvFileName As String, DemFileName As String, ReadmeFileName As String
         Dim TempFolder As String
@@ -289,33 +285,33 @@ Partial Public Class mwMmpTools
         '"nnnnnnnn_doqq.jpg" and the newer convention naming "DOQQyyyymmdd_iii_at_wwwxxx.jpg"
         If JpgFileName.Length > 9 AndAlso LCase(Mid(JpgFileName, JpgFileName.Length - 8, 9)) = "_doqq.jpg" Then
             'This is the old naming convention standard
-            ShortFieldName = Mid(JpgFileName, 1, JpgFileName.Length - 9)
-            ' ShortFieldName still holds the temp folder path here, so these are full paths;
+            BaseFileName = Mid(JpgFileName, 1, JpgFileName.Length - 9)
+            ' BaseFileName still holds the temp folder path here, so these are full paths;
             ' "...\12345678_doqq.jpg" gives "...\12345678_drg.jpg".
-            TopoFileName = ShortFieldName & "_drg.jpg"
-            SoilFileName = ShortFieldName & "_soils.shp"
-            WbdFileName = ShortFieldName & "_wbd.shp"
-            DemFileName = ShortFieldName & "_dem.asc"
-            DsvFileName = ShortFieldName & "_RUSLE2mosesdb.gdb"
-            ReadmeFileName = ShortFieldName & "_README.txt"
+            TopoFileName = BaseFileName & "_drg.jpg"
+            SoilFileName = BaseFileName & "_soils.shp"
+            WbdFileName = BaseFileName & "_wbd.shp"
+            DemFileName = BaseFileName & "_dem.asc"
+            DsvFileName = BaseFileName & "_RUSLE2mosesdb.gdb"
+            ReadmeFileName = BaseFileName & "_README.txt"
         Else
             ' Mid from position 5 drops the four-character "doqq" prefix the second scan matched
             ' in any case, so "DOQQabc.jpg" gives "abc" and the topo file becomes "drgabc.jpg" in
             ' the same folder.
-            ShortFieldName = Mid(System.IO.Path.GetFileNameWithoutExtension(JpgFileName), 5)
+            BaseFileName = Mid(System.IO.Path.GetFileNameWithoutExtension(JpgFileName), 5)
             'This is the new naming convention
             TopoFileName = System.IO.Path.GetDirectoryName(JpgFileName) & _
-            System.IO.Path.DirectorySeparatorChar & "drg" & ShortFieldName & ".jpg"
+            System.IO.Path.DirectorySeparatorChar & "drg" & BaseFileName & ".jpg"
             SoilFileName = System.IO.Path.GetDirectoryName(JpgFileName) & _
-            System.IO.Path.DirectorySeparatorChar & "soils" & ShortFieldName & ".shp"
+            System.IO.Path.DirectorySeparatorChar & "soils" & BaseFileName & ".shp"
             WbdFileName = System.IO.Path.GetDirectoryName(JpgFileName) & _
-            System.IO.Path.DirectorySeparatorChar & "wbd" & ShortFieldName & ".shp"
+            System.IO.Path.DirectorySeparatorChar & "wbd" & BaseFileName & ".shp"
             DemFileName = System.IO.Path.GetDirectoryName(JpgFileName) & _
-            System.IO.Path.DirectorySeparatorChar & "dem" & ShortFieldName & ".asc"
+            System.IO.Path.DirectorySeparatorChar & "dem" & BaseFileName & ".asc"
             DsvFileName = System.IO.Path.GetDirectoryName(JpgFileName) & _
-            System.IO.Path.DirectorySeparatorChar & "RUSLE2" & ShortFieldName & "_mosesdb.gdb"
+            System.IO.Path.DirectorySeparatorChar & "RUSLE2" & BaseFileName & "_mosesdb.gdb"
             ReadmeFileName = System.IO.Path.GetDirectoryName(JpgFileName) & _
-            System.IO.Path.DirectorySeparatorChar & "README" & ShortFieldName & ".txt"
+            System.IO.Path.DirectorySeparatorChar & "README" & BaseFileName & ".txt"
         End If
         'I need to know state Abbr in order to call Create Project.  This predates
         'having the state in the zip file name.  Check to see if there is a soils name,

@@ -30,18 +30,17 @@ Partial Public Class mwMmpTools
             ' rather than at some later collection.
             MMPObj = Nothing
             Call GC.Collect()
-            ' OkCancel (1) Or AbortRetryIgnore (2) makes 3, which is YesNoCancel, so the box shows
-            ' Yes/No/Cancel and only Yes goes on. No and Cancel both abort.
+            ' Only Yes goes on. No and Cancel both abort.
             If RegionName = "" AndAlso MsgBox("That state (" & StateAbbr & _
                 ") is not installed with MMP." & vbCrLf & vbCrLf & "Are you sure you want to proceed?", _
-                MsgBoxStyle.OkCancel Or MsgBoxStyle.AbortRetryIgnore Or _
+                MsgBoxStyle.YesNoCancel Or _
                 MsgBoxStyle.Question, MmpMenu) <> MsgBoxResult.Yes Then
                 Return ProjState
             End If
         Catch ex As Runtime.InteropServices.COMException
             If MsgBox("MMP is not installed and can't check if state (" & StateAbbr & _
                 ") is supported." & vbCrLf & vbCrLf & "Are you sure you want to proceed?", _
-                MsgBoxStyle.OkCancel Or MsgBoxStyle.AbortRetryIgnore Or _
+                MsgBoxStyle.YesNoCancel Or _
                 MsgBoxStyle.Question, MmpMenu) <> MsgBoxResult.Yes Then
                 Return ProjState
             End If
@@ -61,7 +60,7 @@ Partial Public Class mwMmpTools
             vbCrLf & vbCrLf & _
             "will be created in this new folder:" & vbCrLf & vbCrLf & _
             "  " & System.IO.Path.GetDirectoryName(ProjFileName) & vbCrLf & vbCrLf & _
-            "Is that what you want?", MsgBoxStyle.OkCancel Or MsgBoxStyle.AbortRetryIgnore Or _
+            "Is that what you want?", MsgBoxStyle.YesNoCancel Or _
             MsgBoxStyle.Question, MmpMenu) = MsgBoxResult.Yes
     End Function
 
@@ -238,10 +237,8 @@ Partial Public Class mwMmpTools
             Exit Sub
         End If
 
-        CalcAndLabelFields(3, True, False)
+        CalcAndLabelFields(CalcSoilsAlways, True, False)
 
-        If GetSoilsHandle() >= 0 Then
-        End If
     End Sub
 
 
@@ -253,42 +250,42 @@ Partial Public Class mwMmpTools
 
         Dim ProjDir As String = System.IO.Path.GetDirectoryName(MapWinIntf.Project.FileName)
 
-        Dim OpenProjDialog As New System.Windows.Forms.OpenFileDialog
-        OpenProjDialog.Title = "Select Aerial Photo"
-        OpenProjDialog.InitialDirectory = ProjDir
-        OpenProjDialog.Filter = "Common Image Formats" & _
+        Dim OpenPhotoDialog As New System.Windows.Forms.OpenFileDialog
+        OpenPhotoDialog.Title = "Select Aerial Photo"
+        OpenPhotoDialog.InitialDirectory = ProjDir
+        OpenPhotoDialog.Filter = "Common Image Formats" & _
                 "|*.jpg;*.tif;*.sid;*.zip" & _
                 "|JPEG Image (*.jpg)|*.jpg" & _
                 "|GeoTIFF Image (*.tif)|*.tif" & _
                 "|MrSID Image (*.sid)|*.sid" & _
                 "|Image from USGS Zip File (*.zip)|*.zip"
-        If OpenProjDialog.ShowDialog() <> Windows.Forms.DialogResult.OK Then
+        If OpenPhotoDialog.ShowDialog() <> Windows.Forms.DialogResult.OK Then
             Exit Sub
         End If
         'Does the user want to copy the photo to project's folder?
-        Dim BackupPhoto As String = ""
+        Dim PhotoFile As String = ""
 
         Dim FZip As New ICSharpCode.SharpZipLib.Zip.FastZip
         Dim UsgsSrcLayerFile As String
 
-        If LCase(System.IO.Path.GetExtension(OpenProjDialog.FileName)) <> ".zip" Then
+        If LCase(System.IO.Path.GetExtension(OpenPhotoDialog.FileName)) <> ".zip" Then
             ' The photo is added from its original location unless the user answers Yes to
             ' copying. Photos already in the project folder are never copied.
-            BackupPhoto = OpenProjDialog.FileName
+            PhotoFile = OpenPhotoDialog.FileName
 
-            If System.IO.Path.GetDirectoryName(OpenProjDialog.FileName) <> ProjDir Then
-                Dim QueryResponse As MsgBoxResult = MsgBox("Okay to copy photo into project folder?", MsgBoxStyle.OkCancel Or MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.Question, MmpMenu)
+            If System.IO.Path.GetDirectoryName(OpenPhotoDialog.FileName) <> ProjDir Then
+                Dim QueryResponse As MsgBoxResult = MsgBox("Okay to copy photo into project folder?", MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Question, MmpMenu)
                 If QueryResponse = MsgBoxResult.Cancel Then
                     Exit Sub
                 ElseIf QueryResponse = MsgBoxResult.Yes Then
-                    BackupPhoto = ProjDir & System.IO.Path.DirectorySeparatorChar & System.IO.Path.GetFileName(OpenProjDialog.FileName)
+                    PhotoFile = ProjDir & System.IO.Path.DirectorySeparatorChar & System.IO.Path.GetFileName(OpenPhotoDialog.FileName)
                     ' An existing file of the same name stops the command rather than being
                     ' overwritten.
-                    If System.IO.File.Exists(BackupPhoto) Then
-                        MsgBox(BackupPhoto & vbCrLf & vbCrLf & "File already exists in project folder.", MsgBoxStyle.Critical, MmpMenu)
+                    If System.IO.File.Exists(PhotoFile) Then
+                        MsgBox(PhotoFile & vbCrLf & vbCrLf & "File already exists in project folder.", MsgBoxStyle.Critical, MmpMenu)
                         Exit Sub
                     Else
-                        CopyLayerFiles(OpenProjDialog.FileName, BackupPhoto)
+                        CopyLayerFiles(OpenPhotoDialog.FileName, PhotoFile)
                     End If
                 End If
             End If
@@ -301,7 +298,7 @@ Partial Public Class mwMmpTools
             System.IO.Directory.CreateDirectory(TempFolder)
             FZip.RestoreDateTimeOnExtract = True
             Try
-                FZip.ExtractZip(OpenProjDialog.FileName, TempFolder, "")
+                FZip.ExtractZip(OpenPhotoDialog.FileName, TempFolder, "")
             Catch
                 System.IO.Directory.Delete(TempFolder, True)
                 Throw
@@ -319,25 +316,25 @@ Partial Public Class mwMmpTools
 
                 For Each UsgsSrcLayerFile In UsgsPhotoFilenames
                     If System.IO.Path.GetExtension(UsgsSrcLayerFile) = ".tif" Then
-                        BackupPhoto = ProjDir & System.IO.Path.DirectorySeparatorChar & "photo_usgs.tif"
+                        PhotoFile = ProjDir & System.IO.Path.DirectorySeparatorChar & "photo_usgs.tif"
                         PhotoCounter = 1
                         ' The name is never overwritten: photo_usgs.tif is tried first, then
                         ' photo_usgs_2.tif, photo_usgs_3.tif and so on until the name is free.
-                        Do While System.IO.File.Exists(BackupPhoto)
+                        Do While System.IO.File.Exists(PhotoFile)
                             PhotoCounter = PhotoCounter + 1
-                            BackupPhoto = ProjDir & System.IO.Path.DirectorySeparatorChar & "photo_usgs_" & PhotoCounter & ".tif"
+                            PhotoFile = ProjDir & System.IO.Path.DirectorySeparatorChar & "photo_usgs_" & PhotoCounter & ".tif"
                         Loop
-                        CopyLayerFiles(UsgsSrcLayerFile, BackupPhoto)
+                        CopyLayerFiles(UsgsSrcLayerFile, PhotoFile)
                         ValidUsgs = True
                         Exit For
                     ElseIf System.IO.Path.GetExtension(UsgsSrcLayerFile) = ".jpg" Then
-                        BackupPhoto = ProjDir & System.IO.Path.DirectorySeparatorChar & "photo_usgs.jpg"
+                        PhotoFile = ProjDir & System.IO.Path.DirectorySeparatorChar & "photo_usgs.jpg"
                         PhotoCounter = 1
-                        Do While System.IO.File.Exists(BackupPhoto)
+                        Do While System.IO.File.Exists(PhotoFile)
                             PhotoCounter = PhotoCounter + 1
-                            BackupPhoto = ProjDir & System.IO.Path.DirectorySeparatorChar & "photo_usgs_" & PhotoCounter & ".jpg"
+                            PhotoFile = ProjDir & System.IO.Path.DirectorySeparatorChar & "photo_usgs_" & PhotoCounter & ".jpg"
                         Loop
-                        CopyLayerFiles(UsgsSrcLayerFile, BackupPhoto)
+                        CopyLayerFiles(UsgsSrcLayerFile, PhotoFile)
                         ValidUsgs = True
                         Exit For
                     End If
@@ -348,7 +345,7 @@ Partial Public Class mwMmpTools
             ' not a photo was found.
             System.IO.Directory.Delete(TempFolder, True)
             If Not ValidUsgs Then
-                MsgBox(OpenProjDialog.FileName & vbCrLf & vbCrLf & "Does not appear to be a USGS zip file.", MsgBoxStyle.Critical, MmpMenu)
+                MsgBox(OpenPhotoDialog.FileName & vbCrLf & vbCrLf & "Does not appear to be a USGS zip file.", MsgBoxStyle.Critical, MmpMenu)
                 Exit Sub
             End If
         End If
@@ -356,7 +353,7 @@ Partial Public Class mwMmpTools
         ' Add photo
         Dim HavePhoto As Boolean = (GetPhotoHandle() >= 0)
 
-        Dim AddedPhoto As MapWindow.Interfaces.Layer = MapWinIntf.Layers.Add(BackupPhoto)
+        Dim AddedPhoto As MapWindow.Interfaces.Layer = MapWinIntf.Layers.Add(PhotoFile)
         AddedPhoto.MoveTo(0, 0)
 
         If HavePhoto Then
@@ -566,7 +563,7 @@ Partial Public Class mwMmpTools
         ' The project is still saved and the count shown when none were added.
         If NumAdded > 0 Then
             If UseNonSpread Then
-                Call CalcAndLabelFields(1, False, False)
+                Call CalcAndLabelFields(CalcSoilsNever, False, False)
             End If
             ' Labels go on the layer at the end of the list, so AddSoilFeatureLayer must leave its
             ' new layer last.

@@ -98,7 +98,7 @@ Partial Public Class mwMmpTools
                 SaveDlg.Title = "Enter Name for Irris Scheduler File"
                 SaveDlg.InitialDirectory = ProjDir
                 ' The suggested name is the field's FIELD_LBL value plus ".irr".
-                SaveDlg.FileName = CStr(FieldsShp.CellValue(LabelCol, ShapeIdx) & ".irr")
+                SaveDlg.FileName = FieldsShp.CellValue(LabelCol, ShapeIdx) & ".irr"
                 SaveDlg.Filter = "Irris Scheduler Data (*.irr)|*.irr"
                 SaveDlg.OverwritePrompt = True
                 If SaveDlg.ShowDialog() <> DialogResult.OK Then
@@ -362,10 +362,10 @@ Partial Public Class mwMmpTools
                 XMaxAttr = LabelDoc.CreateAttribute("xMax")
                 YMaxAttr = LabelDoc.CreateAttribute("yMax")
                 ' All four bounds are written as 0.
-                XMinAttr.InnerText = CStr(0)
-                YMinAttr.InnerText = CStr(0)
-                XMaxAttr.InnerText = CStr(0)
-                YMaxAttr.InnerText = CStr(0)
+                XMinAttr.InnerText = "0"
+                YMinAttr.InnerText = "0"
+                XMaxAttr.InnerText = "0"
+                YMaxAttr.InnerText = "0"
                 LabelsElem.Attributes.Append(XMinAttr)
                 LabelsElem.Attributes.Append(YMinAttr)
                 LabelsElem.Attributes.Append(XMaxAttr)

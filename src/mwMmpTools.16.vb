@@ -43,28 +43,18 @@ Partial Public Class mwMmpTools
         End If
         strIrrisVersion &= vbCrLf
 
-        Dim strHydTitle As String = ""
-        Dim strHydVersion As String = ""
-        Dim strHydLib As String = ""
-        Dim strHydRes As String = ""
-
-        Dim cr As String = vbCr & vbLf
-
-        MsgBox(Name & " - a plugin for MapWindow GIS that adds tools for:" & cr & _
-               cr & _
-               "  - Nutrient management planning with MMP" & cr & _
-               "  - Irrigation and nitrogen scheduling with Irris Scheduler" & cr & _
-               "  - Designing research plots" & cr & _
-               strHydTitle & cr & _
-               FileVersionInfo.GetVersionInfo(Me.GetType().Assembly.Location).LegalCopyright & cr & _
-               cr & _
-               Name & " plugin version:  " & Version & cr & _
-               Name & " plugin build date:  " & BuildDate & cr & _
-               cr & _
-               strHydVersion & _
-               strHydLib & _
-               strHydRes & _
-               "Other installed software that can be used with " & Name & ":" & vbCr & vbLf & _
+        MsgBox(Name & " - a plugin for MapWindow GIS that adds tools for:" & vbCrLf & _
+               vbCrLf & _
+               "  - Nutrient management planning with MMP" & vbCrLf & _
+               "  - Irrigation and nitrogen scheduling with Irris Scheduler" & vbCrLf & _
+               "  - Designing research plots" & vbCrLf & _
+               vbCrLf & _
+               FileVersionInfo.GetVersionInfo(Me.GetType().Assembly.Location).LegalCopyright & vbCrLf & _
+               vbCrLf & _
+               Name & " plugin version:  " & Version & vbCrLf & _
+               Name & " plugin build date:  " & BuildDate & vbCrLf & _
+               vbCrLf & _
+               "Other installed software that can be used with " & Name & ":" & vbCrLf & _
                strMmpVersion & _
                strIrrisVersion, MsgBoxStyle.Information, MmpMenu)
     End Sub
@@ -74,7 +64,7 @@ Partial Public Class mwMmpTools
     ''' attributes, then writes the attributes and labels.
     ''' </summary>
     Private Sub DoMessage(ByVal msg As String)
-        Dim strLbl As String = ""
+        Dim ErrMsg As String = ""
 
         ' With no project state set, every message is ignored.
         If ProjState = "" Then Exit Sub
@@ -83,24 +73,24 @@ Partial Public Class mwMmpTools
 
         If Mid(msg, 1, 16) = "ShapefileEditor:" Then
             Dim IsAdd As Boolean
-            Dim ShapeDescr As String
+            Dim LayerDescr As String
             ' A new-shape message ends with ": New Shape Added", which is 17 characters, so Mid
             ' from Length - 16 returns exactly that suffix. The text between the 16-character
             ' prefix and the suffix is the layer description. For "ShapefileEditor: Layer3: New
             ' Shape Added" (40 characters), Mid(msg, 17, 7) gives " Layer3".
             If Mid(msg, msg.Length - 16) = ": New Shape Added" Then
                 IsAdd = True
-                ShapeDescr = Trim(Mid(msg, 17, msg.Length - 33))
+                LayerDescr = Trim(Mid(msg, 17, msg.Length - 33))
             ElseIf Mid(msg, msg.Length - 14) = ": Shape Deleted" Then
                 IsAdd = False
-                ShapeDescr = Trim(Mid(msg, 17, msg.Length - 31))
+                LayerDescr = Trim(Mid(msg, 17, msg.Length - 31))
             Else
                 Exit Sub
             End If
-            If Mid(ShapeDescr, 1, 5) <> "Layer" Then Exit Sub
+            If Mid(LayerDescr, 1, 5) <> "Layer" Then Exit Sub
 
             ' The text after "Layer" must be the integer layer handle, or CInt throws.
-            Dim layerHandle As Integer = CInt(Mid(Trim(ShapeDescr), 6))
+            Dim layerHandle As Integer = CInt(Mid(LayerDescr, 6))
             Dim mwLayer As MapWindow.Interfaces.Layer = MapWinIntf.Layers.Item(layerHandle)
             Dim sf As MapWinGIS.Shapefile = mwLayer.GetObject
 
@@ -196,7 +186,7 @@ Partial Public Class mwMmpTools
                     ' is removed, and the user is never asked for a name.
                     If labelType = 1 Then
                         sf.StartEditingShapes()
-                        If Not ClipField(sf, sf.NumShapes - 1, 1) Then
+                        If Not ClipField(sf, sf.NumShapes - 1, CalcSoilsNever) Then
                             sf.EditDeleteShape(sf.NumShapes - 1)
                             sf.StopEditingShapes(True, True)
                             MsgBox("Field has no area due to overlapping shapes - field not added.", MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly, MmpMenu)
@@ -220,8 +210,8 @@ Partial Public Class mwMmpTools
                     If labelType = 1 Then
                         Dim newFieldForm As NewFieldForm = New NewFieldForm
                         Try
-                            newFieldForm.FldNameEdit.MaxLength = 15
-                            newFieldForm.FldSubNameEdit.MaxLength = 5
+                            newFieldForm.FldNameEdit.MaxLength = MaxFieldNameLen
+                            newFieldForm.FldSubNameEdit.MaxLength = MaxFieldSubnameLen
                             newFieldForm.MsgTitle = MmpMenu
 
                             Dim fldOkay As Boolean = False
@@ -252,7 +242,7 @@ Partial Public Class mwMmpTools
                     ElseIf labelType = 2 Then
                         Dim newFeatureForm As NewFeatureForm = New NewFeatureForm
                         Try
-                            newFeatureForm.FeatNameEdit.MaxLength = 20
+                            newFeatureForm.FeatNameEdit.MaxLength = MaxFeatNameLen
                             newFeatureForm.SetbackEdit.MaxLength = 4
                             newFeatureForm.MsgTitle = MmpMenu
                             newFeatureForm.StateFips = StateAbbrToFips(ProjState)
@@ -296,9 +286,9 @@ Partial Public Class mwMmpTools
                     ElseIf labelType = 3 Then
                         Dim newPracticeForm As NewPracticeForm = New NewPracticeForm
                         Try
-                            newPracticeForm.PracNameEdit.MaxLength = 30
+                            newPracticeForm.PracNameEdit.MaxLength = MaxPracNameLen
                             newPracticeForm.SetbackEdit.MaxLength = 4
-                            newPracticeForm.PracCodeEdit.MaxLength = 6
+                            newPracticeForm.PracCodeEdit.MaxLength = MaxPracCodeLen
                             newPracticeForm.MsgTitle = MmpMenu
                             newPracticeForm.StateFips = StateAbbrToFips(ProjState)
                             newPracticeForm.IsWaterCheckBox.Visible = isWaterCol >= 0
@@ -385,11 +375,11 @@ Partial Public Class mwMmpTools
                     Else
 
                         ' On failure editing is still open, so the shape is deleted before
-                        ' StopEditingShapes. strLbl is included in the message.
-                        If Not CalcDistance(sf, sf.NumShapes - 1, strLbl) Then
+                        ' StopEditingShapes. ErrMsg is included in the message.
+                        If Not CalcDistance(sf, sf.NumShapes - 1, ErrMsg) Then
                             sf.EditDeleteShape(sf.NumShapes - 1)
                             sf.StopEditingShapes(True, True)
-                            MsgBox(strLbl & vbCrLf & vbCrLf & "Unable to set distance for field.", MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly, MmpMenu)
+                            MsgBox(ErrMsg & vbCrLf & vbCrLf & "Unable to set distance for field.", MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly, MmpMenu)
                             Exit Sub
                         End If
 
@@ -401,22 +391,22 @@ Partial Public Class mwMmpTools
                             sf.EditCellValue(clipFieldCol, sf.NumShapes - 1, clipType)
                         End If
 
-                        Dim cellCol As Integer = FindShpCol(sf, "SB_DIST")
-                        If cellCol >= 0 Then
+                        Dim SbDistCol As Integer = FindShpCol(sf, "SB_DIST")
+                        If SbDistCol >= 0 Then
                             ' The setback distance is written to SB_DIST before AddSetback is
                             ' called for the shape.
-                            sf.EditCellValue(cellCol, sf.NumShapes - 1, StrToInt(setback))
+                            sf.EditCellValue(SbDistCol, sf.NumShapes - 1, StrToInt(setback))
                             AddSetback(sf, sf.NumShapes - 1)
                         End If
 
-                        Dim fldOp As Integer
-                        ' Clipping polygons pass fldOp 2; lines and non-clipping shapes pass 1.
+                        Dim CalcSoils As Integer
+                        ' Clipping polygons pass CalcSoilsIfClipped; lines and non-clipping shapes pass CalcSoilsNever.
                         If MapWinIntf.Layers.Item(layerHandle).LayerType = MapWindow.Interfaces.eLayerType.PolygonShapefile And clipType = "C" Then
-                            fldOp = 2
+                            CalcSoils = CalcSoilsIfClipped
                         Else
-                            fldOp = 1
+                            CalcSoils = CalcSoilsNever
                         End If
-                        CalcAndLabelFields(fldOp, False, False)
+                        CalcAndLabelFields(CalcSoils, False, False)
                     End If
 
                     ' MapWinGIS StopEditingShapes(True, True) applies the edits and also ends

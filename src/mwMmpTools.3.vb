@@ -18,7 +18,7 @@ Partial Public Class mwMmpTools
         Dim ClippedSoilsShpF As New MapWinGIS.Shapefile
         Dim SoilArea As New Dictionary(Of String, Double)
         Dim Ind As Integer
-        Dim FldCol_CombineName As Integer
+        Dim FldCol_SUBFLD_NAM As Integer
         Dim PartEndPos As Integer
         Dim PosNum As Integer
         Dim PartNum As Integer
@@ -27,26 +27,26 @@ Partial Public Class mwMmpTools
         Dim FldCol_AREASYMBOL As Integer
         Dim FldCol_MUID As Integer
         Dim AreaVal As Double
-        Dim FldHnd_Soils As Integer
+        Dim SoilsHandle As Integer
         Dim NewPartNum As Integer
         Dim NewPoint As MapWinGIS.Point
         Dim NewShape As MapWinGIS.Shape
 
         ErrMsg = ""
-        FldCol_CombineName = FindShpCol(FldShpF, "SUBFLD_NAM")
-        If FldCol_CombineName < 0 Then
+        FldCol_SUBFLD_NAM = FindShpCol(FldShpF, "SUBFLD_NAM")
+        If FldCol_SUBFLD_NAM < 0 Then
             ErrMsg = "Project does not have a valid fields layer."
             Exit Function
         End If
         ' A field that already has a subfield name is not split again.
-        If FldShpF.CellValue(FldCol_CombineName, FldShpNum) <> "" Then
+        If FldShpF.CellValue(FldCol_SUBFLD_NAM, FldShpNum) <> "" Then
             ErrMsg = "Field's subfield name must be blank to subdivide by soil."
             Exit Function
         End If
-        FldHnd_Soils = GetSoilsHandle()
+        SoilsHandle = GetSoilsHandle()
         ' Returns False with ErrMsg still blank when no soils layer is found.
-        If FldHnd_Soils < 0 Then Exit Function
-        SoilsShpF = MapWinIntf.Layers(FldHnd_Soils).GetObject
+        If SoilsHandle < 0 Then Exit Function
+        SoilsShpF = MapWinIntf.Layers(SoilsHandle).GetObject
         FldCol_MUSYM = FindShpCol(SoilsShpF, "MUSYM")
         FldCol_AREASYMBOL = FindShpCol(SoilsShpF, "AREASYMBOL")
         ' Without AREASYMBOL, MUID alone becomes the soil key.
@@ -90,7 +90,6 @@ Partial Public Class mwMmpTools
                         ' The first matching piece is used as it is, and later pieces with the
                         ' same key are merged into it.
                         If NewShape Is Nothing Then
-                            NewShape = New MapWinGIS.Shape
                             NewShape = ClippedSoilsShpF.Shape(Ind)
                         Else
                             SpatialOperations.MergeShapes(NewShape, ClippedSoilsShpF.Shape(Ind), NewShape)
@@ -108,7 +107,7 @@ Partial Public Class mwMmpTools
                 Next PosNum
                 ' Drops the first three characters of the key and keeps up to five more, e.g. key
                 ' "123AbC" becomes "AbC". MUID keys get the same slice.
-                FldShpF.EditCellValue(FldCol_CombineName, FldShpF.NumShapes - 1, Mid(SoilEntry.Key, 4, 5))
+                FldShpF.EditCellValue(FldCol_SUBFLD_NAM, FldShpF.NumShapes - 1, Mid(SoilEntry.Key, 4, 5))
             Next
         Else 'separate soils
             ' This mode counts clipped shapes, not parts, so a single clipped shape is rejected
@@ -144,7 +143,7 @@ Partial Public Class mwMmpTools
                     ' Subfield names run 1, 2, 3... over every part of every clipped shape, in
                     ' order.
                     PartNum = PartNum + 1
-                    FldShpF.EditCellValue(FldCol_CombineName, FldShpF.NumShapes - 1, PartNum)
+                    FldShpF.EditCellValue(FldCol_SUBFLD_NAM, FldShpF.NumShapes - 1, PartNum)
                 Next NewPartNum
             Next Ind
         End If
@@ -152,7 +151,7 @@ Partial Public Class mwMmpTools
         ' stays valid until here. Each new shape then moves down by one.
         FldShpF.EditDeleteShape(FldShpNum)
         FldShpF.StopEditingShapes(True, True, Nothing)
-        CalcAndLabelFields(3, True, False)
+        CalcAndLabelFields(CalcSoilsAlways, True, False)
         SubdivideFieldBySoil = True
     End Function
 
@@ -367,7 +366,7 @@ Partial Public Class mwMmpTools
         Dim xRemoveDuplicateLabels As XmlAttribute = xmlDoc.CreateAttribute("RemoveDuplicateLabels")
         Dim xxMin As XmlAttribute = xmlDoc.CreateAttribute("xMin")
         Dim xyMin As XmlAttribute = xmlDoc.CreateAttribute("yMin")
-        Dim yMax As XmlAttribute = xmlDoc.CreateAttribute("xMax")
+        Dim xxMax As XmlAttribute = xmlDoc.CreateAttribute("xMax")
         Dim xyMax As XmlAttribute = xmlDoc.CreateAttribute("yMax")
 
         xField.InnerText = FldNum
@@ -386,7 +385,7 @@ Partial Public Class mwMmpTools
         xRemoveDuplicateLabels.InnerText = False
         xxMin.InnerText = 0
         xyMin.InnerText = 0
-        yMax.InnerText = 0
+        xxMax.InnerText = 0
         xyMax.InnerText = 0
 
         xnLabels.Attributes.Append(xField)
@@ -405,7 +404,7 @@ Partial Public Class mwMmpTools
         xnLabels.Attributes.Append(xRemoveDuplicateLabels)
         xnLabels.Attributes.Append(xxMin)
         xnLabels.Attributes.Append(xyMin)
-        xnLabels.Attributes.Append(yMax)
+        xnLabels.Attributes.Append(xxMax)
         xnLabels.Attributes.Append(xyMax)
         Root.AppendChild(xnLabels)
 
@@ -588,8 +587,8 @@ Partial Public Class mwMmpTools
         Dim RetStr As String = ""
         Dim MmpNode As XmlNode = GetExtraXmlNode("PlanFile")
         If MmpNode Is Nothing OrElse MmpNode.InnerText = "" Then
-            Dim Tmp As String = Path.ChangeExtension(MapWinIntf.Project.FileName, ".mmp")
-            If File.Exists(Tmp) Then RetStr = Tmp
+            Dim DefPlanFile As String = Path.ChangeExtension(MapWinIntf.Project.FileName, ".mmp")
+            If File.Exists(DefPlanFile) Then RetStr = DefPlanFile
         Else
             RetStr = MmpNode.InnerText
         End If

@@ -16,10 +16,10 @@ Partial Public Class mwMmpTools
         Dim wkbType As Integer
         Dim numParts As Integer
         Dim iPart As Integer
-        Dim endPoint As Integer
-        Dim numPoints As Integer
-        Dim iPart2 As Integer
-        Dim ipoints As Integer
+        Dim numRingPoints As Integer
+        Dim numRings As Integer
+        Dim iRing As Integer
+        Dim iPoint As Integer
         Dim x As Double
         Dim y As Double
         Dim pt As MapWinGIS.Point
@@ -56,17 +56,15 @@ Partial Public Class mwMmpTools
                 WkbPos += 4
                 tmpShape = New MapWinGIS.ShapeClass
                 tmpShape.ShapeType = MapWinGIS.ShpfileType.SHP_POLYGON
-                ' Despite its name, numPoints holds the ring count here, and endPoint below holds
-                ' the point count of one ring.
-                numPoints = BitConverter.ToUInt32(WkbArr, WkbPos)
+                numRings = BitConverter.ToUInt32(WkbArr, WkbPos)
                 WkbPos += 4
-                For iPart2 = 1 To numPoints
+                For iRing = 1 To numRings
                     ' Each ring starts at the current point count, so rings stay contiguous in
                     ' point order.
-                    tmpShape.InsertPart(tmpShape.numPoints, iPart2 - 1)
-                    endPoint = BitConverter.ToUInt32(WkbArr, WkbPos)
+                    tmpShape.InsertPart(tmpShape.numPoints, iRing - 1)
+                    numRingPoints = BitConverter.ToUInt32(WkbArr, WkbPos)
                     WkbPos += 4
-                    For ipoints = 1 To endPoint
+                    For iPoint = 1 To numRingPoints
                         x = BitConverter.ToDouble(WkbArr, WkbPos)
                         WkbPos += 8
                         ' The zone comes from the longitude of the very first point only. Once
@@ -156,9 +154,9 @@ Partial Public Class mwMmpTools
                     x = SrcShape.Point(iPoint).x
                     y = SrcShape.Point(iPoint).y
                     MapWinGeoProc.SpatialReference.ProjectPoint(x, y, SrcProjection, LongLatProjection)
-                    Array.Copy(BitConverter.GetBytes(CDbl(x)), 0, WkbArr, WkbPos, 8)
+                    Array.Copy(BitConverter.GetBytes(x), 0, WkbArr, WkbPos, 8)
                     WkbPos += 8
-                    Array.Copy(BitConverter.GetBytes(CDbl(y)), 0, WkbArr, WkbPos, 8)
+                    Array.Copy(BitConverter.GetBytes(y), 0, WkbArr, WkbPos, 8)
                     WkbPos += 8
                 Next
             Next
@@ -240,10 +238,10 @@ Partial Public Class mwMmpTools
             Dim x As Double = SrcShape.Point(0).x
             Dim y As Double = SrcShape.Point(0).y
             MapWinGeoProc.SpatialReference.ProjectPoint(x, y, SrcProjection, LongLatProjection)
-            Array.Copy(BitConverter.GetBytes(CDbl(x)), 0, WkbArr, WkbPos, 8)
+            Array.Copy(BitConverter.GetBytes(x), 0, WkbArr, WkbPos, 8)
             WkbPos += 8
             ' This is the last field, so the position is not advanced.
-            Array.Copy(BitConverter.GetBytes(CDbl(y)), 0, WkbArr, WkbPos, 8)
+            Array.Copy(BitConverter.GetBytes(y), 0, WkbArr, WkbPos, 8)
 
             WkbStr = Convert.ToBase64String(WkbArr)
 
@@ -335,9 +333,9 @@ Partial Public Class mwMmpTools
                 Dim x As Double = SrcShape.Point(iPoint).x
                 Dim y As Double = SrcShape.Point(iPoint).y
                 MapWinGeoProc.SpatialReference.ProjectPoint(x, y, SrcProjection, LongLatProjection)
-                Array.Copy(BitConverter.GetBytes(CDbl(x)), 0, WkbArr, WkbPos, 8)
+                Array.Copy(BitConverter.GetBytes(x), 0, WkbArr, WkbPos, 8)
                 WkbPos += 8
-                Array.Copy(BitConverter.GetBytes(CDbl(y)), 0, WkbArr, WkbPos, 8)
+                Array.Copy(BitConverter.GetBytes(y), 0, WkbArr, WkbPos, 8)
                 WkbPos += 8
             Next
 

@@ -246,7 +246,7 @@ Partial Public Class mwMmpTools
                     ChildElem = FindXmlNode(OpElem, "ConsplanParticipantInformation")
                     If Not ChildElem Is Nothing Then
                         ' Names, addresses and towns are cut to 30 characters before trimming.
-                        XmlValue = Trim(Mid(GetXmlNodeText(FindXmlNode(ChildElem, "CommonCustomerName")), 1, 30))
+                        XmlValue = Trim(Mid(GetXmlNodeText(FindXmlNode(ChildElem, "CommonCustomerName")), 1, MaxMmpContactLen))
                         If XmlValue <> "" And IsDBNull(PlanFile.Value("Operation", 0, "Contact")) Then
                             PlanFile.Value("Operation", 0, "Contact") = XmlValue
                         End If
@@ -257,15 +257,15 @@ Partial Public Class mwMmpTools
                         ChildElem = FindXmlNode(ChildElem, "ConsplanParticipantAddress")
                     End If
                     If Not ChildElem Is Nothing Then
-                        XmlValue = Trim(Mid(GetXmlNodeText(FindXmlNode(ChildElem, "DeliveryAddressLine")), 1, 30))
+                        XmlValue = Trim(Mid(GetXmlNodeText(FindXmlNode(ChildElem, "DeliveryAddressLine")), 1, MaxMmpAddrLen))
                         If XmlValue <> "" And IsDBNull(PlanFile.Value("Operation", 0, "Address")) Then
                             PlanFile.Value("Operation", 0, "Address") = XmlValue
                         End If
-                        XmlValue = Trim(Mid(GetXmlNodeText(FindXmlNode(ChildElem, "CityName")), 1, 30))
+                        XmlValue = Trim(Mid(GetXmlNodeText(FindXmlNode(ChildElem, "CityName")), 1, MaxMmpTownLen))
                         If XmlValue <> "" And IsDBNull(PlanFile.Value("Operation", 0, "Town")) Then
                             PlanFile.Value("Operation", 0, "Town") = XmlValue
                         End If
-                        XmlValue = Trim(Mid(GetXmlNodeText(FindXmlNode(ChildElem, "StateAbbreviation")), 1, 2))
+                        XmlValue = Trim(Mid(GetXmlNodeText(FindXmlNode(ChildElem, "StateAbbreviation")), 1, MaxMmpStateLen))
                         If XmlValue <> "" And IsDBNull(PlanFile.Value("Operation", 0, "State")) Then
                             PlanFile.Value("Operation", 0, "State") = XmlValue
                         End If
@@ -274,7 +274,7 @@ Partial Public Class mwMmpTools
                         ' trailing hyphen and becomes "12345".
                         XmlValue = Trim(GetXmlNodeText(FindXmlNode(ChildElem, "ZipCode")) _
                                   & "-" & GetXmlNodeText(FindXmlNode(ChildElem, "ZipCodePlus4")))
-                        XmlValue = Trim(Mid(XmlValue, 1, 10))
+                        XmlValue = Trim(Mid(XmlValue, 1, MaxMmpZipLen))
                         If Mid(XmlValue, XmlValue.Length, 1) = "-" Then
                             XmlValue = Mid(XmlValue, 1, XmlValue.Length - 1)
                         End If

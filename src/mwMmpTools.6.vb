@@ -20,16 +20,16 @@ Partial Public Class mwMmpTools
         Dim ColTractNumber As Integer
         Dim ColCountyCode As Integer
         Dim ColSpraySysAcres As Integer
-        Dim TestShp As MapWinGIS.Shape
-        Dim TestStr As String
+        Dim BufferShp As MapWinGIS.Shape
+        Dim WkbStr As String
         Dim OnOrAdj As Boolean
         Dim WrittenFrmLuFile As Boolean
 
         Dim iLayer As Integer
         Dim PlanFileName As String
         Dim PlanFileObj As MMP.PlanFile = Nothing
-        Dim NextPracRowNum As Integer
-        Dim WroteLuField As Boolean
+        Dim MmpRow As Integer
+        Dim AmtIsPlanned As Boolean
         Dim LayLuSf As MapWinGIS.Shapefile
         Dim LayPracCodeCol As Integer
         Dim LayPracNameCol As Integer
@@ -66,13 +66,13 @@ Partial Public Class mwMmpTools
         Dim PlanNumNode As XmlElement
         Dim LuIdNode As XmlElement
         Dim PracInstsNode As XmlElement
-        Dim PrDispName As String
-        Dim AppDispName As String
+        Dim PrNarr As String
+        Dim PrNarrId As String
         Dim PrTyCodeNode As XmlElement
         Dim PrTyDispNode As XmlElement
 
         'Buffered practice shape, used to see if prac intersects within 10 feet of LU polygon
-        TestShp = New MapWinGIS.Shape
+        BufferShp = New MapWinGIS.Shape
 
         ' Stays False on any early exit. ErrMsg then explains why.
         ExportPracticesToXML = False
@@ -165,11 +165,11 @@ Partial Public Class mwMmpTools
             ' Real fields come from the shapefile. The extra last pass has no shape, acres, tract
             ' or county.
             If iLu < LuSf.NumShapes Then
-                TestStr = ""
-                ShapePolygonToWkb(LuSf.Shape(iLu), MapWinIntf.Project.ProjectProjection, TestStr)
+                WkbStr = ""
+                ShapePolygonToWkb(LuSf.Shape(iLu), MapWinIntf.Project.ProjectProjection, WkbStr)
                 ' If the shape cannot be converted, the WKB element is still written, but empty.
-                If Not (TestStr = "") Then
-                    TmpWkbNode.InnerText = TestStr
+                If Not (WkbStr = "") Then
+                    TmpWkbNode.InnerText = WkbStr
                 End If
                 If ColAcresNum >= 0 Then PlanAcresNode.InnerText = LuSf.CellValue(ColAcresNum, iLu)
                 ' The FSA field number takes precedence. Only when it is blank is the name and
@@ -236,9 +236,9 @@ Partial Public Class mwMmpTools
                                     ' several fields.
                                     If Not IsProdAreaPractice(LayLuSf.CellValue(LayPracCodeCol, iLayPrac)) Then
                                         'Buffer around practice to check for COMet practice record (avoids IA precision problem)
-                                        MapWinGeoProc.SpatialOperations.BufferShape(LayLuSf.Shape(iLayPrac), 3.048, TestShp)
+                                        MapWinGeoProc.SpatialOperations.BufferShape(LayLuSf.Shape(iLayPrac), 3.048, BufferShp)
                                         If ShapeHasPoints(MapWinGeoProc.SpatialOperations.Intersection( _
-                                            LuSf.Shape(iLu), TestShp)) Then
+                                            LuSf.Shape(iLu), BufferShp)) Then
                                             OnOrAdj = True
                                         End If
                                     End If
@@ -259,8 +259,8 @@ Partial Public Class mwMmpTools
                                     PrUOM = ""
                                     PrCode = ""
                                     PrName = ""
-                                    PrDispName = ""
-                                    AppDispName = ""
+                                    PrNarr = ""
+                                    PrNarrId = ""
                                     If LayAppAmtCol >= 0 AndAlso LayLuSf.CellValue(LayAppAmtCol, iLayPrac) <> "" Then
                                         ApAmt = LayLuSf.CellValue(LayAppAmtCol, iLayPrac)
                                     End If
@@ -269,7 +269,7 @@ Partial Public Class mwMmpTools
                                         ' Only an eight-character numeric value is read as
                                         ' YYYYMMDD and rewritten as YYYY-MM-DD. Other formats pass
                                         ' through unchanged.
-                                        If (ApDate.Length = 8) = True And StrToInt(ApDate) > 0 Then
+                                        If ApDate.Length = 8 And StrToInt(ApDate) > 0 Then
                                             ApDate = Mid(ApDate, 1, 4) & "-" & _
                                                 Mid(ApDate, 5, 2) & "-" & _
                                                 Mid(ApDate, 7, 2)
@@ -280,14 +280,14 @@ Partial Public Class mwMmpTools
                                     End If
                                     If LayPlanDateCol >= 0 AndAlso LayLuSf.CellValue(LayPlanDateCol, iLayPrac) <> "" Then
                                         PrDate = LayLuSf.CellValue(LayPlanDateCol, iLayPrac)
-                                        If (PrDate.Length = 8) = True And StrToInt(PrDate) > 0 Then
+                                        If PrDate.Length = 8 And StrToInt(PrDate) > 0 Then
                                             PrDate = Mid(PrDate, 1, 4) & "-" & _
                                                 Mid(PrDate, 5, 2) & "-" & _
                                                 Mid(PrDate, 7, 2)
                                         End If
                                     End If
                                     LayAmt = ""
-                                    WroteLuField = True
+                                    AmtIsPlanned = True
                                     ' For polygon layers the practice's own area, rounded to one
                                     ' decimal, is used as the amount. This holds even for codes
                                     ' 590 and 633, so those never set the flags below.
@@ -297,7 +297,7 @@ Partial Public Class mwMmpTools
                                         ' there is a planned date and no applied date. In every
                                         ' other case it becomes the applied amount.
                                         If Not (ApDate = "") Or PrDate = "" Then
-                                            WroteLuField = False
+                                            AmtIsPlanned = False
                                         End If
                                     ElseIf LayLuSf.CellValue(LayPracCodeCol, iLayPrac) = "590" And ColAcresNum >= 0 Then
                                         LayAmt = LuSf.CellValue(ColAcresNum, iLu)
@@ -309,7 +309,7 @@ Partial Public Class mwMmpTools
                                     ' An amount derived here replaces whatever APP_AMT or PLAN_AMT
                                     ' supplied.
                                     If LayAmt <> "" Then
-                                        If WroteLuField Then
+                                        If AmtIsPlanned Then
                                             PrAmt = LayAmt
                                             PrUOM = "ac"
                                         Else
@@ -320,7 +320,7 @@ Partial Public Class mwMmpTools
                                     PrCode = LayLuSf.CellValue(LayPracCodeCol, iLayPrac)
                                     PrName = LayLuSf.CellValue(LayPracNameCol, iLayPrac)
                                     'Create the practice node
-                                    PracNode = CreatePractice(StructDef, ApAmt, ApDate, ApUOM, PrAmt, PrDate, PrUOM, PrCode, PrName, PrDispName, AppDispName)
+                                    PracNode = CreatePractice(StructDef, ApAmt, ApDate, ApUOM, PrAmt, PrDate, PrUOM, PrCode, PrName, PrNarr, PrNarrId)
                                     PracInstsNode.AppendChild(PracNode)
                                 End If
                             Next
@@ -343,10 +343,10 @@ Partial Public Class mwMmpTools
                 ' The plan-file 633 needs a plan for this state, both name columns and a matching
                 ' Field row. At most one instance is added, because of the Exit For.
                 If Not WrittenAcres And Not (PlanFileObj Is Nothing) And ColFieldName >= 0 And ColSubFldName >= 0 Then
-                    NextPracRowNum = GetMmpFieldRowNum(PlanFileObj, LuSf.CellValue(ColFieldName, iLu), LuSf.CellValue(ColSubFldName, iLu))
-                    If NextPracRowNum >= 0 Then
+                    MmpRow = GetMmpFieldRowNum(PlanFileObj, LuSf.CellValue(ColFieldName, iLu), LuSf.CellValue(ColSubFldName, iLu))
+                    If MmpRow >= 0 Then
                         For iCnt = 0 To PlanFileObj.RowCount("ManureApp") - 1
-                            If PlanFileObj.Value("Field", NextPracRowNum, "Field") = _
+                            If PlanFileObj.Value("Field", MmpRow, "Field") = _
                                         PlanFileObj.Value("ManureApp", iCnt, "Field") Then
                                 If ColSpraySysAcres >= 0 Then
                                     PrAmt = LuSf.CellValue(ColSpraySysAcres, iLu)

@@ -16,9 +16,9 @@ Partial Public Class mwMmpTools
                                         ByRef NumExpPracs As Integer, ByRef ErrMsg As String) As Boolean
 
         Dim CountyCol, ClipFieldCol, FieldNameCol, SubfieldNameCol, FieldAreaCol, SpreadAreaCol, IsWaterCol As Integer
-        Dim FieldNum, ResultInt As Integer
+        Dim FieldNum, NameCol As Integer
         Dim ResultStr As String
-        Dim FieldType As MapWindow.Interfaces.eLayerType
+        Dim LyrType As MapWindow.Interfaces.eLayerType
         Dim WatershedHUCCol As Integer
         Dim CodeCol As Integer
         Dim SetbackCol As Integer
@@ -229,8 +229,8 @@ Partial Public Class mwMmpTools
             If IsFeatureLayer(LayerHandle) Then
 
                 shpFile = CType(MapWinIntf.Layers(LayerHandle).GetObject, MapWinGIS.Shapefile)
-                FieldType = MapWinIntf.Layers(LayerHandle).LayerType
-                ResultInt = FindShpCol(shpFile, "FEAT_NAME")
+                LyrType = MapWinIntf.Layers(LayerHandle).LayerType
+                NameCol = FindShpCol(shpFile, "FEAT_NAME")
                 ' In this loop CodeCol holds the setback distance column. In the practice loop
                 ' below it holds the practice code.
                 CodeCol = FindShpCol(shpFile, "SB_DIST")
@@ -245,7 +245,7 @@ Partial Public Class mwMmpTools
 
                     'Save the feature name
                     XmlNe_F_Tmp = XmlDoc.CreateElement("Name")
-                    ResultStr = shpFile.CellValue(ResultInt, j)
+                    ResultStr = shpFile.CellValue(NameCol, j)
                     If ResultStr <> "" Then XmlNe_F_Tmp.InnerText = ResultStr
                     XmlNe_GF_Gfeat.AppendChild(XmlNe_F_Tmp)
 
@@ -283,11 +283,11 @@ Partial Public Class mwMmpTools
                     ResultStr = ""
                     ' Layer types other than polygon, point or line produce an empty shape
                     ' element.
-                    If FieldType = MapWindow.Interfaces.eLayerType.PolygonShapefile Then
+                    If LyrType = MapWindow.Interfaces.eLayerType.PolygonShapefile Then
                         ShapePolygonToWkb(shpFile.Shape(j), MapWinIntf.Project.ProjectProjection, ResultStr)
-                    ElseIf FieldType = MapWindow.Interfaces.eLayerType.PointShapefile Then
+                    ElseIf LyrType = MapWindow.Interfaces.eLayerType.PointShapefile Then
                         ShapePointToWkb(shpFile.Shape(j), MapWinIntf.Project.ProjectProjection, ResultStr)
-                    ElseIf FieldType = MapWindow.Interfaces.eLayerType.LineShapefile Then
+                    ElseIf LyrType = MapWindow.Interfaces.eLayerType.LineShapefile Then
                         ShapeLineToWkb(shpFile.Shape(j), MapWinIntf.Project.ProjectProjection, ResultStr)
                     End If
                     If ResultStr <> "" Then XmlNe_F_Tmp.InnerText = ResultStr
@@ -308,8 +308,8 @@ Partial Public Class mwMmpTools
             If IsPracticeLayer(LayerHandle) Then
 
                 shpFile = CType(MapWinIntf.Layers(LayerHandle).GetObject, MapWinGIS.Shapefile)
-                FieldType = MapWinIntf.Layers(LayerHandle).LayerType
-                ResultInt = FindShpCol(shpFile, "PRAC_NAME")
+                LyrType = MapWinIntf.Layers(LayerHandle).LayerType
+                NameCol = FindShpCol(shpFile, "PRAC_NAME")
                 CodeCol = FindShpCol(shpFile, "PRAC_CODE")
                 SetbackCol = FindShpCol(shpFile, "SB_DIST")
                 IsWaterCol = FindShpCol(shpFile, "IS_WATER")
@@ -323,7 +323,7 @@ Partial Public Class mwMmpTools
 
                     'Save the Practice name
                     XmlNe_F_Tmp = XmlDoc.CreateElement("Name")
-                    ResultStr = shpFile.CellValue(ResultInt, j)
+                    ResultStr = shpFile.CellValue(NameCol, j)
                     If ResultStr <> "" Then XmlNe_F_Tmp.InnerText = ResultStr
                     XmlNe_Pr_Prac.AppendChild(XmlNe_F_Tmp)
 
@@ -366,11 +366,11 @@ Partial Public Class mwMmpTools
                     'Add the polygon shape encoded as WKB
                     XmlNe_F_Tmp = XmlDoc.CreateElement("WKBBase64Shape")
                     ResultStr = ""
-                    If FieldType = MapWindow.Interfaces.eLayerType.PolygonShapefile Then
+                    If LyrType = MapWindow.Interfaces.eLayerType.PolygonShapefile Then
                         ShapePolygonToWkb(shpFile.Shape(j), MapWinIntf.Project.ProjectProjection, ResultStr)
-                    ElseIf FieldType = MapWindow.Interfaces.eLayerType.PointShapefile Then
+                    ElseIf LyrType = MapWindow.Interfaces.eLayerType.PointShapefile Then
                         ShapePointToWkb(shpFile.Shape(j), MapWinIntf.Project.ProjectProjection, ResultStr)
-                    ElseIf FieldType = MapWindow.Interfaces.eLayerType.LineShapefile Then
+                    ElseIf LyrType = MapWindow.Interfaces.eLayerType.LineShapefile Then
                         ShapeLineToWkb(shpFile.Shape(j), MapWinIntf.Project.ProjectProjection, ResultStr)
                     End If
                     If ResultStr <> "" Then XmlNe_F_Tmp.InnerText = ResultStr
@@ -401,18 +401,18 @@ Partial Public Class mwMmpTools
 
         Dim NewShpFile As MapWinGIS.Shapefile
         Dim MyColorScheme As MapWinGIS.ShapefileColorScheme
-        Dim outName, inName, outProjDir, outProjName, inProjName As String
+        Dim outName, inName, ProjDir, ProjName, LyrName As String
         Dim ShpColName As String
         Dim ResultString As String
-        Dim ColX As System.Drawing.Color
-        Dim i, k, j, TempFieldHandle, SchemeFieldHandle As Integer
+        Dim LyrColor As System.Drawing.Color
+        Dim i, k, j, ColorCol, SchemeCol As Integer
 
         NewShpFile = New MapWinGIS.Shapefile
-        Dim TempFastZip As New ICSharpCode.SharpZipLib.Zip.FastZip
+        Dim Zipper As New ICSharpCode.SharpZipLib.Zip.FastZip
         CreateiGISZipFile = False
 
-        outProjDir = System.IO.Path.GetDirectoryName(MapWinIntf.Project.FileName)
-        outProjName = System.IO.Path.GetFileNameWithoutExtension(MapWinIntf.Project.FileName)
+        ProjDir = System.IO.Path.GetDirectoryName(MapWinIntf.Project.FileName)
+        ProjName = System.IO.Path.GetFileNameWithoutExtension(MapWinIntf.Project.FileName)
         ' GetTempFileName creates an empty file with a unique name. Deleting it and creating a
         ' directory of that name gives a fresh working folder for this export.
         Dim DirTemp As String = System.IO.Path.GetTempFileName
@@ -420,11 +420,11 @@ Partial Public Class mwMmpTools
         System.IO.Directory.CreateDirectory(DirTemp)
 
         For LayerIndex As Integer = 0 To LayerHandles.Length - 1
-            inProjName = System.IO.Path.GetFileNameWithoutExtension(MapWinIntf.Layers(LayerHandles(LayerIndex)).FileName)
+            LyrName = System.IO.Path.GetFileNameWithoutExtension(MapWinIntf.Layers(LayerHandles(LayerIndex)).FileName)
             ' Source files are looked up in the project folder, not in the layer's own folder. The
             ' .dbf, .shp and .shx must all exist there, or File.Copy throws; a missing .prj is left out.
-            inName = outProjDir & System.IO.Path.DirectorySeparatorChar & inProjName
-            outName = DirTemp & System.IO.Path.DirectorySeparatorChar & outProjName & "_" & inProjName
+            inName = ProjDir & System.IO.Path.DirectorySeparatorChar & LyrName
+            outName = DirTemp & System.IO.Path.DirectorySeparatorChar & ProjName & "_" & LyrName
             outName = DirTemp & System.IO.Path.DirectorySeparatorChar & System.IO.Path.GetFileName(outName).Replace("-", "_")
             ' The copy is made only once per output name. A later layer with the same name reopens
             ' the copy already edited and adds a further colour column to it.
@@ -445,38 +445,38 @@ Partial Public Class mwMmpTools
                 ' by an earlier layer that mapped to the same output name.
                 Do While FindShpCol(NewShpFile, ShpColName) >= 0
                     k = k + 1
-                    ShpColName = "COLOR" & CStr(k)
+                    ShpColName = "COLOR" & k
                 Loop
                 AddShpCol(NewShpFile, ShpColName, MapWinGIS.FieldType.STRING_FIELD, 6, 0)
                 ' The new column is taken to be the last field, so its index is NumFields - 1.
-                TempFieldHandle = NewShpFile.NumFields - 1
+                ColorCol = NewShpFile.NumFields - 1
                 MyColorScheme = CType(MapWinIntf.Layers(LayerHandles(LayerIndex)).ColoringScheme, MapWinGIS.ShapefileColorScheme)
 
                 ' With no colour scheme every shape gets the same colour. Polygons use the outline
                 ' colour and other types use the fill colour.
                 If MyColorScheme Is Nothing Then
                     If NewShpFile.ShapefileType = MapWinGIS.ShpfileType.SHP_POLYGON Then
-                        ColX = MapWinIntf.Layers(LayerHandles(LayerIndex)).OutlineColor
+                        LyrColor = MapWinIntf.Layers(LayerHandles(LayerIndex)).OutlineColor
                     Else
-                        ColX = MapWinIntf.Layers(LayerHandles(LayerIndex)).Color
+                        LyrColor = MapWinIntf.Layers(LayerHandles(LayerIndex)).Color
                     End If
                     ' Each channel is two lowercase hex digits, so R=255, G=128, B=0 gives
                     ' "ff8000". That is exactly six characters, the width of the column added
                     ' above.
-                    ResultString = ColX.R.ToString("x2") & ColX.G.ToString("x2") & ColX.B.ToString("x2")
+                    ResultString = LyrColor.R.ToString("x2") & LyrColor.G.ToString("x2") & LyrColor.B.ToString("x2")
                     For i = 0 To NewShpFile.NumShapes - 1
-                        NewShpFile.EditCellValue(TempFieldHandle, i, ResultString)
+                        NewShpFile.EditCellValue(ColorCol, i, ResultString)
                     Next
                 Else
-                    SchemeFieldHandle = MyColorScheme.FieldIndex
+                    SchemeCol = MyColorScheme.FieldIndex
                     For i = 0 To NewShpFile.NumShapes - 1
                         For j = 0 To MyColorScheme.NumBreaks - 1
                             ' Shapes with an empty scheme value get no colour. A value outside
                             ' every break leaves the cell empty. When breaks overlap, the last
                             ' matching break wins because the loop does not stop.
-                            If Not (NewShpFile.CellValue(SchemeFieldHandle, i)).ToString = "" _
-                            AndAlso (NewShpFile.CellValue(SchemeFieldHandle, i) >= CDbl(MyColorScheme.ColorBreak(j).StartValue) _
-                            And NewShpFile.CellValue(SchemeFieldHandle, i) <= CDbl(MyColorScheme.ColorBreak(j).EndValue)) Then
+                            If Not (NewShpFile.CellValue(SchemeCol, i)).ToString = "" _
+                            AndAlso (NewShpFile.CellValue(SchemeCol, i) >= CDbl(MyColorScheme.ColorBreak(j).StartValue) _
+                            And NewShpFile.CellValue(SchemeCol, i) <= CDbl(MyColorScheme.ColorBreak(j).EndValue)) Then
                                 'If this is the break range we want then do stuff
                                 ResultString = MyColorScheme.ColorBreak(j).StartColor.ToString("x6")
                                 ' StartColor is formatted as six hex digits in blue-green-red
@@ -484,7 +484,7 @@ Partial Public Class mwMmpTools
                                 ' no-scheme branch. For example, 255 gives "0000ff", which becomes
                                 ' "ff0000".
                                 ResultString = Mid(ResultString, 5, 2) & Mid(ResultString, 3, 2) & Mid(ResultString, 1, 2)
-                                NewShpFile.EditCellValue(TempFieldHandle, i, ResultString)
+                                NewShpFile.EditCellValue(ColorCol, i, ResultString)
                             End If
                         Next
                     Next
@@ -496,11 +496,11 @@ Partial Public Class mwMmpTools
             End If
         Next
         Try
-            TempFastZip.CreateEmptyDirectories = True
+            Zipper.CreateEmptyDirectories = True
             Try
                 ' Recursive, with an empty filter, so every file in the temporary folder goes into
                 ' the archive. A failure returns False with ErrMsg set.
-                TempFastZip.CreateZip(ZipFileName, DirTemp, True, "")
+                Zipper.CreateZip(ZipFileName, DirTemp, True, "")
             Catch
                 ErrMsg = "Unable to create .zip file. Make sure none of the files in project folder are in use by other software."
                 Exit Function

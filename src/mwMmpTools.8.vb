@@ -14,7 +14,7 @@ Partial Public Class mwMmpTools
                                             ByRef ErrMsg As String) As Boolean
         Dim GridShpF As New MapWinGIS.Shapefile    'grid shapefile
         Dim GridShpFName As String                 'grid shapefile name
-        Dim GridLayer As MapWindow.Interfaces.Layer  'field layer
+        Dim GridLayer As MapWindow.Interfaces.Layer  'grid layer
         Dim GridCellPt As MapWinGIS.Point          'point that will become grid cell polygon
         Dim GridCellShp As MapWinGIS.Shape         'grid cell polygon
         Dim CellSpacing As Double   'cell spacing (meters)
@@ -228,7 +228,7 @@ Partial Public Class mwMmpTools
             FldShpF.EditDeleteShape(FldShpNum)
             FldShpF.StopEditingShapes()
             'calculate acreage
-            CalcAndLabelFields(3, True, False)
+            CalcAndLabelFields(CalcSoilsAlways, True, False)
         Finally
             'remove grid shapefile from MapWindow and disk
             DeleteLayer(GridLayer.Handle)
@@ -252,14 +252,14 @@ Partial Public Class mwMmpTools
         Dim FldNmeCol As Integer       'field name column
         Dim SubFldNmeCol As Integer    'subfield name column
         Dim CntyCol As Integer         'county column
-        Dim DrSSCol As Integer         'district storage column
-        Dim DrWSCol As Integer         'district water column
+        Dim DistStorCol As Integer         'distance to storage column
+        Dim DistWaterCol As Integer         'distance to water column
         Dim SlpLenCol As Integer       'slope length column
         Dim FldNmeShpCol As Integer    'field name column in imported shapefile
         Dim SubFldNmeShpCol As Integer 'subfield name column in imported shapefile
         Dim CntyShpCol As Integer      'county column in imported shapefile
-        Dim DrSSShpCol As Integer      'district storage column in imported shapefile
-        Dim DrWSShpCol As Integer      'district water column in imported shapefile
+        Dim DistStorShpCol As Integer      'distance to storage column in imported shapefile
+        Dim DistWaterShpCol As Integer      'distance to water column in imported shapefile
         Dim SlpLenShpCol As Integer    'slope length column in imported shapefile
         Dim FarmNameCol, FsaFarmCol, FsaTractCol, FsaFieldCol, NotesCol As Integer           'fsa column numbers
         Dim FarmNameShpCol, FsaFarmShpCol, FsaTractShpCol, FsaFieldShpCol, NotesShpCol As Integer   'fsa column numbers in imported shapefile
@@ -286,8 +286,8 @@ Partial Public Class mwMmpTools
         End If
         SubFldNmeCol = FindShpCol(FldShpF, "SUBFLD_NAM")
         CntyCol = FindShpCol(FldShpF, "COUNTY")
-        DrSSCol = FindShpCol(FldShpF, "DIST_STOR")
-        DrWSCol = FindShpCol(FldShpF, "DIST_WATER")
+        DistStorCol = FindShpCol(FldShpF, "DIST_STOR")
+        DistWaterCol = FindShpCol(FldShpF, "DIST_WATER")
         SlpLenCol = FindShpCol(FldShpF, "SLOPE_LEN")
         FarmNameCol = FindShpCol(FldShpF, "FARM_NAME")
         FsaFarmCol = FindShpCol(FldShpF, "FSA_FARM")
@@ -327,16 +327,16 @@ Partial Public Class mwMmpTools
             If ProjProjection = "" Then
                 Dim UtmZone As Integer
 
-                Dim AddyX, AddyY As Double
+                Dim PtX, PtY As Double
                 ' Only the first point of the first shape chooses the UTM zone.
-                AddyX = ImpFldShpF.Shape(0).Point(0).x
-                AddyY = ImpFldShpF.Shape(0).Point(0).y
-                If (Not MapWinGeoProc.SpatialReference.ProjectPoint(AddyX, AddyY, InpProjection, LongLatProjection)) Then
+                PtX = ImpFldShpF.Shape(0).Point(0).x
+                PtY = ImpFldShpF.Shape(0).Point(0).y
+                If (Not MapWinGeoProc.SpatialReference.ProjectPoint(PtX, PtY, InpProjection, LongLatProjection)) Then
                     ImpFldShpF.Close()
                     ErrMsg = "Unable to project shapfile. Try setting project's projection (see File | Settings)."
                     Exit Function
                 End If
-                UtmZone = MapWinGeoProc.SpatialReference.GetUTMZone(AddyX)
+                UtmZone = MapWinGeoProc.SpatialReference.GetUTMZone(PtX)
                 ProjProjection = String.Format(UtmProjection, UtmZone)
             End If
             ' Projection writes a new shapefile. Its file name is kept so that copy can be deleted
@@ -361,8 +361,8 @@ Partial Public Class mwMmpTools
         If FldNmeShpCol >= 0 Then
             SubFldNmeShpCol = FindShpCol(ImpFldShpF, "SUBFLD_NAM")
             CntyShpCol = FindShpCol(ImpFldShpF, "COUNTY")
-            DrSSShpCol = FindShpCol(ImpFldShpF, "DIST_STOR")
-            DrWSShpCol = FindShpCol(ImpFldShpF, "DIST_WATER")
+            DistStorShpCol = FindShpCol(ImpFldShpF, "DIST_STOR")
+            DistWaterShpCol = FindShpCol(ImpFldShpF, "DIST_WATER")
             SlpLenShpCol = FindShpCol(ImpFldShpF, "SLOPE_LEN")
             FarmNameShpCol = FindShpCol(ImpFldShpF, "FARM_NAME")
             FsaFarmShpCol = FindShpCol(ImpFldShpF, "FSA_FARM")
@@ -371,8 +371,8 @@ Partial Public Class mwMmpTools
             NotesShpCol = FindShpCol(ImpFldShpF, "NOTES")
         Else
             CntyShpCol = -1
-            DrSSShpCol = -1
-            DrWSShpCol = -1
+            DistStorShpCol = -1
+            DistWaterShpCol = -1
             SlpLenShpCol = -1
             FarmNameShpCol = -1
             FsaFarmShpCol = FindShpCol(ImpFldShpF, "FARMNBR")
@@ -387,7 +387,7 @@ Partial Public Class mwMmpTools
             'copy shape to field shapefile
             If FldShpF.EditInsertShape(ImpFldShpF.Shape(i), FldShpF.NumShapes) Then
                 'clip to the current field layer
-                If Not ClipField(FldShpF, FldShpF.NumShapes - 1, 3) Then
+                If Not ClipField(FldShpF, FldShpF.NumShapes - 1, CalcSoilsAlways) Then
                     'if clipping fails then delete the field
                     FldShpF.EditDeleteShape(FldShpF.NumShapes - 1)
                 Else
@@ -397,13 +397,13 @@ Partial Public Class mwMmpTools
                     'create new field name in shapefile based on field name and subfield name
                     If FldNmeShpCol >= 0 AndAlso ImpFldShpF.CellValue(FldNmeShpCol, i) <> "" Then
                         'field is named
-                        FldShpF.EditCellValue(FldNmeCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(FldNmeShpCol, i)), 1, 15)))
+                        FldShpF.EditCellValue(FldNmeCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(FldNmeShpCol, i)), 1, MaxFieldNameLen)))
                         ' The field name is trimmed and cut to 15 characters and the subfield name
                         ' to 5. A blank import subfield leaves the new shape's subfield untouched.
                         If SubFldNmeCol >= 0 AndAlso SubFldNmeShpCol >= 0 Then
                             'subfield is named
                             If ImpFldShpF.CellValue(SubFldNmeShpCol, i) <> "" Then
-                                FldShpF.EditCellValue(SubFldNmeCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(SubFldNmeShpCol, i)), 1, 5)))
+                                FldShpF.EditCellValue(SubFldNmeCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(SubFldNmeShpCol, i)), 1, MaxFieldSubnameLen)))
                             End If
                         End If
                     ElseIf FsaTractShpCol >= 0 AndAlso FsaFieldShpCol >= 0 AndAlso _
@@ -412,7 +412,7 @@ Partial Public Class mwMmpTools
                         'tract and field values are provided
                         FldShpF.EditCellValue(FldNmeCol, FldShpF.NumShapes - 1, _
                                             Trim(Mid((Trim(ImpFldShpF.CellValue(FsaTractShpCol, i)) _
-                                                      & "-" & Trim(ImpFldShpF.CellValue(FsaFieldShpCol, i))), 1, 15)))
+                                                      & "-" & Trim(ImpFldShpF.CellValue(FsaFieldShpCol, i))), 1, MaxFieldNameLen)))
                     Else
                         'use MapWindow shapefileid (1st shape has id of 0)
                         j = i + 1
@@ -431,29 +431,29 @@ Partial Public Class mwMmpTools
                             FldShpF.EditCellValue(CntyCol, FldShpF.NumShapes - 1, ImpFldShpF.CellValue(CntyShpCol, i))
                         End If
                     End If
-                    If DrSSCol >= 0 And DrSSShpCol >= 0 Then
+                    If DistStorCol >= 0 And DistStorShpCol >= 0 Then
                         ' Each copied text value is trimmed and cut to a fixed length: storage 5,
                         ' water 4, slope length 4, farm name 15, FSA farm 5, tract 10, FSA field
                         ' 4, notes MaxNotesLen (100).
-                        FldShpF.EditCellValue(DrSSCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(DrSSShpCol, i)), 1, 5)))
+                        FldShpF.EditCellValue(DistStorCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(DistStorShpCol, i)), 1, 5)))
                     End If
-                    If DrWSCol >= 0 And DrWSShpCol >= 0 Then
-                        FldShpF.EditCellValue(DrWSCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(DrWSShpCol, i)), 1, 4)))
+                    If DistWaterCol >= 0 And DistWaterShpCol >= 0 Then
+                        FldShpF.EditCellValue(DistWaterCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(DistWaterShpCol, i)), 1, 4)))
                     End If
                     If SlpLenCol >= 0 And SlpLenShpCol >= 0 Then
                         FldShpF.EditCellValue(SlpLenCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(SlpLenShpCol, i)), 1, 4)))
                     End If
                     If FarmNameCol >= 0 And FarmNameShpCol >= 0 Then
-                        FldShpF.EditCellValue(FarmNameCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(FarmNameShpCol, i)), 1, 15)))
+                        FldShpF.EditCellValue(FarmNameCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(FarmNameShpCol, i)), 1, MaxFarmNameLen)))
                     End If
                     If FsaFarmCol >= 0 And FsaFarmShpCol >= 0 Then
-                        FldShpF.EditCellValue(FsaFarmCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(FsaFarmShpCol, i)), 1, 5)))
+                        FldShpF.EditCellValue(FsaFarmCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(FsaFarmShpCol, i)), 1, MaxFsaFarmLen)))
                     End If
                     If FsaTractCol >= 0 And FsaTractShpCol >= 0 Then
-                        FldShpF.EditCellValue(FsaTractCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(FsaTractShpCol, i)), 1, 10)))
+                        FldShpF.EditCellValue(FsaTractCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(FsaTractShpCol, i)), 1, MaxFsaTractLen)))
                     End If
                     If FsaFieldCol >= 0 And FsaFieldShpCol >= 0 Then
-                        FldShpF.EditCellValue(FsaFieldCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(FsaFieldShpCol, i)), 1, 4)))
+                        FldShpF.EditCellValue(FsaFieldCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(FsaFieldShpCol, i)), 1, MaxFsaFieldLen)))
                     End If
                     If NotesCol >= 0 And NotesShpCol >= 0 Then
                         FldShpF.EditCellValue(NotesCol, FldShpF.NumShapes - 1, Trim(Mid(Trim(ImpFldShpF.CellValue(NotesShpCol, i)), 1, MaxNotesLen)))

@@ -14,7 +14,6 @@ Partial Public Class mwMmpTools
 
 #Region "Variables"
 
-    ' Plugin-related
     Private Const MaxNotesLen As Integer = 100
 
 #End Region
@@ -28,13 +27,13 @@ Partial Public Class mwMmpTools
         ByRef ErrMsg As String) As Boolean
 
         Dim PracNmCol, RowNum As Integer
-        Dim NumPracSB As Integer
-        Dim NumPracCd As Integer
-        Dim NumPlanAmt As Integer
-        Dim NumPlanDate As Integer
-        Dim NumAppAmt As Integer
-        Dim NumAppDate As Integer
-        Dim CalcNotesCol As Integer
+        Dim SbDistCol As Integer
+        Dim PracCdCol As Integer
+        Dim PlanAmtCol As Integer
+        Dim PlanDateCol As Integer
+        Dim AppAmtCol As Integer
+        Dim AppDateCol As Integer
+        Dim NotesCol As Integer
         ' After reprojection this variable is replaced by the reprojected shapefile, which the
         ' Finally block closes and deletes.
         Dim ImportPracticesSHP As New MapWinGIS.Shapefile
@@ -49,10 +48,10 @@ Partial Public Class mwMmpTools
         Dim PracNmCol2 As Integer
         Dim PracCdCol2 As Integer
         Dim SbDistCol2 As Integer
-        Dim clipFieldsIdx As Integer
+        Dim ClipFldCol2 As Integer
         Dim NotesCol2 As Integer
-        Dim AppAmtCol As Integer
-        Dim AppDateCol As Integer
+        Dim AppAmtCol2 As Integer
+        Dim AppDateCol2 As Integer
         Dim PlanAmtCol2 As Integer
         Dim PlanDateCol2 As Integer
 
@@ -89,33 +88,33 @@ Partial Public Class mwMmpTools
         Dim NoPrj As Boolean = False
         PracNmCol = FindShpCol(ImportPracticesSHP, "PRAC_NAME")
         If PracNmCol >= 0 Then
-            NumPracSB = FindShpCol(ImportPracticesSHP, "SB_DIST")
-            NumPracCd = FindShpCol(ImportPracticesSHP, "PRAC_CODE")
-            NumPlanAmt = FindShpCol(ImportPracticesSHP, "PLAN_AMT")
-            NumPlanDate = FindShpCol(ImportPracticesSHP, "PLAN_DATE")
-            NumAppAmt = FindShpCol(ImportPracticesSHP, "APP_AMT")
-            NumAppDate = FindShpCol(ImportPracticesSHP, "APP_DATE")
-            CalcNotesCol = FindShpCol(ImportPracticesSHP, "NOTES")
+            SbDistCol = FindShpCol(ImportPracticesSHP, "SB_DIST")
+            PracCdCol = FindShpCol(ImportPracticesSHP, "PRAC_CODE")
+            PlanAmtCol = FindShpCol(ImportPracticesSHP, "PLAN_AMT")
+            PlanDateCol = FindShpCol(ImportPracticesSHP, "PLAN_DATE")
+            AppAmtCol = FindShpCol(ImportPracticesSHP, "APP_AMT")
+            AppDateCol = FindShpCol(ImportPracticesSHP, "APP_DATE")
+            NotesCol = FindShpCol(ImportPracticesSHP, "NOTES")
         Else
             PracNmCol = FindShpCol(ImportPracticesSHP, "PRACTICE_7")
             ' This scheme has no set-back column, so every imported row gets SB_DIST "0" below.
-            NumPracSB = -1
+            SbDistCol = -1
 
             If PracNmCol >= 0 Then
-                NumPracCd = FindShpCol(ImportPracticesSHP, "PRACTICE_C")
-                NumPlanAmt = FindShpCol(ImportPracticesSHP, "PLANNED_AM")
-                NumPlanDate = FindShpCol(ImportPracticesSHP, "PLANNED_DA")
-                NumAppAmt = FindShpCol(ImportPracticesSHP, "APPLIED_AM")
-                NumAppDate = FindShpCol(ImportPracticesSHP, "APPLIED_DA")
-                CalcNotesCol = FindShpCol(ImportPracticesSHP, "NOTES")
+                PracCdCol = FindShpCol(ImportPracticesSHP, "PRACTICE_C")
+                PlanAmtCol = FindShpCol(ImportPracticesSHP, "PLANNED_AM")
+                PlanDateCol = FindShpCol(ImportPracticesSHP, "PLANNED_DA")
+                AppAmtCol = FindShpCol(ImportPracticesSHP, "APPLIED_AM")
+                AppDateCol = FindShpCol(ImportPracticesSHP, "APPLIED_DA")
+                NotesCol = FindShpCol(ImportPracticesSHP, "NOTES")
             Else
                 PracNmCol = FindShpCol(ImportPracticesSHP, "NAME")
-                NumPracCd = FindShpCol(ImportPracticesSHP, "CODE")
-                NumPlanAmt = -1
-                NumPlanDate = -1
-                NumAppAmt = -1
-                NumAppDate = -1
-                CalcNotesCol = -1
+                PracCdCol = FindShpCol(ImportPracticesSHP, "CODE")
+                PlanAmtCol = -1
+                PlanDateCol = -1
+                AppAmtCol = -1
+                AppDateCol = -1
+                NotesCol = -1
 
                 ' Only a NAME/CODE file with no projection skips reprojection; the other schemes
                 ' with an empty projection are treated as longlat below.
@@ -127,7 +126,7 @@ Partial Public Class mwMmpTools
 
         ' Only name and code are required; every other source column may be -1 and is then skipped
         ' during the transfer.
-        If PracNmCol < 0 Or NumPracCd < 0 Then
+        If PracNmCol < 0 Or PracCdCol < 0 Then
             ImportPracticesSHP.Close()
             ErrMsg = "Import shapefile does not have the expected PRAC_NAME/PRAC_CODE, PRACTICE_7/PRACTICE_C, or NAME/CODE columns."
             GoTo ExitImportPracticeShapefile
@@ -180,11 +179,11 @@ Partial Public Class mwMmpTools
         PracCdCol2 = FindShpCol(LayerSHP, "PRAC_CODE")
         PracLblCol = FindShpCol(LayerSHP, "PRAC_LBL")
         SbDistCol2 = FindShpCol(LayerSHP, "SB_DIST")
-        clipFieldsIdx = FindShpCol(LayerSHP, "CLIP_FLD")
+        ClipFldCol2 = FindShpCol(LayerSHP, "CLIP_FLD")
         PlanAmtCol2 = FindShpCol(LayerSHP, "PLAN_AMT")
         PlanDateCol2 = FindShpCol(LayerSHP, "PLAN_DATE")
-        AppAmtCol = FindShpCol(LayerSHP, "APP_AMT")
-        AppDateCol = FindShpCol(LayerSHP, "APP_DATE")
+        AppAmtCol2 = FindShpCol(LayerSHP, "APP_AMT")
+        AppDateCol2 = FindShpCol(LayerSHP, "APP_DATE")
         NotesCol2 = FindShpCol(LayerSHP, "NOTES")
 
         uf = New ImportPracticesForm
@@ -196,11 +195,11 @@ Partial Public Class mwMmpTools
                 ' List items are added in row order, so a selected list index is the source row
                 ' number used below.
                 For RowNum = 0 To ImportPracticesSHP.NumShapes - 1
-                    PracNm = ImportPracticesSHP.CellValue(PracNmCol, RowNum) & " (code " & ImportPracticesSHP.CellValue(NumPracCd, RowNum)
-                    If (NumAppDate >= 0) AndAlso (ImportPracticesSHP.CellValue(NumAppDate, RowNum).ToString <> "") Then
-                        PracNm = PracNm & ", applied " & ImportPracticesSHP.CellValue(NumAppDate, RowNum) & ")"
-                    ElseIf (NumPlanDate >= 0) AndAlso (ImportPracticesSHP.CellValue(NumPlanDate, RowNum).ToString <> "") Then
-                        PracNm = PracNm & ", planned " & ImportPracticesSHP.CellValue(NumPlanDate, RowNum) & ")"
+                    PracNm = ImportPracticesSHP.CellValue(PracNmCol, RowNum) & " (code " & ImportPracticesSHP.CellValue(PracCdCol, RowNum)
+                    If (AppDateCol >= 0) AndAlso (ImportPracticesSHP.CellValue(AppDateCol, RowNum).ToString <> "") Then
+                        PracNm = PracNm & ", applied " & ImportPracticesSHP.CellValue(AppDateCol, RowNum) & ")"
+                    ElseIf (PlanDateCol >= 0) AndAlso (ImportPracticesSHP.CellValue(PlanDateCol, RowNum).ToString <> "") Then
+                        PracNm = PracNm & ", planned " & ImportPracticesSHP.CellValue(PlanDateCol, RowNum) & ")"
                     Else
                         PracNm &= ")"
                     End If
@@ -209,9 +208,9 @@ Partial Public Class mwMmpTools
 
                 ' Clip is checked by default and stays checked when the group box is hidden, so
                 ' polygon layers without CLIP_FLD still go through the clip check and
-                ' CalcAndLabelFields(2).
+                ' CalcAndLabelFields(CalcSoilsIfClipped).
                 .ClipRadioBtn.Checked = True
-                .ClipGroupBox.Visible = (((LayerSHP.ShapefileType = ShpfileType.SHP_POLYGON) And (clipFieldsIdx >= 0)))
+                .ClipGroupBox.Visible = (((LayerSHP.ShapefileType = ShpfileType.SHP_POLYGON) And (ClipFldCol2 >= 0)))
 
                 If .ShowDialog() = Windows.Forms.DialogResult.OK Then
                     ' NumSelPracs counts what the user picked; NumImpPracs counts only shapes that
@@ -236,8 +235,8 @@ Partial Public Class mwMmpTools
                             NumImpPracs += 1
 
                             'Transfer data
-                            LayerSHP.EditCellValue(PracNmCol2, LayerSHP.NumShapes - 1, Trim(Mid(Trim(ImportPracticesSHP.CellValue(PracNmCol, RowNum)), 1, 30)))
-                            LayerSHP.EditCellValue(PracCdCol2, LayerSHP.NumShapes - 1, Trim(Mid(Trim(ImportPracticesSHP.CellValue(NumPracCd, RowNum)), 1, 6)))
+                            LayerSHP.EditCellValue(PracNmCol2, LayerSHP.NumShapes - 1, Trim(Mid(Trim(ImportPracticesSHP.CellValue(PracNmCol, RowNum)), 1, MaxPracNameLen)))
+                            LayerSHP.EditCellValue(PracCdCol2, LayerSHP.NumShapes - 1, Trim(Mid(Trim(ImportPracticesSHP.CellValue(PracCdCol, RowNum)), 1, MaxPracCodeLen)))
                             If PracLblCol >= 0 Then
                                 ' The label is built from the stored, already-truncated name and
                                 ' code, so it must come after those two writes.
@@ -245,29 +244,29 @@ Partial Public Class mwMmpTools
                             End If
                             ' Notes are copied only when both source and target have the column,
                             ' and are cut to MaxNotesLen (100) characters.
-                            If (NotesCol2 >= 0) And (CalcNotesCol >= 0) Then
+                            If (NotesCol2 >= 0) And (NotesCol >= 0) Then
                                 LayerSHP.EditCellValue( _
                                     NotesCol2, _
                                     LayerSHP.NumShapes - 1, _
-                                    Mid(Trim(ImportPracticesSHP.CellValue(CalcNotesCol, RowNum)), 1, MaxNotesLen))
+                                    Mid(Trim(ImportPracticesSHP.CellValue(NotesCol, RowNum)), 1, MaxNotesLen))
                             End If
-                            If (NumPracSB >= 0) Then
+                            If (SbDistCol >= 0) Then
                                 LayerSHP.EditCellValue( _
                                     SbDistCol2, _
                                     LayerSHP.NumShapes - 1, _
-                                    ImportPracticesSHP.CellValue(NumPracSB, RowNum))
+                                    ImportPracticesSHP.CellValue(SbDistCol, RowNum))
                             Else
                                 LayerSHP.EditCellValue(SbDistCol2, LayerSHP.NumShapes - 1, "0")
                             End If
                             ' CLIP_FLD records the dialog choice: C for clip, N for non-spread, S
                             ' otherwise.
-                            If LayerSHP.ShapefileType = ShpfileType.SHP_POLYGON And clipFieldsIdx >= 0 Then
+                            If LayerSHP.ShapefileType = ShpfileType.SHP_POLYGON And ClipFldCol2 >= 0 Then
                                 If .ClipRadioBtn.Checked Then
-                                    LayerSHP.EditCellValue(clipFieldsIdx, LayerSHP.NumShapes - 1, "C")
+                                    LayerSHP.EditCellValue(ClipFldCol2, LayerSHP.NumShapes - 1, "C")
                                 ElseIf .NonSpreadRadioBtn.Checked Then
-                                    LayerSHP.EditCellValue(clipFieldsIdx, LayerSHP.NumShapes - 1, "N")
+                                    LayerSHP.EditCellValue(ClipFldCol2, LayerSHP.NumShapes - 1, "N")
                                 Else
-                                    LayerSHP.EditCellValue(clipFieldsIdx, LayerSHP.NumShapes - 1, "S")
+                                    LayerSHP.EditCellValue(ClipFldCol2, LayerSHP.NumShapes - 1, "S")
                                 End If
                             End If
 
@@ -276,32 +275,32 @@ Partial Public Class mwMmpTools
                             ' The blank check comes before the numeric comparison, and AndAlso
                             ' keeps an empty cell from being compared with 0. Blank or
                             ' non-positive amounts leave the target cell unset.
-                            If (PlanAmtCol2 >= 0) And (NumPlanAmt >= 0) AndAlso (Trim(ImportPracticesSHP.CellValue(NumPlanAmt, RowNum).ToString) <> "") AndAlso _
-                                (ImportPracticesSHP.CellValue(NumPlanAmt, RowNum) > 0) Then
+                            If (PlanAmtCol2 >= 0) And (PlanAmtCol >= 0) AndAlso (Trim(ImportPracticesSHP.CellValue(PlanAmtCol, RowNum).ToString) <> "") AndAlso _
+                                (ImportPracticesSHP.CellValue(PlanAmtCol, RowNum) > 0) Then
                                 LayerSHP.EditCellValue( _
                                     PlanAmtCol2, _
                                     LayerSHP.NumShapes - 1, _
-                                    Mid(Trim(ImportPracticesSHP.CellValue(NumPlanAmt, RowNum)), 1, 8))
+                                    Mid(Trim(ImportPracticesSHP.CellValue(PlanAmtCol, RowNum)), 1, 8))
                             End If
                             ' Dates are copied even when blank, cut to 10 characters.
-                            If (PlanDateCol2 >= 0) And (NumPlanDate >= 0) Then
+                            If (PlanDateCol2 >= 0) And (PlanDateCol >= 0) Then
                                 LayerSHP.EditCellValue( _
                                     PlanDateCol2, _
                                     LayerSHP.NumShapes - 1, _
-                                    Mid(Trim(ImportPracticesSHP.CellValue(NumPlanDate, RowNum)), 1, 10))
+                                    Mid(Trim(ImportPracticesSHP.CellValue(PlanDateCol, RowNum)), 1, 10))
                             End If
-                            If (AppAmtCol >= 0) And (NumAppAmt >= 0) AndAlso (Trim(ImportPracticesSHP.CellValue(NumAppAmt, RowNum).ToString) <> "") AndAlso _
-                                (ImportPracticesSHP.CellValue(NumAppAmt, RowNum) > 0) Then
+                            If (AppAmtCol2 >= 0) And (AppAmtCol >= 0) AndAlso (Trim(ImportPracticesSHP.CellValue(AppAmtCol, RowNum).ToString) <> "") AndAlso _
+                                (ImportPracticesSHP.CellValue(AppAmtCol, RowNum) > 0) Then
                                 LayerSHP.EditCellValue( _
-                                    AppAmtCol, _
+                                    AppAmtCol2, _
                                     LayerSHP.NumShapes - 1, _
-                                    Mid(Trim(ImportPracticesSHP.CellValue(NumAppAmt, RowNum)), 1, 8))
+                                    Mid(Trim(ImportPracticesSHP.CellValue(AppAmtCol, RowNum)), 1, 8))
                             End If
-                            If (AppDateCol >= 0) And (NumAppDate >= 0) Then
+                            If (AppDateCol2 >= 0) And (AppDateCol >= 0) Then
                                 LayerSHP.EditCellValue( _
-                                    AppDateCol, _
+                                    AppDateCol2, _
                                     LayerSHP.NumShapes - 1, _
-                                    Mid(Trim(ImportPracticesSHP.CellValue(NumAppDate, RowNum)), 1, 10))
+                                    Mid(Trim(ImportPracticesSHP.CellValue(AppDateCol, RowNum)), 1, 10))
                             End If
                         End If
                     Next
@@ -310,9 +309,9 @@ Partial Public Class mwMmpTools
                     LayerSHP.StopEditingShapes(True, True)
 
                     If LayerSHP.ShapefileType = ShpfileType.SHP_POLYGON And .ClipRadioBtn.Checked = True Then
-                        CalcAndLabelFields(2, False, False)
+                        CalcAndLabelFields(CalcSoilsIfClipped, False, False)
                     Else
-                        CalcAndLabelFields(1, False, False)
+                        CalcAndLabelFields(CalcSoilsNever, False, False)
                     End If
 
                 Else
@@ -514,7 +513,7 @@ ExitClipAndAddSoils:
         'LabelSetbackDist = True to show set back distance label feature
 
         Dim Shp As New MapWinGIS.Shapefile
-        Dim NumFld As Integer
+        Dim FldNum2 As Integer
         Dim aL As Layer
         Dim RetVal As Boolean = False
 
@@ -524,7 +523,7 @@ ExitClipAndAddSoils:
 
         'Add columns to shapefile
         AddShpCol(Shp, "MWShapeID", FieldType.INTEGER_FIELD, 10, 0)
-        AddShpCol(Shp, "FEAT_NAME", FieldType.STRING_FIELD, 20, 0)
+        AddShpCol(Shp, "FEAT_NAME", FieldType.STRING_FIELD, MaxFeatNameLen, 0)
         AddShpCol(Shp, "FEAT_LBL", FieldType.STRING_FIELD, 20, 0)
         AddShpCol(Shp, "SB_DIST", FieldType.INTEGER_FIELD, 4, 0)
         AddShpCol(Shp, "SB_DST_LBL", FieldType.STRING_FIELD, 8, 0) 'set back distance label
@@ -544,11 +543,11 @@ ExitClipAndAddSoils:
         Shp.Close()
 
         'Create label file
-        NumFld = 5
+        FldNum2 = 5
         If Not LabelSetbackDist Then
-            NumFld = 0
+            FldNum2 = 0
         End If
-        CreateLabelFile(System.IO.Path.ChangeExtension(ShpFileName, ".lbl"), 3, NumFld, "Arial", "11.25", System.Drawing.Color.Aqua, 1)
+        CreateLabelFile(System.IO.Path.ChangeExtension(ShpFileName, ".lbl"), 3, FldNum2, "Arial", "11.25", System.Drawing.Color.Aqua, 1)
 
         'Add layer
         aL = MapWinIntf.Layers.Add(ShpFileName)
@@ -589,7 +588,7 @@ ExitClipAndAddSoils:
         Dim SB_DistCol As Integer
         Dim SoilShp As MapWinGIS.Shapefile
         Dim i As Integer
-        Dim TargetCol As Integer
+        Dim FloodFreqCol As Integer
         Dim FeatShp As MapWinGIS.Shapefile
         Dim FeatLblCol As Integer
         Dim FeatNameCol As Integer
@@ -633,9 +632,9 @@ ExitClipAndAddSoils:
         SoilShp = MapWinIntf.Layers.Item(GetSoilsHandle()).GetObject()
         ' UseDcdSrc picks FLODFREQDC, otherwise FLODFREQMA.
         If UseDcdSrc = True Then
-            TargetCol = FindShpCol(SoilShp, "FLODFREQDC")
+            FloodFreqCol = FindShpCol(SoilShp, "FLODFREQDC")
         Else
-            TargetCol = FindShpCol(SoilShp, "FLODFREQMA")
+            FloodFreqCol = FindShpCol(SoilShp, "FLODFREQMA")
         End If
 
         FeatShp.StartEditingShapes(True)
@@ -644,13 +643,13 @@ ExitClipAndAddSoils:
             ' Matching ignores case: "frequent" and "very frequent" make frequently flooded, and
             ' only "occasional" makes occasionally flooded.
             If IsFreqFlooded = True Then
-                If LCase(SoilShp.CellValue(TargetCol, i)) <> "frequent" And LCase(SoilShp.CellValue(TargetCol, i)) <> "very frequent" Then
+                If LCase(SoilShp.CellValue(FloodFreqCol, i)) <> "frequent" And LCase(SoilShp.CellValue(FloodFreqCol, i)) <> "very frequent" Then
                     Continue For
                 End If
             End If
 
             If IsFreqFlooded = False Then
-                If LCase(SoilShp.CellValue(TargetCol, i)) <> "occasional" Then
+                If LCase(SoilShp.CellValue(FloodFreqCol, i)) <> "occasional" Then
                     Continue For
                 End If
             End If

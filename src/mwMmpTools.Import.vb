@@ -162,9 +162,9 @@ Partial Public Class mwMmpTools
                 LayerSHP.StopEditingShapes(True, True)
 
                 If LayerSHP.ShapefileType = ShpfileType.SHP_POLYGON And .ClipRadioBtn.Checked Then
-                    CalcAndLabelFields(2, False, False)
+                    CalcAndLabelFields(CalcSoilsIfClipped, False, False)
                 Else
-                    CalcAndLabelFields(1, False, False)
+                    CalcAndLabelFields(CalcSoilsNever, False, False)
                 End If
             End With
         Finally
@@ -252,7 +252,7 @@ Partial Public Class mwMmpTools
             FldShpF.StartEditingShapes()
             If FldShpF.EditInsertShape(FldShape, FldShpF.NumShapes) Then
                 NewNum = FldShpF.NumShapes - 1
-                If Not ClipField(FldShpF, NewNum, 3) Then
+                If Not ClipField(FldShpF, NewNum, CalcSoilsAlways) Then
                     FldShpF.EditDeleteShape(NewNum)
                 Else
                     FldsRead = FldsRead + 1

@@ -188,7 +188,7 @@ Partial Public Class mwMmpTools
                     If PRisk Then
                         ' The field's soil loss is the area-weighted mean of its soils' (0 when unknown).
                         Loss = If(AreaSum > 0, LossSum / AreaSum, 0)
-                        Rating = CStr(PlanFileObj.PLossRisk(RowNum, YrNum, Loss, DistWater, Practices))
+                        Rating = PlanFileObj.PLossRisk(RowNum, YrNum, Loss, DistWater, Practices)
                         s = ShpObj(1, YrNum).NumShapes
                         ShpObj(1, YrNum).EditInsertShape(FldShp, s)
                         SetShpCells(ShpObj(1, YrNum), s, "MWShapeID", s, "FLD_SHPID", FldsLyrObj.CellValue(FldMwShpIDCol, FldID), _

@@ -5,7 +5,7 @@ Imports MapWindow.Interfaces
 Imports System.IO
 Partial Public Class mwMmpTools
     Implements IPlugin
-    'esriaccnumformat
+    'decimal places
     Const AcresDec As Integer = 1
     Const MilesDec As Integer = 2
     'other field constants
@@ -52,7 +52,6 @@ Partial Public Class mwMmpTools
       "New York", "North Carolina", "North Dakota", "Ohio", "Oklahoma", "Oregon", "Pennsylvania", "Rhode Island", _
       "South Carolina", "South Dakota", "Tennessee", "Texas", "Utah", "Vermont", "Virginia", "Washington", _
       "West Virginia", "Wisconsin", "Wyoming"}
-    'projections
     'MWPlugin constants
     Const MmpAdvancedAddEdgeLayerCmd As String = "Add Field Edge Layer"
     Const MmpAdvancedDrawEdgeCmd As String = "Draw Field Edge"
@@ -72,7 +71,6 @@ Partial Public Class mwMmpTools
     Dim MapWinIntf As IMapWin
     Dim PluginDir As String
     Dim ProjState As String
-    'plugin constants
 
     ''' <summary>
     ''' Returns -1 for empty, non-numeric or out-of-range text, so a genuine "-1" cannot be told
@@ -146,7 +144,7 @@ Partial Public Class mwMmpTools
         GetFieldsHandle = -1
         For LF = 0 To MapWinIntf.Layers.NumLayers - 1
             With MapWinIntf.Layers.Item(MapWinIntf.Layers.GetHandle(LF))
-                If LCase((Path.GetFileNameWithoutExtension(.FileName))) = "fields" And _
+                If LCase(Path.GetFileNameWithoutExtension(.FileName)) = "fields" And _
                     .LayerType = eLayerType.PolygonShapefile Then
                     GetFieldsHandle = MapWinIntf.Layers.GetHandle(LF)
                     Exit For
@@ -159,7 +157,7 @@ Partial Public Class mwMmpTools
         GetSetbacksHandle = -1
         For LF = 0 To MapWinIntf.Layers.NumLayers - 1
             With MapWinIntf.Layers.Item(MapWinIntf.Layers.GetHandle(LF))
-                If LCase((Path.GetFileNameWithoutExtension(.FileName))) = "setbacks" And _
+                If LCase(Path.GetFileNameWithoutExtension(.FileName)) = "setbacks" And _
                     .LayerType = eLayerType.PolygonShapefile Then
                     GetSetbacksHandle = MapWinIntf.Layers.GetHandle(LF)
                     Exit For
@@ -190,7 +188,7 @@ Partial Public Class mwMmpTools
         GetTopoHandle = -1
         For LF = 0 To MapWinIntf.Layers.NumLayers - 1
             With MapWinIntf.Layers.Item(MapWinIntf.Layers.GetHandle(LF))
-                If LCase((Path.GetFileNameWithoutExtension(.FileName))) = "topo" And _
+                If LCase(Path.GetFileNameWithoutExtension(.FileName)) = "topo" And _
                     .LayerType = eLayerType.Image Then
                     GetTopoHandle = MapWinIntf.Layers.GetHandle(LF)
                     Exit For
@@ -231,7 +229,7 @@ Partial Public Class mwMmpTools
         For LF = 0 To MapWinIntf.Layers.NumLayers - 1
             LH = MapWinIntf.Layers.GetHandle(LF)
             With MapWinIntf.Layers.Item(LH)
-                If LCase((Path.GetFileNameWithoutExtension(.FileName))) = "watershed" And _
+                If LCase(Path.GetFileNameWithoutExtension(.FileName)) = "watershed" And _
                     .LayerType = eLayerType.PolygonShapefile Then
                     ShpF = CType(.GetObject, Shapefile)
                     If FindShpCol(ShpF, "HUC_12") >= 0 And FindShpCol(ShpF, "HU_12_NAME") >= 0 Then
@@ -254,7 +252,7 @@ Partial Public Class mwMmpTools
         For LF = 0 To MapWinIntf.Layers.NumLayers - 1
             LH = MapWinIntf.Layers.GetHandle(LF)
             With MapWinIntf.Layers.Item(LH)
-                If LCase((Path.GetFileNameWithoutExtension(.FileName))) = "water" And _
+                If LCase(Path.GetFileNameWithoutExtension(.FileName)) = "water" And _
                     .LayerType = eLayerType.LineShapefile Then
                     ShpF = CType(.GetObject, Shapefile)
                     If FindShpCol(ShpF, "WATER_NAME") >= 0 Then
@@ -277,7 +275,7 @@ Partial Public Class mwMmpTools
         For LF = 0 To MapWinIntf.Layers.NumLayers - 1
             LH = MapWinIntf.Layers.GetHandle(LF)
             With MapWinIntf.Layers.Item(LH)
-                If LCase((Path.GetFileNameWithoutExtension(.FileName))) = "field_edges" And _
+                If LCase(Path.GetFileNameWithoutExtension(.FileName)) = "field_edges" And _
                     .LayerType = eLayerType.PointShapefile Then
                     ShpF = CType(.GetObject, Shapefile)
                     If FindShpCol(ShpF, "FLD_SHPID") >= 0 Then
@@ -398,7 +396,7 @@ Partial Public Class mwMmpTools
         FieldNameIsValid = True
     End Function
 
-#Region "Clipper SSL Calls - implemented in External File"
+#Region "Windows API"
 
     ''' <summary>
     ''' With Auto, the string arguments are marshalled as Unicode on Windows NT systems. The result

@@ -8,7 +8,7 @@ Partial Public Class mwMmpTools
     Implements MapWindow.Interfaces.IPlugin
 
 
-#Region "MMP Foundation"
+#Region "Field Tools"
 
     Private Sub DoAddWaterLayerCmd()
         Dim RetMsg As String = ""
@@ -73,8 +73,8 @@ Partial Public Class mwMmpTools
         End If
 
         Using NewFieldForm As New NewFieldForm
-            NewFieldForm.FldNameEdit.MaxLength = 15
-            NewFieldForm.FldSubNameEdit.MaxLength = 5
+            NewFieldForm.FldNameEdit.MaxLength = MaxFieldNameLen
+            NewFieldForm.FldSubNameEdit.MaxLength = MaxFieldSubnameLen
             NewFieldForm.MsgTitle = MmpMenu
             NewFieldForm.Text = MmpRenameFieldCmd
 
@@ -85,8 +85,7 @@ Partial Public Class mwMmpTools
             ' The same form is shown again after an invalid entry, so the user's text stays for
             ' correction. Cancelling leaves the shapefile untouched.
             Do While Not Valid
-                Dim DResult As DialogResult = NewFieldForm.ShowDialog()
-                If DResult = System.Windows.Forms.DialogResult.OK Then
+                If NewFieldForm.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
                     NewFieldName = Trim(NewFieldForm.FldNameEdit.Text)
                     NewFieldSubName = Trim(NewFieldForm.FldSubNameEdit.Text)
                     If FieldNameIsValid(NewFieldName, NewFieldSubName, ShapeNum) Then
@@ -105,7 +104,6 @@ Partial Public Class mwMmpTools
         fs.StartEditingShapes()
         fs.EditCellValue(FldNameCol, ShapeNum, NewFieldName)
         fs.EditCellValue(SubFldNamCol, ShapeNum, NewFieldSubName)
-        Dim OldFieldLabel As String = CType(fs.CellValue(FldLblCol, ShapeNum), String)
         fs.EditCellValue(FldLblCol, ShapeNum, ToFieldLabel(NewFieldName, NewFieldSubName))
         fs.StopEditingShapes()
         ' Labels are regenerated so the map shows the new label at once.
@@ -185,7 +183,7 @@ Partial Public Class mwMmpTools
             MsgBox("Nothing to calculate - add at least one field.", vbCritical, MmpMenu)
             Exit Sub
         End If
-        CalcAndLabelFields(3, True, True)
+        CalcAndLabelFields(CalcSoilsAlways, True, True)
     End Sub
 
     Private Sub DoRelabelLayerCmd()
@@ -231,28 +229,28 @@ Partial Public Class mwMmpTools
         If PhotoHandle < 0 Then Exit Sub
         MapWinIntf.Layers(PhotoHandle).ZoomTo()
     End Sub
-#End Region 'MMP Foundation
+#End Region 'Field Tools
 
 #Region "Import"
     Private Sub DoImportShpFieldsCmd()
-        Dim Fields As New OpenFileDialog
-        Fields.Title = "Select Field Shapefile to Import"
-        Fields.Filter = "Shapefile (*.shp)|*.shp"
+        Dim FieldsDlg As New OpenFileDialog
+        FieldsDlg.Title = "Select Field Shapefile to Import"
+        FieldsDlg.Filter = "Shapefile (*.shp)|*.shp"
         Dim RetMsg As String = ""
         If Not FarmProjectOpen() Then Exit Sub
-        If Fields.ShowDialog() <> DialogResult.OK Then Exit Sub
+        If FieldsDlg.ShowDialog() <> DialogResult.OK Then Exit Sub
         Dim NumAdded As Integer
         Dim NumFields As Integer
         ' A failed shapefile import always shows a message, even when RetMsg is empty.
-        If Not ImportFieldShapefile(Fields.FileName, NumAdded, NumFields, RetMsg) Then
-            MsgBox(Fields.FileName & vbCrLf & vbCrLf & _
+        If Not ImportFieldShapefile(FieldsDlg.FileName, NumAdded, NumFields, RetMsg) Then
+            MsgBox(FieldsDlg.FileName & vbCrLf & vbCrLf & _
                    "Unable to import field shapes from shapefile." & vbCrLf & vbCrLf & _
                    RetMsg, vbOKOnly + vbCritical, MmpMenu)
         Else
             ' A report appears only when nothing was imported or some fields were skipped. A
             ' complete import is silent.
             If NumAdded = 0 Or NumAdded < NumFields Then
-                MsgBox(Fields.FileName & vbCrLf & vbCrLf & _
+                MsgBox(FieldsDlg.FileName & vbCrLf & vbCrLf & _
                        NumAdded & " of " & NumFields & " fields imported from shapefile.", MsgBoxStyle.Information, MmpMenu)
             End If
             ' Labels are regenerated only when at least one field was added.
@@ -299,16 +297,16 @@ Partial Public Class mwMmpTools
             MsgBox("First add or select a feature layer of the same type as the feature shapefile you want to import.", vbCritical, MmpMenu)
             Exit Sub
         End If
-        Dim Features As New OpenFileDialog
-        Features.Title = "Select Feature Shapefile to Import"
-        Features.Filter = "Shapefile (*.shp)|*.shp"
-        If Features.ShowDialog() <> DialogResult.OK Then Exit Sub
+        Dim FeaturesDlg As New OpenFileDialog
+        FeaturesDlg.Title = "Select Feature Shapefile to Import"
+        FeaturesDlg.Filter = "Shapefile (*.shp)|*.shp"
+        If FeaturesDlg.ShowDialog() <> DialogResult.OK Then Exit Sub
         Dim NumAdded As Integer
         Dim NumFeats As Integer
         Dim RetMsg As String = ""
-        If Not ImportFeatureShapefile(Features.FileName, MapWinIntf.Layers.CurrentLayer, NumAdded, NumFeats, RetMsg) Then
+        If Not ImportFeatureShapefile(FeaturesDlg.FileName, MapWinIntf.Layers.CurrentLayer, NumAdded, NumFeats, RetMsg) Then
             If Not RetMsg = "" Then
-                MsgBox(Features.FileName & vbCrLf & vbCrLf & _
+                MsgBox(FeaturesDlg.FileName & vbCrLf & vbCrLf & _
                        "Unable to import feature shapes from shapefile." & vbCrLf & vbCrLf & _
                         RetMsg, vbOKOnly + vbCritical, MmpMenu)
             End If
@@ -316,7 +314,7 @@ Partial Public Class mwMmpTools
         End If
         ' The counts refer to selected features. A partial or empty import is reported.
         If NumAdded = 0 Or NumAdded < NumFeats Then
-            MsgBox(Features.FileName & vbCrLf & vbCrLf & _
+            MsgBox(FeaturesDlg.FileName & vbCrLf & vbCrLf & _
                    NumAdded & " of " & NumFeats & " selected features imported from shapefile.", MsgBoxStyle.Information, MmpMenu)
         End If
         If NumAdded > 0 Then
@@ -331,23 +329,23 @@ Partial Public Class mwMmpTools
             MsgBox("First add or select a practice layer of the same type as the practice shapefile you want to import.", vbCritical, MmpMenu)
             Exit Sub
         End If
-        Dim Practices As New OpenFileDialog
-        Practices.Title = "Select Practice Shapefile to Import"
-        Practices.Filter = "Shapefile (*.shp)|*.shp"
-        If Practices.ShowDialog() <> DialogResult.OK Then Exit Sub
+        Dim PracticesDlg As New OpenFileDialog
+        PracticesDlg.Title = "Select Practice Shapefile to Import"
+        PracticesDlg.Filter = "Shapefile (*.shp)|*.shp"
+        If PracticesDlg.ShowDialog() <> DialogResult.OK Then Exit Sub
         Dim NumAdded As Integer
         Dim NumPrac As Integer
         Dim RetMsg As String = ""
-        If Not ImportPracticeShapefile(Practices.FileName, MapWinIntf.Layers.CurrentLayer, NumAdded, NumPrac, RetMsg) Then
+        If Not ImportPracticeShapefile(PracticesDlg.FileName, MapWinIntf.Layers.CurrentLayer, NumAdded, NumPrac, RetMsg) Then
             If Not RetMsg = "" Then
-                MsgBox(Practices.FileName & vbCrLf & vbCrLf & _
+                MsgBox(PracticesDlg.FileName & vbCrLf & vbCrLf & _
                        "Unable to import practice shapes from shapefile." & vbCrLf & vbCrLf & _
                         RetMsg, vbOKOnly + vbCritical, MmpMenu)
             End If
             Exit Sub
         End If
         If NumAdded = 0 Or NumAdded < NumPrac Then
-            MsgBox(Practices.FileName & vbCrLf & vbCrLf & _
+            MsgBox(PracticesDlg.FileName & vbCrLf & vbCrLf & _
                    NumAdded & " of " & NumPrac & " selected practices imported from shapefile.", MsgBoxStyle.Information, MmpMenu)
         End If
         If NumAdded > 0 Then
@@ -414,7 +412,7 @@ Partial Public Class mwMmpTools
             ' IIf evaluates both branches and returns Object. Both dialogs exist, and only the one
             ' that was shown holds a chosen name.
             Dim FilePath As String = IIf(CreateNewFile, SaveFileDialog.FileName, OpenFileDialog.FileName)
-            Dim MMPTitle As String = "Manure Management Planner - " & Path.GetFileName(FilePath)
+            Dim MMPTitle As String = MmpProgName & " - " & Path.GetFileName(FilePath)
             ' The window is found only by its exact title, which holds just the file name. A plan
             ' with the same name in another folder that is open in MMP also blocks the export.
             If FindWindow(Nothing, MMPTitle) <> IntPtr.Zero Then
@@ -546,21 +544,21 @@ Partial Public Class mwMmpTools
             Next
             ' Leaving here disposes the form through Using, and no file dialog is shown.
             If frmExporter.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
-            ' Sized to the number of checked entries. iii then fills it in list order, top layer
+            ' Sized to the number of checked entries. CkNdx then fills it in list order, top layer
             ' first, so every slot is set by the end of the loop.
             Array.Resize(CkLayers, frmExporter.LayerListBox.CheckedIndices.Count)
-            Dim ii As Integer = 0
-            Dim iii As Integer = 0
+            Dim ListNdx As Integer = 0
+            Dim CkNdx As Integer = 0
             ' This second pass must walk the layers in the same order and with the same shapefile
-            ' filter as the loop that filled the list box. Otherwise ii would point at a different
+            ' filter as the loop that filled the list box. Otherwise ListNdx would point at a different
             ' list entry than layer i, and the wrong handles would be exported.
             For i As Integer = MapWinIntf.Layers.NumLayers - 1 To 0 Step -1
                 If LayerIsShapefile(MapWinIntf.Layers.GetHandle(i)) Then
-                    If frmExporter.LayerListBox.GetItemChecked(ii) Then
-                        CkLayers(iii) = MapWinIntf.Layers.GetHandle(i)
-                        iii += 1
+                    If frmExporter.LayerListBox.GetItemChecked(ListNdx) Then
+                        CkLayers(CkNdx) = MapWinIntf.Layers.GetHandle(i)
+                        CkNdx += 1
                     End If
-                    ii += 1
+                    ListNdx += 1
                 End If
             Next
         End Using
