@@ -152,7 +152,7 @@ End Namespace
 
 Namespace MMP.Interop
     ' The plug-in imports this namespace but uses nothing from it; it must not hold a type named Application
-    ' (mwMmpTools.8.vb calls the Windows Forms Application.DoEvents).
+    ' (mwMmpTools.FieldShapes.vb calls the Windows Forms Application.DoEvents).
     Friend Module InteropNamespace
     End Module
 End Namespace
