@@ -354,7 +354,7 @@ Partial Public Class mwMmpTools
     End Sub
 #End Region
 
-#Region "Export MMP"
+#Region "Export"
     Private Sub DoExportMmpCmd(ByVal ItemName As String)
         Dim RetMsg As String = ""
         If Not FarmProjectOpen() Then Exit Sub

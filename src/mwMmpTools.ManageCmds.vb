@@ -257,7 +257,7 @@ Partial Public Class mwMmpTools
             If File.Exists(MmpFile) Then
                 ' Checks for an open window whose title shows this .mmp, as a sign that the file
                 ' is open. This check runs only when the .mmp exists.
-                If FindWindow(Nothing, "Manure Management Planner - " & Path.GetFileName(MmpFile)) <> IntPtr.Zero Then
+                If FindWindow(Nothing, MmpProgName & " - " & Path.GetFileName(MmpFile)) <> IntPtr.Zero Then
                     MsgBox(MmpFile & vbCrLf & vbCrLf & "File is in use by MMP - close it and try again.", MsgBoxStyle.Critical, MmpMenu)
                     Exit Sub
                 End If

@@ -3,7 +3,7 @@ Partial Public Class mwMmpTools
 
     Private Const UtmProjection As String = "+proj=utm +zone={0} +ellps=GRS80 +datum=NAD83 +units=m +no_defs"
 
-#Region " Convert WKB to Shape "
+#Region " WKB Conversion "
 
     ''' <summary>
     ''' Reads base64 WKB polygon (type 3) or multipolygon (type 6) in longitude/latitude into a
