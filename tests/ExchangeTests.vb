@@ -1,5 +1,4 @@
 ' Tests of the import and export jobs (fields, features, practices; toolkit XML, GIS XML, iGIS, GISRoam, Irris).
-Imports System.Linq
 Imports System.Xml
 Imports MapWinGIS
 

@@ -2,7 +2,6 @@
 ' farm project made through the plug-in's own Blank Project command.
 Imports MapWindow
 Imports MapWinGIS
-Imports System.Linq
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -88,7 +87,7 @@ End Class
 
 ' Shapefile helpers shared by the tests: test shapefiles written from rows, and cells read by column name.
 Public Module ShapefileHelpers
-    ''' <summary>A clockwise square ring "x0 y0, x0 y1, x1 y1, x1 y0, x0 y0".</summary>
+    ''' <summary>A clockwise rectangular ring "x0 y0, x0 y1, x1 y1, x1 y0, x0 y0".</summary>
     Public Function Box(ByVal x0 As Double, ByVal y0 As Double, ByVal x1 As Double, ByVal y1 As Double) As String
         Return String.Format(Globalization.CultureInfo.InvariantCulture, "{0} {1}, {0} {3}, {2} {3}, {2} {1}, {0} {1}", x0, y0, x1, y1)
     End Function

@@ -1,5 +1,4 @@
 ' Tests of the field tools (subdivide by soil, split with line, grid) and the research plots design.
-Imports System.Linq
 Public Class FieldToolTests
 
     ' A blank farm project with field F1 (400 m x 200 m) drawn and chosen.

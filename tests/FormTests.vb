@@ -1,5 +1,4 @@
 ' Tests of the forms refusing a bad entry in their OK click, staying open, and taking the corrected one.
-Imports System.Linq
 Imports MapWinGIS
 
 Public Class FormTests

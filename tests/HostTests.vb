@@ -1,8 +1,6 @@
 ' Tests of the plug-in in the host: loading, opening projects, menu states, host commands, zoom, labels, browser jobs.
-Imports System.Diagnostics
 Imports System.Drawing
 Imports System.Drawing.Imaging
-Imports System.Linq
 
 Public Class HostTests
     Private Const Utm16 As String = "+proj=utm +zone=16 +ellps=GRS80 +datum=NAD83 +units=m +no_defs"

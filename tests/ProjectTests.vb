@@ -288,7 +288,7 @@ Public Class ProjectTests
             ' An archive without a project file says so.
             F.Click("mnuClose")
             Dim Bad As String = Path.Combine(F.Dir, "Bad.mwmmp.zip")
-            Call New FastZip().CreateZip(Bad, Path.Combine(Dest), False, "\.dbf$")
+            Call New FastZip().CreateZip(Bad, Dest, False, "\.dbf$")
             Ui.File(Bad) : Ui.File(Path.Combine(F.Dir, "Bad")) : Ui.Button("Yes")
             F.Click("Restore an Archived Project")
             Assert.Contains(Ui.Seen, Function(s) s.Contains("Can't find project file"))

@@ -5,7 +5,7 @@ Imports MapWinGIS
 Public Class SnmpTests
     Const LL As String = "+proj=longlat +ellps=GRS80 +datum=NAD83 +no_defs"
 
-    ''' <summary>An operation folder with snmp.apr and a long/lat fields.shp of two 300 m x 220 m fields; returns snmp.apr.</summary>
+    ''' <summary>An operation folder with snmp.apr and a long/lat fields.shp of two fields of about 260 m x 220 m; returns snmp.apr.</summary>
     Private Shared Function Operation(ByVal F As Farm, ByVal Name As String, ByVal WithFields As Boolean) As String
         Dim OpDir As String = Path.Combine(F.Dir, Name)
         Directory.CreateDirectory(OpDir)

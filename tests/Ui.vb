@@ -1,7 +1,6 @@
 ' Test helper: answers the modal boxes and forms that the plug-in opens, as a user would, by finding the open
 ' form on a timer of the calling thread and filling or clicking it. Answers are taken in order; a box with no
 ' answer left, or still open 5 s after its answer, is closed with its Cancel/No/OK button and counted in Unanswered.
-Imports System.Linq
 Imports System.Reflection
 
 Public Class Ui

@@ -1,7 +1,6 @@
 ' Stand-in for the nutrient planner's (MMP) automation objects: the application and its installed regions.
 ' Regions: one Regions/<STATE>.ini beside MMP.dll per installed state: [Region] Name=, DefaultPlanYears=;
 ' [SsaCnty] lines SsaId=CntyCode; [SoilKeys] soil keys (e.g. 41_AbC_1) separated by spaces, commas or lines.
-Imports System.Collections.Generic
 Imports System.IO
 Imports System.Runtime.InteropServices
 

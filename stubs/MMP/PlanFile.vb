@@ -8,7 +8,6 @@
 '   applications that crop year (0, 1, 2 or more = 2) + distance to water (ft: <=100 3, <=300 2, <=1000 1,
 '   farther or unknown (<0) 0) - 1 with an erosion practice (329 330 340 585 600) - 1 with a buffer
 '   practice (390 391 393 412); 0-2 Low, 3-4 Medium, 5-6 High, 7 or more Very High.
-Imports System.Collections.Generic
 Imports System.Globalization
 Imports System.IO
 Imports System.Runtime.InteropServices

@@ -5,7 +5,6 @@
 '   t/ac/yr, representative slope %); [Crops] Crop C (crop name as in the plan, cover factor).
 ' LS = (L/72.6)^m * (65.41 sin²θ + 4.56 sinθ + 0.065), L slope length ft, θ = atan(SLOPE/100),
 '   m = 0.5 (SLOPE >= 5), 0.4 (>= 3.5), 0.3 (>= 1), else 0.2.
-Imports System.Collections.Generic
 Imports System.Globalization
 Imports System.IO
 Imports System.Runtime.InteropServices

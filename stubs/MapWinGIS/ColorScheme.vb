@@ -30,9 +30,5 @@ Namespace MapWinGIS
             Breaks.Add(Brk)
             Return Breaks.Count - 1
         End Function
-
-        Public Sub Remove(Index As Integer)
-            Breaks.RemoveAt(Index)
-        End Sub
     End Class
 End Namespace

@@ -1,5 +1,4 @@
 ' Stand-in for the MapWinGIS Field (a dBase column) and Table (dBase rows, also the attribute part of a Shapefile).
-Imports System.Collections.Generic
 Imports System.Linq
 Imports NetTopologySuite.IO.Esri.Dbf
 Imports NetTopologySuite.IO.Esri.Dbf.Fields
@@ -15,46 +14,15 @@ Namespace MapWinGIS
     Public Class Table
         Friend ReadOnly Fields As New List(Of Field)
         Friend ReadOnly Rows As New List(Of Object())
-        Private FileNameValue As String = ""
-
-        Public Function Open(TableFileName As String, Optional cBack As Object = Nothing) As Boolean
-            Close()
-            Try
-                Using r As New DbfReader(TableFileName, Nothing)
-                    ReadFields(r.Fields)
-                    Dim deleted As Boolean
-                    While r.Read(deleted)
-                        If Not deleted Then Rows.Add(ReadRow(r.Fields))
-                    End While
-                End Using
-            Catch
-                Close()
-                Return False
-            End Try
-            FileNameValue = TableFileName
-            Return True
-        End Function
 
         Public Function Close() As Boolean
-            Fields.Clear() : Rows.Clear() : FileNameValue = ""
+            Fields.Clear() : Rows.Clear()
             Return True
         End Function
-
-        Public ReadOnly Property Filename As String
-            Get
-                Return FileNameValue
-            End Get
-        End Property
 
         Public ReadOnly Property NumFields As Integer
             Get
                 Return Fields.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property NumRows As Integer
-            Get
-                Return Rows.Count
             End Get
         End Property
 
@@ -104,15 +72,6 @@ Namespace MapWinGIS
             For i As Integer = 0 To Rows.Count - 1
                 Dim r As List(Of Object) = Rows(i).ToList()
                 r.Insert(Index, If(f.Type = FieldType.STRING_FIELD, "", Nothing))
-                Rows(i) = r.ToArray()
-            Next
-        End Sub
-
-        Friend Sub DeleteField(Index As Integer)
-            Fields.RemoveAt(Index)
-            For i As Integer = 0 To Rows.Count - 1
-                Dim r As List(Of Object) = Rows(i).ToList()
-                r.RemoveAt(Index)
                 Rows(i) = r.ToArray()
             Next
         End Sub
@@ -176,9 +135,5 @@ Namespace MapWinGIS
                 End If
             Next
         End Sub
-
-        Private Shared Function Left(s As String, n As Integer) As String
-            Return If(s.Length > n, s.Substring(0, n), s)
-        End Function
     End Class
 End Namespace

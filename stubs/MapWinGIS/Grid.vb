@@ -18,7 +18,6 @@ Namespace MapWinGIS
 
     Public Class Grid
         Private Data As Double(,)
-        Private FileNameValue As String = ""
         Private HeaderValue As New GridHeader
 
         Public ReadOnly Property Header As GridHeader
@@ -64,7 +63,7 @@ Namespace MapWinGIS
                 Next
                 Dim prj As String = Path.ChangeExtension(Filename, ".prj")
                 If File.Exists(prj) Then h.Projection = ProjText.FromPrj(File.ReadAllText(prj))
-                Data = d : HeaderValue = h : FileNameValue = Filename
+                Data = d : HeaderValue = h
                 Return True
             Catch
                 Close()
@@ -73,15 +72,9 @@ Namespace MapWinGIS
         End Function
 
         Public Function Close() As Boolean
-            Data = Nothing : FileNameValue = "" : HeaderValue = New GridHeader
+            Data = Nothing : HeaderValue = New GridHeader
             Return True
         End Function
-
-        Public ReadOnly Property Filename As String
-            Get
-                Return FileNameValue
-            End Get
-        End Property
 
         ''' <summary>Cell value; a cell outside the grid gives NodataValue.</summary>
         Public ReadOnly Property Value(Column As Integer, Row As Integer) As Double
@@ -90,41 +83,5 @@ Namespace MapWinGIS
                 Return Data(Column, Row)
             End Get
         End Property
-
-        ''' <summary>Smallest valid cell value (NodataValue when there is none).</summary>
-        Public ReadOnly Property Minimum As Double
-            Get
-                Return Extreme(True)
-            End Get
-        End Property
-
-        ''' <summary>Largest valid cell value (NodataValue when there is none).</summary>
-        Public ReadOnly Property Maximum As Double
-            Get
-                Return Extreme(False)
-            End Get
-        End Property
-
-        Private Function Extreme(Min As Boolean) As Double
-            Dim found As Boolean, best As Double = HeaderValue.NodataValue
-            If Data Is Nothing Then Return best
-            For Each v As Double In Data
-                If v = HeaderValue.NodataValue Then Continue For
-                If Not found OrElse (Min AndAlso v < best) OrElse (Not Min AndAlso v > best) Then best = v : found = True
-            Next
-            Return best
-        End Function
-
-        ''' <summary>Map position of a cell's centre.</summary>
-        Public Sub CellToProj(Column As Integer, Row As Integer, ByRef x As Double, ByRef y As Double)
-            x = HeaderValue.XllCenter + Column * HeaderValue.dX
-            y = HeaderValue.YllCenter + (HeaderValue.NumberRows - 1 - Row) * HeaderValue.dY
-        End Sub
-
-        ''' <summary>The cell holding a map position (may lie outside the grid).</summary>
-        Public Sub ProjToCell(x As Double, y As Double, ByRef Column As Integer, ByRef Row As Integer)
-            Column = CInt(Math.Floor((x - HeaderValue.XllCenter) / HeaderValue.dX + 0.5))
-            Row = HeaderValue.NumberRows - 1 - CInt(Math.Floor((y - HeaderValue.YllCenter) / HeaderValue.dY + 0.5))
-        End Sub
     End Class
 End Namespace

@@ -2,13 +2,11 @@
 Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.Globalization
-Imports System.Collections.Generic
 Imports System.IO
 
 Namespace MapWinGIS
     Public Class Image
         Private Pixels As Integer()
-        Private FileNameValue As String = ""
         Private W As Integer, H As Integer
         Private PixX As Double = 1, PixY As Double = 1, Xll As Double = 0.5, Yll As Double = 0.5
 
@@ -35,7 +33,6 @@ Namespace MapWinGIS
                 Return False
             End Try
             ReadWorldFile(ImageFileName)
-            FileNameValue = ImageFileName
             Return True
         End Function
 
@@ -59,16 +56,10 @@ Namespace MapWinGIS
         End Sub
 
         Public Function Close() As Boolean
-            Pixels = Nothing : FileNameValue = "" : W = 0 : H = 0
+            Pixels = Nothing : W = 0 : H = 0
             PixX = 1 : PixY = 1 : Xll = 0.5 : Yll = 0.5
             Return True
         End Function
-
-        Public ReadOnly Property Filename As String
-            Get
-                Return FileNameValue
-            End Get
-        End Property
 
         Public ReadOnly Property Width As Integer
             Get
@@ -127,17 +118,5 @@ Namespace MapWinGIS
                 Return ((argb >> 16) And &HFF) Or (argb And &HFF00) Or ((argb And &HFF) << 16)
             End Get
         End Property
-
-        ''' <summary>Map position of a pixel's centre.</summary>
-        Public Sub PixelToProj(Column As Integer, Row As Integer, ByRef x As Double, ByRef y As Double)
-            x = Xll + Column * PixX
-            y = Yll + (H - 1 - Row) * PixY
-        End Sub
-
-        ''' <summary>The pixel holding a map position (may lie outside the picture).</summary>
-        Public Sub ProjToPixel(x As Double, y As Double, ByRef Column As Integer, ByRef Row As Integer)
-            Column = CInt(Math.Floor((x - Xll) / PixX + 0.5))
-            Row = H - 1 - CInt(Math.Floor((y - Yll) / PixY + 0.5))
-        End Sub
     End Class
 End Namespace

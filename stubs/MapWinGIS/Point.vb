@@ -3,7 +3,6 @@ Namespace MapWinGIS
     Public Class Point
         Public Property x As Double
         Public Property y As Double
-        Public Property Z As Double
 
         Public Sub New()
         End Sub

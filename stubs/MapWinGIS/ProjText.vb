@@ -1,7 +1,5 @@
 ' Stand-in helper for MapWinGIS projection text: proj4 strings to and from .prj WKT (read with ProjNET), for longlat, UTM and tmerc.
-Imports System.Collections.Generic
 Imports System.Globalization
-Imports System.Linq
 Imports ProjNet.CoordinateSystems
 
 Namespace MapWinGIS

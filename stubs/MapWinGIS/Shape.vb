@@ -1,5 +1,4 @@
 ' Stand-in for the MapWinGIS Shape/ShapeClass: points plus part starts, convertible to and from NetTopologySuite geometry.
-Imports System.Collections.Generic
 Imports System.Linq
 Imports NetTopologySuite.Geometries
 
@@ -51,24 +50,9 @@ Namespace MapWinGIS
             Return True
         End Function
 
-        Public Function DeletePoint(PointIndex As Integer) As Boolean
-            If PointIndex < 0 OrElse PointIndex >= Pts.Count Then Return False
-            Pts.RemoveAt(PointIndex)
-            For i As Integer = 0 To Parts.Count - 1
-                If Parts(i) > PointIndex Then Parts(i) -= 1
-            Next
-            Return True
-        End Function
-
         Public Function InsertPart(PointIndex As Integer, ByRef PartIndex As Integer) As Boolean
             PartIndex = Math.Max(0, Math.Min(PartIndex, Parts.Count))
             Parts.Insert(PartIndex, PointIndex)
-            Return True
-        End Function
-
-        Public Function DeletePart(PartIndex As Integer) As Boolean
-            If PartIndex < 0 OrElse PartIndex >= Parts.Count Then Return False
-            Parts.RemoveAt(PartIndex)
             Return True
         End Function
 

@@ -1,7 +1,5 @@
 ' Stand-in for the MapWinGIS Shapefile: shapes and rows held in memory, .shp/.shx/.dbf read and written with NetTopologySuite.IO.Esri, .prj as WKT.
-Imports System.Collections.Generic
 Imports System.IO
-Imports System.Linq
 Imports NetTopologySuite.IO.Esri.Shapefiles.Readers
 Imports NetTopologySuite.IO.Esri.Shapefiles.Writers
 Imports EsriShapefile = NetTopologySuite.IO.Esri.Shapefile
@@ -31,7 +29,7 @@ Namespace MapWinGIS
             If Not File.Exists(ShapefileName) Then Return False
             Try
                 Using r As ShapefileReader = EsriShapefile.OpenRead(ShapefileName, New ShapefileReaderOptions With {.GeometryBuilderMode = GeometryBuilderMode.FixInvalidShapes})
-                    TypeValue = MapWinGIS.Shape.BaseType(CType(CInt(EsriShapefile.GetShapeType(ShapefileName)), ShpfileType))
+                    TypeValue = MapWinGIS.Shape.BaseType(CType(EsriShapefile.GetShapeType(ShapefileName), ShpfileType))
                     Tbl.ReadFields(r.Fields)
                     Dim deleted As Boolean
                     While r.Read(deleted)
@@ -57,18 +55,11 @@ Namespace MapWinGIS
             Return True
         End Function
 
-        ''' <summary>Writes .shp/.shx/.dbf (and .prj when there is a projection) under the new name, which becomes Filename.</summary>
-        Public Function SaveAs(ShapefileName As String, Optional cBack As Object = Nothing) As Boolean
-            If Not Write(ShapefileName) Then Return False
-            FileNameValue = ShapefileName
-            Return True
-        End Function
-
         Private Function Write(ShapefileName As String) As Boolean
             If String.IsNullOrEmpty(ShapefileName) Then Return False
             Try
                 Dim t As ShpfileType = MapWinGIS.Shape.BaseType(TypeValue)
-                Dim opts As New ShapefileWriterOptions(CType(CInt(t), NetTopologySuite.IO.Esri.ShapeType), Tbl.DbfFields())
+                Dim opts As New ShapefileWriterOptions(CType(t, NetTopologySuite.IO.Esri.ShapeType), Tbl.DbfFields())
                 Dim gf As NetTopologySuite.Geometries.GeometryFactory = NetTopologySuite.NtsGeometryServices.Instance.CreateGeometryFactory()
                 Using w As ShapefileWriter = EsriShapefile.OpenWrite(ShapefileName, opts)
                     For i As Integer = 0 To Shapes.Count - 1
@@ -130,18 +121,6 @@ Namespace MapWinGIS
             End Set
         End Property
 
-        Public ReadOnly Property EditingShapes As Boolean
-            Get
-                Return EditShp
-            End Get
-        End Property
-
-        Public ReadOnly Property EditingTable As Boolean
-            Get
-                Return EditTbl
-            End Get
-        End Property
-
         Public ReadOnly Property NumShapes As Integer
             Get
                 Return Shapes.Count
@@ -164,12 +143,6 @@ Namespace MapWinGIS
         Public ReadOnly Property Field(FieldIndex As Integer) As Field
             Get
                 Return Tbl.Field(FieldIndex)
-            End Get
-        End Property
-
-        Public ReadOnly Property Table As Table
-            Get
-                Return Tbl
             End Get
         End Property
 
@@ -231,13 +204,6 @@ Namespace MapWinGIS
             If NewField Is Nothing Then Return False
             FieldIndex = Math.Max(0, Math.Min(FieldIndex, Tbl.NumFields))
             Tbl.InsertField(NewField, FieldIndex)
-            Dirty = True
-            Return True
-        End Function
-
-        Public Function EditDeleteField(FieldIndex As Integer, Optional cBack As Object = Nothing) As Boolean
-            If FieldIndex < 0 OrElse FieldIndex >= Tbl.NumFields Then Return False
-            Tbl.DeleteField(FieldIndex)
             Dirty = True
             Return True
         End Function

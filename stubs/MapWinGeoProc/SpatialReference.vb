@@ -1,5 +1,4 @@
 ' Stand-in for MapWinGeoProc.SpatialReference: reprojection of points and shapefiles (proj4 or WKT), on ProjNET.
-Imports System.Collections.Generic
 Imports System.Globalization
 Imports System.IO
 Imports ProjNet.CoordinateSystems

@@ -3,11 +3,6 @@
 Imports System.IO
 Imports System.Drawing
 Imports System.Windows.Forms
-Imports MapWindow.Interfaces
-Imports MenuItem = MapWindow.Interfaces.MenuItem
-Imports Toolbar = MapWindow.Interfaces.Toolbar
-Imports ToolbarButton = MapWindow.Interfaces.ToolbarButton
-Imports View = MapWindow.Interfaces.View
 
 Namespace MapWindow
 
