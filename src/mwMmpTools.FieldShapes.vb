@@ -252,14 +252,14 @@ Partial Public Class mwMmpTools
         Dim FldNmeCol As Integer       'field name column
         Dim SubFldNmeCol As Integer    'subfield name column
         Dim CntyCol As Integer         'county column
-        Dim DistStorCol As Integer         'distance to storage column
-        Dim DistWaterCol As Integer         'distance to water column
+        Dim DistStorCol As Integer     'distance to storage column
+        Dim DistWaterCol As Integer    'distance to water column
         Dim SlpLenCol As Integer       'slope length column
         Dim FldNmeShpCol As Integer    'field name column in imported shapefile
         Dim SubFldNmeShpCol As Integer 'subfield name column in imported shapefile
         Dim CntyShpCol As Integer      'county column in imported shapefile
-        Dim DistStorShpCol As Integer      'distance to storage column in imported shapefile
-        Dim DistWaterShpCol As Integer      'distance to water column in imported shapefile
+        Dim DistStorShpCol As Integer  'distance to storage column in imported shapefile
+        Dim DistWaterShpCol As Integer 'distance to water column in imported shapefile
         Dim SlpLenShpCol As Integer    'slope length column in imported shapefile
         Dim FarmNameCol, FsaFarmCol, FsaTractCol, FsaFieldCol, NotesCol As Integer           'fsa column numbers
         Dim FarmNameShpCol, FsaFarmShpCol, FsaTractShpCol, FsaFieldShpCol, NotesShpCol As Integer   'fsa column numbers in imported shapefile
