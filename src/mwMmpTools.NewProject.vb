@@ -227,7 +227,7 @@ Partial Public Class mwMmpTools
     ''' required; topo, soils, watershed, DEM, database and readme are imported when present.
     ''' </summary>
     Private Function CreateProjectFromClipZip(ByVal ClipZipName As String, ByVal ProjDir As String, ByRef ErrMsg As String) As Boolean
-        Dim i As Integer, FileNames() As String, FileName As String
+        Dim AreaSymCol As Integer, FileNames() As String, FileName As String
         Dim JpgFileName As String, BaseFileName As String
         Dim SoilFileName As String, WbdFileName As String, StateAbbr As String
         Dim DsvFileName As String, DemFileName As String, ReadmeFileName As String
@@ -318,8 +318,8 @@ Partial Public Class mwMmpTools
         'and if so pull state out of that.
         If System.IO.File.Exists(SoilFileName) Then
             NewShpfile.Open(SoilFileName)
-            i = FindShpCol(NewShpfile, "AREASYMBOL")
-            If i < 0 Then
+            AreaSymCol = FindShpCol(NewShpfile, "AREASYMBOL")
+            If AreaSymCol < 0 Then
                 ErrMsg = "Soils shapfile is not in expected format."
                 NewShpfile.Close()
                 System.IO.Directory.Delete(TempFolder, True)
@@ -327,7 +327,7 @@ Partial Public Class mwMmpTools
             End If
             ' Only record 0 is read, and AREASYMBOL is expected to start with the two-letter
             ' state, so "PA001" gives "PA".
-            StateAbbr = Mid(CStr(NewShpfile.CellValue(i, 0)), 1, 2)
+            StateAbbr = Mid(CStr(NewShpfile.CellValue(AreaSymCol, 0)), 1, 2)
             ' The soils shapefile is closed here because the same files are moved into the project
             ' folder further down.
             NewShpfile.Close()

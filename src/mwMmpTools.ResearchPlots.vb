@@ -48,18 +48,18 @@ Partial Public Class mwMmpTools
             Exit Function
         End If
 
-        Dim pdf As New PlotsDrawingForm
+        Dim PlotsDrawingForm As New PlotsDrawingForm
 
         Try
-            pdf.MsgTitle = MmpMenu
+            PlotsDrawingForm.MsgTitle = MmpMenu
             ' Cancelling returns False with ErrMsg empty.
-            If pdf.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Function
+            If PlotsDrawingForm.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Function
             ' CInt rounds to whole feet. For example, 10 ft becomes 3.048 m.
-            PlotWidthMeters = CInt(pdf.PlotWidthEdit.Text)
+            PlotWidthMeters = CInt(PlotsDrawingForm.PlotWidthEdit.Text)
             PlotWidthMeters = PlotWidthMeters * 0.3048  ' feet to meters, must be in meters after this point
-            SnapToLayers = pdf.SnapToCheckBox.Checked
+            SnapToLayers = PlotsDrawingForm.SnapToCheckBox.Checked
         Finally
-            pdf.Dispose()
+            PlotsDrawingForm.Dispose()
         End Try
 
         ' ensure that the field layer edge and plots files don't already exist
